@@ -1,5 +1,4 @@
 Imports MySql.Data.MySqlClient
-Imports System.String
 Imports POSMySQL.POSControl
 Imports POSMySQL.GlobalFunctions
 Imports BackOfficeClass.Configuration.CPreferences

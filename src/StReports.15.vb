@@ -97,7 +97,7 @@ Partial Public Class StReports
         objDB.sqlExecute("insert into DummyDeptOrdering_" & CurrDate & " (ProductDeptCode) select distinct(ProductDeptCode) from ProductDept order by ProductDeptCode", objCnn)
 
 
-        CostInfo.ProductStdCost(CostTable, ShopID, SelMonth, SelYear, StartDate, EndDate, objCnn)
+        ProductStdCost(CostTable, ShopID, SelMonth, SelYear, objCnn)
         FlexibleQuantityTable = "Flexible_" & CurrDate
         objDB.sqlExecute("DROP TABLE IF EXISTS " & FlexibleQuantityTable, objCnn)
         objDB.sqlExecute("create table if not exists " & FlexibleQuantityTable & " (TransactionID int, ComputerID int, OrderLinkID int, TotalLinkPrice decimal(18,4), KEY KEYIndex(TransactionID,ComputerID,OrderLinkID))", objCnn)

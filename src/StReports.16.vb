@@ -70,7 +70,7 @@ Partial Public Class StReports
         Dim costingType As Integer
 
         dtView2 = cPreference.PropertyInfo(1, objCnn)
-        costingType = ChkCostingType(objCnn)
+        costingType = CostInfo.ChkCostingType(objCnn)
         Dim SmallFont As String = "smallText"
 
         Counter = 1 'Initializing

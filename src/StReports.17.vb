@@ -104,7 +104,7 @@ Partial Public Class StReports
         objDB.sqlExecute("create table DummyDeptOrdering_" & RandomKey & " (DeptOrdering int NOT NULL AUTO_INCREMENT PRIMARY KEY, ProductDeptCode varchar(100))", objCnn)
         objDB.sqlExecute("insert into DummyDeptOrdering_" & RandomKey & " (ProductDeptCode) select distinct(ProductDeptCode) from ProductDept order by ProductDeptCode", objCnn)
 
-        CostInfo.ProductStdCost(DummyTable, ShopID, SelMonth, SelYear, StartDate, EndDate, objCnn)
+        ProductStdCost(DummyTable, ShopID, SelMonth, SelYear, objCnn)
 
         DummyFlexTable = "Flexible_" & RandomKey
         objDB.sqlExecute("DROP TABLE IF EXISTS " & DummyFlexTable, objCnn)

@@ -81,7 +81,7 @@ Partial Public Class StReports
                 DBDateOri = DBDateOri + "0"
             Next
             DBDateOri = DBDateOri + ComputerIDArr(j).ToString
-            condition = condition & " AND a.ShopID IN (" & ComputerIDArr(j).ToString & ")"
+            condition = condition & " AND ShopID IN (" & ComputerIDArr(j).ToString & ")"
             condition2 = condition2 & " AND ShopID IN (" & ComputerIDArr(j).ToString & ")"
         End If
         OpenReportDateTime = DateTimeUtil.CurrentDateTime

@@ -1,0 +1,39 @@
+Namespace pRoMiSeCosting
+    ''' <summary>
+    ''' Material costs for the cost reports, computed from the stock documents.
+    ''' </summary>
+    Public Class CostClass
+        ''' <summary>
+        ''' Creates (or replaces) table TableName with one row per material of the approved stock
+        ''' documents up to the end of that month: the stock on hand at the month's start valued at
+        ''' the average cost of what was received before, the month's receipts, and their sums.
+        ''' ShopID 0 takes every shop.
+        ''' </summary>
+        Public Sub MaterialStdCost(ByVal TableName As String, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal ShopID As Integer, ByVal objCnn As MySqlConnection)
+            Dim objDB As New POSMySQL.POSControl.CDBUtil()
+            objDB.sqlExecute("DROP TABLE IF EXISTS " & TableName, objCnn)
+            objDB.sqlExecute("create table " & TableName & " (MaterialID int, BeginningAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), RecTotalAmount decimal(18,4), RecTotalPrice decimal(18,4), TotalAmount decimal(18,4), TotalPrice decimal(18,4), KEY MaterialIndex (MaterialID))", objCnn)
+            Dim command As New MySqlCommand("insert into " & TableName & " select MaterialID, BeginningAmount, BeginningPricePerUnit, RecTotalAmount, RecTotalPrice, " &
+                "BeginningAmount+RecTotalAmount, IFNULL(BeginningAmount*BeginningPricePerUnit,0)+RecTotalPrice from (" &
+                "select b.ProductID AS MaterialID, SUM(IF(a.DocumentDate < @StartDate, dt.MovementInStock*b.UnitSmallAmount, 0)) AS BeginningAmount, " &
+                "SUM(IF(a.DocumentDate < @StartDate AND dt.MovementInStock=1, b.ProductNetPrice, 0))/NULLIF(SUM(IF(a.DocumentDate < @StartDate AND dt.MovementInStock=1, b.UnitSmallAmount, 0)),0) AS BeginningPricePerUnit, " &
+                "SUM(IF(a.DocumentDate >= @StartDate AND dt.MovementInStock=1, b.UnitSmallAmount, 0)) AS RecTotalAmount, " &
+                "SUM(IF(a.DocumentDate >= @StartDate AND dt.MovementInStock=1, b.ProductNetPrice, 0)) AS RecTotalPrice " &
+                "from document a inner join docdetail b ON a.DocumentID=b.DocumentID AND a.ShopID=b.ShopID " &
+                "inner join DocumentType dt ON a.DocumentTypeID=dt.DocumentTypeID AND a.ShopID=dt.ShopID AND dt.LangID=1 " &
+                "where a.DocumentStatus=2 AND a.DocumentDate < @EndDate AND (@ShopID=0 OR a.ProductLevelID=@ShopID) group by b.ProductID) std", objCnn)
+            Dim StartDate As New Date(SelYear, SelMonth, 1)
+            command.Parameters.AddWithValue("@StartDate", StartDate)
+            command.Parameters.AddWithValue("@EndDate", StartDate.AddMonths(1))
+            command.Parameters.AddWithValue("@ShopID", ShopID)
+            command.ExecuteNonQuery()
+        End Sub
+
+        ''' <summary>The costing method set in Property.CostingType; -1 when none is set.</summary>
+        Public Function ChkCostingType(ByVal objCnn As MySqlConnection) As Integer
+            Dim dtProperty As DataTable = New BackOfficeClass.Configuration.CPreferences().PropertyInfo(1, objCnn)
+            If dtProperty.Rows.Count = 0 OrElse IsDBNull(dtProperty.Rows(0)("CostingType")) Then Return -1
+            Return CInt(dtProperty.Rows(0)("CostingType"))
+        End Function
+    End Class
+End Namespace

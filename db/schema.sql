@@ -1,0 +1,48 @@
+-- The shop database that the reports read: every table and column that they use, in the plainest types.
+-- Work tables (Dummy*) are made by the reports themselves; the views at the end stand for the report
+-- tables that the reports read and nothing in the code creates.
+SET NAMES utf8mb4;
+
+CREATE TABLE Property (PropertyID int PRIMARY KEY, SummaryPrepaidInSaleReport int DEFAULT 0, EnableNotInRevenue int DEFAULT 0,
+  FrontSystemType int DEFAULT 0, ImportDataToCopyTable int DEFAULT 0, DefaultCalculateCostShopID int DEFAULT 0, CostingType int DEFAULT -1);
+
+CREATE TABLE ProductLevel (ProductLevelID int PRIMARY KEY, ProductLevelCode varchar(50), ProductLevelName varchar(100),
+  ProductLevelOrder int DEFAULT 0, DisplayReceiptVATableType int DEFAULT 0, ShopType int DEFAULT 0, IsShop int DEFAULT 1,
+  Deleted int DEFAULT 0, CalculateCostType int DEFAULT 0, MasterShop int DEFAULT 0, MasterShopLink int DEFAULT 0);
+
+CREATE TABLE CompanyProfile (CompanyID int PRIMARY KEY, CompanyVAT decimal(18,4));
+
+CREATE TABLE ProductGroup (ProductGroupID int PRIMARY KEY, ProductGroupCode varchar(50), ProductGroupName varchar(100), ProductLevelID int DEFAULT 0);
+CREATE TABLE ProductDept (ProductDeptID int PRIMARY KEY, ProductGroupID int, ProductDeptCode varchar(50), ProductDeptName varchar(100));
+CREATE TABLE Products (ProductID int PRIMARY KEY, ProductDeptID int, ProductCode varchar(50), ProductName varchar(100),
+  ProductSet int DEFAULT 0, Deleted int DEFAULT 0);
+CREATE TABLE ProductType (ProductTypeID int PRIMARY KEY, NotInRevenue int DEFAULT 0);
+CREATE TABLE ProductNotInRevenueType (NotInRevenueID int PRIMARY KEY, NotInRevenueName varchar(100));
+CREATE TABLE BankName (BankNameID int PRIMARY KEY, BankName varchar(100));
+
+CREATE TABLE PayType (TypeID int PRIMARY KEY, PayType varchar(100), PayTypeOrdering int DEFAULT 0, PrepaidDiscountPercent decimal(10,4) DEFAULT 0,
+  IsSale int DEFAULT 1, IsVAT int DEFAULT 1, IsOtherReceipt int DEFAULT 0, IsPrepaid int DEFAULT 0);
+
+CREATE TABLE DocumentType (DocumentTypeID int, ShopID int, ComputerID int DEFAULT 0, LangID int DEFAULT 1, DocumentTypeName varchar(100),
+  DocumentTypeHeader varchar(50), ShowOnSearch int DEFAULT 1, MovementInStock int DEFAULT 0, CalculateStandardProfitLoss int DEFAULT 0);
+
+CREATE TABLE OrderTransaction (TransactionID int, ComputerID int, ShopID int, SaleDate datetime, DocType int, ReceiptID int, ReceiptMonth int,
+  ReceiptYear int, SessionID int, CloseComputerID int, OpenTime datetime, CloseTime datetime, PaidTime datetime, VoidTime datetime,
+  OpenStaffID int, PaidStaffID int, VoidStaffID int, VoidReason text, TransactionStatusID int, TransactionVatable decimal(18,4) DEFAULT 0,
+  TransactionVAT decimal(18,4) DEFAULT 0, TransactionExcludeVAT decimal(18,4) DEFAULT 0, ServiceCharge decimal(18,4) DEFAULT 0,
+  ServiceChargeVAT decimal(18,4) DEFAULT 0, OtherAmountDiscount decimal(18,4) DEFAULT 0, NoCustomer int DEFAULT 1,
+  MemberDiscountID int DEFAULT 0, MemberPriceDiscountID int DEFAULT 0, StaffDiscountID int DEFAULT 0, CouponDiscountID int DEFAULT 0,
+  CouponDiscountTypeID int DEFAULT 0, MemberPriceGroupID int DEFAULT 0, StaffPriceGroupID int DEFAULT 0, TableID int DEFAULT 0,
+  PRIMARY KEY (TransactionID, ComputerID));
+CREATE TABLE OrderDetail (OrderDetailID int, TransactionID int, ComputerID int, ProductID int, OtherFoodName varchar(100), VATType int DEFAULT 1,
+  ProductSetType int DEFAULT 0, OrderStatusID int DEFAULT 1, Amount decimal(18,4), PromotionPriceID int DEFAULT 0, PromotionNPriceID int DEFAULT 0,
+  PRIMARY KEY (OrderDetailID, TransactionID, ComputerID));
+CREATE TABLE OrderDiscountDetail (OrderDetailID int, TransactionID int, ComputerID int, Price decimal(18,4), RetailPrice decimal(18,4),
+  SalePrice decimal(18,4), TotalPrice decimal(18,4), TotalRetailPrice decimal(18,4), MemberDiscount decimal(18,4) DEFAULT 0,
+  StaffDiscount decimal(18,4) DEFAULT 0, CouponDiscount decimal(18,4) DEFAULT 0, VoucherDiscount decimal(18,4) DEFAULT 0,
+  OtherPercentDiscount decimal(18,4) DEFAULT 0, EachProductOtherDiscount decimal(18,4) DEFAULT 0, PricePromotionDiscount decimal(18,4) DEFAULT 0,
+  PRIMARY KEY (OrderDetailID, TransactionID, ComputerID));
+CREATE TABLE PayDetail (PayDetailID int, TransactionID int, ComputerID int, PayTypeID int, Amount decimal(18,4), PaymentVAT decimal(18,4) DEFAULT 0,
+  PrepaidDiscountPercent decimal(10,4) DEFAULT 0, PaidByName varchar(100), PRIMARY KEY (PayDetailID, TransactionID, ComputerID));
+CREATE TABLE PayByCreditMoney (PayByCreditMoneyID int PRIMARY KEY, ShopID int, PayDate datetime, PayTypeID int, PayAmount decimal(18,4),
+  PaymentVAT decimal(18,4) DEFAULT 0, CreditMoneyStatusID int);

@@ -1,0 +1,27 @@
+-- Seed rows of the tests: two shops, two groups with one department each, three products, three pay
+-- types; in November 2026 three paid receipts (one with a half-kilo line) and one voided receipt.
+INSERT INTO Property (PropertyID) VALUES (1);
+INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, ProductLevelName, ProductLevelOrder) VALUES
+ (1, 'S01', 'Shop One', 1), (2, 'S02', 'Shop Two', 2);
+INSERT INTO CompanyProfile VALUES (1, 7), (2, 7);
+INSERT INTO ProductGroup (ProductGroupID, ProductGroupCode, ProductGroupName) VALUES (1, 'G01', 'Food'), (2, 'G02', 'Drink');
+INSERT INTO ProductDept VALUES (1, 1, 'D01', 'Rice'), (2, 2, 'D02', 'Coffee');
+INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName) VALUES
+ (1, 1, 'P001', 'Fried Rice'), (2, 2, 'P002', 'Latte'), (3, 1, 'P003', 'Sugar kg');
+INSERT INTO PayType (TypeID, PayType, PayTypeOrdering) VALUES (1, 'Cash', 1), (2, 'Credit Card', 2), (9, 'FOC', 9);
+INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader) VALUES
+ (8, 1, 0, 1, 'Receipt', 'RC');
+
+INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptID, ReceiptMonth, ReceiptYear, SessionID,
+  CloseComputerID, OpenTime, CloseTime, PaidTime, TransactionStatusID, TransactionVatable, TransactionVAT, NoCustomer, MemberDiscountID) VALUES
+ (1, 1, 1, '2026-11-02', 8, 1, 11, 2026, 1, 1, '2026-11-02 10:15:00', '2026-11-02 10:40:00', '2026-11-02 10:40:00', 2, 149.5327, 10.4673, 2, 0),
+ (2, 1, 1, '2026-11-03', 8, 2, 11, 2026, 2, 1, '2026-11-03 12:30:00', '2026-11-03 12:50:00', '2026-11-03 12:50:00', 2, 102.8037, 7.1963, 1, 1),
+ (3, 1, 1, '2026-11-03', 8, 3, 11, 2026, 2, 1, '2026-11-03 13:00:00', '2026-11-03 13:05:00', NULL, 5, 46.7290, 3.2710, 1, 0),
+ (1, 2, 2, '2026-11-02', 8, 1, 11, 2026, 3, 2, '2026-11-02 18:00:00', '2026-11-02 18:20:00', '2026-11-02 18:20:00', 2, 65.4206, 4.5794, 1, 0);
+INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount) VALUES
+ (1, 1, 1, 1, 2), (2, 1, 1, 2, 1), (1, 2, 1, 2, 2), (1, 3, 1, 1, 1), (1, 1, 2, 1, 1), (2, 1, 2, 3, 0.5);
+INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price, RetailPrice, TotalPrice, TotalRetailPrice, MemberDiscount, SalePrice) VALUES
+ (1, 1, 1, 50, 50, 100, 100, 0, 100), (2, 1, 1, 60, 60, 60, 60, 0, 60), (1, 2, 1, 60, 60, 120, 120, 10, 110),
+ (1, 3, 1, 50, 50, 50, 50, 0, 50), (1, 1, 2, 50, 50, 50, 50, 0, 50), (2, 1, 2, 40, 40, 20, 20, 0, 20);
+INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaymentVAT) VALUES
+ (1, 1, 1, 1, 160, 10.4673), (1, 2, 1, 2, 110, 7.1963), (1, 3, 1, 1, 50, 3.2710), (1, 1, 2, 1, 70, 4.5794);
