@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Starts the database server that the reports and tests use: MariaDB from Debian's packages stands in
 # for the shop's MySQL 5, with its settings (case-insensitive table names, non-strict sql-mode, utf8mb4).
-# Makes a fresh data directory, creates the database and loads db/schema.sql into it.
+# Makes a fresh data directory, creates the database and loads db/schema.sql into it, then any SQL files
+# named as arguments (bash db/start.sh tests/seed.sql loads the tests' sample rows).
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 datadir=${REPORT_DB_DATADIR:-/tmp/reportmodule-mariadb}
@@ -34,4 +35,7 @@ for _ in $(seq 1 60); do
 done
 mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" -e "DROP DATABASE IF EXISTS \`$database\`; CREATE DATABASE \`$database\` CHARACTER SET utf8mb4;"
 mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" "$database" <"$here/schema.sql"
+for extra in "$@"; do
+    mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" "$database" <"$extra"
+done
 echo "database $database ready on 127.0.0.1:$port"

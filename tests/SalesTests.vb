@@ -12,26 +12,62 @@ Public Class SalesTests
         Return New MySqlCommand(sql, Cnn).ExecuteScalar()
     End Function
 
+    Function SalesAll(byShop As Boolean, groupBy As Integer, Optional shopID As Integer = 0) As String
+        Dim payTypes As DataTable = Nothing, output As String = "", total As Double, graph As New DataSet
+        Dim html = Reports.SaleReportsAll(payTypes, output, total, graph, True, "#eee", "#ccc", 1, 0, byShop, False, False, groupBy,
+            "'2026-11-01'", "'2026-12-01'", shopID, 0, 0, True, False, False, Cnn)
+        Assert.Equal({"Cash", "Credit Card"}, payTypes.AsEnumerable().Select(Function(r) CStr(r("PayTypeName"))))
+        Return html
+    End Function
+
     <Fact>
     Public Sub GenSaleDataCopiesEveryOrderAndPaymentLine()
         Assert.Equal(6L, Scalar("select count(*) from DummyTran"))
         Assert.Equal(4L, Scalar("select count(*) from DummyTranPayment"))
         Assert.Equal(340D, CDec(Scalar("select sum(SalePrice) from DummyTran where TransactionStatusID=2")))
+        Assert.Equal("P003", CStr(Scalar("select ProductCode from DummyTran where ProductID=3")))
     End Sub
 
-    Function SalesAll(byShop As Boolean, groupBy As Integer, ByRef payTypes As DataTable) As String
-        Dim output As String = "", total As Double, graph As New DataSet
-        Return Reports.SaleReportsAll(payTypes, output, total, graph, True, "#eee", "#ccc", 1, 0, byShop, False, False, groupBy,
-            "'2026-11-01'", "'2026-12-01'", 0, 0, 0, True, False, False, Cnn)
-    End Function
+    <Fact>
+    Public Sub SaleReportsAllByShopSumsEachShopAndLeavesOutTheVoidedBill()
+        Dim html = SalesAll(True, 0)
+        Dim shopOne = RowCells(html, "Shop One"), summary = RowCells(html, "Summary")
+        Assert.Equal({"2", "280.00", "10.00", "270.00"}, shopOne.Skip(1).Take(4))
+        Assert.Equal({"160.00", "110.00"}, shopOne.Skip(9).Take(2))
+        Assert.Equal({"1", "70.00"}, RowCells(html, "Shop Two").Skip(1).Take(2))
+        Assert.Equal({"3", "350.00", "10.00", "340.00"}, summary.Skip(1).Take(4))
+        Assert.Equal({"Cash", "230.00", "67.65%"}, RowCells(html, "Cash"))
+        Assert.Equal({"Voided Bills", "1.0", "50.00"}, RowCells(html, "Voided Bills"))
+    End Sub
 
     <Fact>
-    Public Sub SaleReportsAllByShop()
-        Dim payTypes As DataTable = Nothing
-        Dim html = SalesAll(True, 0, payTypes)
-        Assert.Contains("Shop One", html)
-        Assert.Contains("Shop Two", html)
-        Assert.Equal(2, payTypes.Rows.Count)
-        Console.WriteLine(html)
+    Public Sub SaleReportsAllByWeekdayAndByHour()
+        Dim byDay = SalesAll(False, 1)
+        Assert.Equal({"2", "230.00"}, RowCells(byDay, "Monday").Skip(1).Take(2))
+        Assert.Equal({"1", "120.00", "10.00", "110.00"}, RowCells(byDay, "Tuesday").Skip(1).Take(4))
+        Dim byHour = SalesAll(False, 0)
+        Assert.Equal({"1", "160.00"}, RowCells(byHour, "10 - 11").Skip(1).Take(2))
+        Assert.Equal({"1", "70.00"}, RowCells(byHour, "18 - 19").Skip(1).Take(2))
+        Assert.Equal("340.00", RowCells(byHour, "Summary")(4))
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportsAllInCopyTableModeReadsTheShopsCopyTables()
+        Scalar("update Property set ImportDataToCopyTable=1")
+        Scalar("create table if not exists paybycreditmoney0001 like PayByCreditMoney")
+        Try
+            Dim html = SalesAll(True, 0, 1)
+            Assert.Equal({"2", "280.00"}, RowCells(html, "Shop One").Skip(1).Take(2))
+            Assert.DoesNotContain("Shop Two", html)
+        Finally
+            Scalar("update Property set ImportDataToCopyTable=0")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GetDocTypeAndNotInRevenueType()
+        Assert.Equal("RC", CStr(Reports.GetDocType(1, 0, 8, 1, Cnn).Rows(0)("DocumentTypeHeader")))
+        Assert.Equal({"Receipt"}, Reports.GetDocType(0, -1, "", 1, Cnn).AsEnumerable().Select(Function(r) CStr(r("DocumentTypeName"))))
+        Assert.Equal({"Gift Voucher"}, Reports.NotInRevenueType(Cnn).AsEnumerable().Select(Function(r) CStr(r("NotInRevenueName"))))
     End Sub
 End Class

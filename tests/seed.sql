@@ -11,6 +11,10 @@ INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName) VALUES
 INSERT INTO PayType (TypeID, PayType, PayTypeOrdering) VALUES (1, 'Cash', 1), (2, 'Credit Card', 2), (9, 'FOC', 9);
 INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader) VALUES
  (8, 1, 0, 1, 'Receipt', 'RC');
+INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader, ShowOnSearch) VALUES
+ (35, 1, 0, 1, 'Full Tax Invoice', 'FT', 0);
+INSERT INTO ProductNotInRevenueType VALUES (1, 'Gift Voucher'), (2, 'Deposit');
+INSERT INTO ProductType VALUES (1, 1);
 
 INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptID, ReceiptMonth, ReceiptYear, SessionID,
   CloseComputerID, OpenTime, CloseTime, PaidTime, TransactionStatusID, TransactionVatable, TransactionVAT, NoCustomer, MemberDiscountID) VALUES

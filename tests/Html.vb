@@ -1,0 +1,14 @@
+Imports System.Text.RegularExpressions
+
+''' <summary>Reads the cells of the HTML rows that the reports return.</summary>
+Public Module Html
+    ''' <summary>The texts of the cells of the first row whose first cell reads Label (tags stripped).</summary>
+    Public Function RowCells(html As String, label As String) As String()
+        For Each row As Match In Regex.Matches(html, "<tr[^>]*>(.*?)</tr>", RegexOptions.Singleline)
+            Dim cells = Regex.Matches(row.Groups(1).Value, "<td[^>]*>(.*?)</td>", RegexOptions.Singleline).
+                Select(Function(c) Regex.Replace(c.Groups(1).Value, "<[^>]+>", "").Trim()).ToArray()
+            If cells.Length > 0 AndAlso cells(0) = label Then Return cells
+        Next
+        Throw New Xunit.Sdk.XunitException("no row " & label & " in " & html)
+    End Function
+End Module
