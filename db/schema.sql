@@ -46,3 +46,6 @@ CREATE TABLE PayDetail (PayDetailID int, TransactionID int, ComputerID int, PayT
   PrepaidDiscountPercent decimal(10,4) DEFAULT 0, PaidByName varchar(100), PRIMARY KEY (PayDetailID, TransactionID, ComputerID));
 CREATE TABLE PayByCreditMoney (PayByCreditMoneyID int PRIMARY KEY, ShopID int, PayDate datetime, PayTypeID int, PayAmount decimal(18,4),
   PaymentVAT decimal(18,4) DEFAULT 0, CreditMoneyStatusID int);
+CREATE TABLE ProductNewGroup (ProductNewGroupID int PRIMARY KEY, ProductNewGroupCode varchar(50), ProductNewGroupName varchar(100),
+  ProductNewGroupOrdering int DEFAULT 0, ProductNewGroupType int DEFAULT 1);
+CREATE TABLE ProductNewGroupMapping (ProductDeptCode varchar(50), ProductNewGroupID int);

@@ -62,7 +62,7 @@ Partial Public Class StReports
         SFont = "smallText"
         seq = 1
 
-        Dim intTotalQty As Integer
+        Dim intTotalQty As Double
         Dim dblTotalPrice As Double
         dblTotalPrice = 0
         TotalCharged = 0

@@ -116,6 +116,8 @@ Partial Public Class StReports
 
         SQLPayment = "select PayTypeID,PayTypeName,SUM(PaidAmount) AS TotalPay,SUM(Round(PaidAmount*PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT, IsOtherReceipt from DummyTranPayment a where TransactionStatusID=2 " & TypeCondition & " group by PayTypeID,PayTypeName,IsSale,IsVAT, IsOtherReceipt order by PayTypeID,PayTypeName,IsSale DESC "
 
+        PaymentResult = objDB.List(SQLPayment, objCnn)
+
         objDT = objDB.List(SQL, objCnn)
 
 

@@ -29,7 +29,7 @@ Partial Public Class StReports
         Dim GroupSaleTotal As Double
         Dim DeptSaleTotal As Double
         Dim AmountTotal As Double
-        Dim TotalGrandSaleTotal As Integer
+        Dim TotalGrandSaleTotal As Double
         Dim GrandSaleTotal As Double
         Dim GroupDeptTotal As Double
         Dim GroupRetailTotal As Double

@@ -1,31 +1,24 @@
-<Collection("Database")>
 Public Class SalesTests
-    ReadOnly Cnn As MySqlConnection
-    ReadOnly Reports As New StReports()
+    Inherits ReportTest
 
     Public Sub New(fixture As DatabaseFixture)
-        Cnn = fixture.Connection
-        Reports.GenSaleData(Cnn)
+        MyBase.New(fixture)
     End Sub
-
-    Function Scalar(sql As String) As Object
-        Return New MySqlCommand(sql, Cnn).ExecuteScalar()
-    End Function
 
     Function SalesAll(byShop As Boolean, groupBy As Integer, Optional shopID As Integer = 0) As String
         Dim payTypes As DataTable = Nothing, output As String = "", total As Double, graph As New DataSet
         Dim html = Reports.SaleReportsAll(payTypes, output, total, graph, True, "#eee", "#ccc", 1, 0, byShop, False, False, groupBy,
-            "'2026-11-01'", "'2026-12-01'", shopID, 0, 0, True, False, False, Cnn)
+            November, December, shopID, 0, 0, True, False, False, Cnn)
         Assert.Equal({"Cash", "Credit Card"}, payTypes.AsEnumerable().Select(Function(r) CStr(r("PayTypeName"))))
         Return html
     End Function
 
     <Fact>
     Public Sub GenSaleDataCopiesEveryOrderAndPaymentLine()
-        Assert.Equal(6L, Scalar("select count(*) from DummyTran"))
-        Assert.Equal(4L, Scalar("select count(*) from DummyTranPayment"))
-        Assert.Equal(340D, CDec(Scalar("select sum(SalePrice) from DummyTran where TransactionStatusID=2")))
-        Assert.Equal("P003", CStr(Scalar("select ProductCode from DummyTran where ProductID=3")))
+        Assert.Equal(8L, Scalar("select count(*) from DummyTran"))
+        Assert.Equal(6L, Scalar("select count(*) from DummyTranPayment"))
+        Assert.Equal(465D, CDec(Scalar("select sum(SalePrice) from DummyTran where TransactionStatusID=2")))
+        Assert.Equal({"P003", "Sugar kg", "D01", "Rice", "G01", "Food"}, Table("select ProductCode, ProductName, ProductDeptCode, ProductDeptName, ProductGroupCode, ProductGroupName from DummyTran where ProductID=3").Rows(0).ItemArray.Select(Function(v) CStr(v)))
     End Sub
 
     <Fact>

@@ -29,3 +29,19 @@ INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price
  (1, 3, 1, 50, 50, 50, 50, 0, 50), (1, 1, 2, 50, 50, 50, 50, 0, 50), (2, 1, 2, 40, 40, 20, 20, 0, 20);
 INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaymentVAT) VALUES
  (1, 1, 1, 1, 160, 10.4673), (1, 2, 1, 2, 110, 7.1963), (1, 3, 1, 1, 50, 3.2710), (1, 1, 2, 1, 70, 4.5794);
+
+-- New groups and the bakery: the bakery group belongs to ProductLevelID 2, its department's code holds a C and
+-- its name the price; two bakery receipts on 1 December 2026, one in each shop.
+INSERT INTO ProductGroup (ProductGroupID, ProductGroupCode, ProductGroupName, ProductLevelID) VALUES (3, 'G03', 'Bakery', 2);
+INSERT INTO ProductDept VALUES (3, 3, 'C25', 'BAKERY 25');
+INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName) VALUES (4, 3, 'P004', 'Croissant');
+INSERT INTO ProductNewGroup VALUES (1, 'NG1', 'Kitchen', 1, 1), (2, 'NG2', 'Bakery', 2, 1);
+INSERT INTO ProductNewGroupMapping VALUES ('D01', 1), ('D02', 1), ('C25', 2);
+INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptID, ReceiptMonth, ReceiptYear, SessionID,
+  CloseComputerID, OpenTime, CloseTime, PaidTime, TransactionStatusID, TransactionVatable, TransactionVAT, NoCustomer) VALUES
+ (4, 1, 1, '2026-12-01', 8, 1, 12, 2026, 4, 1, '2026-12-01 09:30:00', '2026-12-01 09:35:00', '2026-12-01 09:35:00', 2, 46.7290, 3.2710, 1),
+ (2, 2, 2, '2026-12-01', 8, 1, 12, 2026, 5, 2, '2026-12-01 09:00:00', '2026-12-01 09:05:00', '2026-12-01 09:05:00', 2, 70.0935, 4.9065, 1);
+INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount) VALUES (1, 4, 1, 4, 2), (1, 2, 2, 4, 3);
+INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price, RetailPrice, TotalPrice, TotalRetailPrice, SalePrice) VALUES
+ (1, 4, 1, 25, 25, 50, 50, 50), (1, 2, 2, 25, 25, 75, 75, 75);
+INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaymentVAT) VALUES (1, 4, 1, 1, 50, 3.2710), (1, 2, 2, 1, 75, 4.9065);
