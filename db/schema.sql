@@ -15,7 +15,10 @@ CREATE TABLE CompanyProfile (CompanyID int PRIMARY KEY, CompanyVAT decimal(18,4)
 CREATE TABLE ProductGroup (ProductGroupID int PRIMARY KEY, ProductGroupCode varchar(50), ProductGroupName varchar(100), ProductLevelID int DEFAULT 0);
 CREATE TABLE ProductDept (ProductDeptID int PRIMARY KEY, ProductGroupID int, ProductDeptCode varchar(50), ProductDeptName varchar(100));
 CREATE TABLE Products (ProductID int PRIMARY KEY, ProductDeptID int, ProductCode varchar(50), ProductName varchar(100),
-  ProductSet int DEFAULT 0, Deleted int DEFAULT 0);
+  ProductName1 varchar(100), ProductDesp varchar(255), ProductSet int DEFAULT 0, Deleted int DEFAULT 0);
+CREATE TABLE ProductPrice (ProductPriceID int PRIMARY KEY, ProductID int, ProductPrice decimal(18,4), MainPrice int DEFAULT 1);
+CREATE TABLE ProgramPropertyValue (ProgramTypeID int, PropertyID int, KeyID int, PropertyValue varchar(100));
+CREATE TABLE Report_Product_List (ListID int PRIMARY KEY, ListName varchar(100), Ordering int DEFAULT 0);
 CREATE TABLE ProductType (ProductTypeID int PRIMARY KEY, NotInRevenue int DEFAULT 0);
 CREATE TABLE ProductNotInRevenueType (NotInRevenueID int PRIMARY KEY, NotInRevenueName varchar(100));
 CREATE TABLE BankName (BankNameID int PRIMARY KEY, BankName varchar(100));
@@ -49,3 +52,6 @@ CREATE TABLE PayByCreditMoney (PayByCreditMoneyID int PRIMARY KEY, ShopID int, P
 CREATE TABLE ProductNewGroup (ProductNewGroupID int PRIMARY KEY, ProductNewGroupCode varchar(50), ProductNewGroupName varchar(100),
   ProductNewGroupOrdering int DEFAULT 0, ProductNewGroupType int DEFAULT 1);
 CREATE TABLE ProductNewGroupMapping (ProductDeptCode varchar(50), ProductNewGroupID int);
+CREATE TABLE Vouchers (VoucherTypeID int, VoucherID int, ComputerID int, PRIMARY KEY (VoucherTypeID, VoucherID, ComputerID));
+CREATE TABLE VoucherDetail (VoucherTypeID int PRIMARY KEY, TypeID int, VoucherHeader varchar(50));
+CREATE TABLE PayByVoucher (TransactionID int, ComputerID int, VoucherTypeID int, VoucherID int, VoucherComputerID int);

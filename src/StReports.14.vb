@@ -410,7 +410,7 @@ Partial Public Class StReports
             End If
         End If
 
-        OrderByStr = " Order By TypeID,ShopOrdering,SaleDate,VoucherID,ReceiptYear,ReceiptMonth,ReceiptID"
+        OrderByStr = " Order By VTypeID,ShopID,SaleDate,VoucherID,ReceiptYear,ReceiptMonth,ReceiptID"
 
         Query = "select a.ShopName,a.ShopCode,a.ShopID," & _
             "a.TransactionID,a.ComputerID,a.SaleDate,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear," & _

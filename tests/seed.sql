@@ -45,3 +45,22 @@ INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Am
 INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price, RetailPrice, TotalPrice, TotalRetailPrice, SalePrice) VALUES
  (1, 4, 1, 25, 25, 50, 50, 50), (1, 2, 2, 25, 25, 75, 75, 75);
 INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaymentVAT) VALUES (1, 4, 1, 1, 50, 3.2710), (1, 2, 2, 1, 75, 4.9065);
+
+-- January 2027: a receipt paid by a gift voucher (shop one), and one with a service charge paid partly by a cash coupon
+-- and partly in cash (shop two). Product names for reports, prices and the product lists.
+INSERT INTO PayType (TypeID, PayType, PayTypeOrdering) VALUES (5, 'Voucher', 5), (7, 'Cash Coupon', 7);
+UPDATE Products SET ProductName1 = CONCAT(ProductName, ' (EN)');
+INSERT INTO ProductPrice VALUES (1, 1, 50, 1), (2, 2, 60, 1), (3, 3, 40, 1), (4, 4, 25, 1);
+INSERT INTO Report_Product_List VALUES (1, 'Best sellers', 2), (2, 'Bakery', 1);
+INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptID, ReceiptMonth, ReceiptYear, SessionID,
+  CloseComputerID, OpenTime, CloseTime, PaidTime, TransactionStatusID, TransactionVatable, TransactionVAT, ServiceCharge, ServiceChargeVAT, NoCustomer) VALUES
+ (5, 1, 1, '2027-01-05', 8, 1, 1, 2027, 6, 1, '2027-01-05 11:00:00', '2027-01-05 11:10:00', '2027-01-05 11:10:00', 2, 56.0748, 3.9252, 0, 0, 1),
+ (3, 2, 2, '2027-01-06', 8, 1, 1, 2027, 7, 2, '2027-01-06 19:00:00', '2027-01-06 19:30:00', '2027-01-06 19:30:00', 2, 51.7290, 3.6210, 5, 0.35, 1);
+INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount) VALUES (1, 5, 1, 2, 1), (1, 3, 2, 1, 1);
+INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price, RetailPrice, TotalPrice, TotalRetailPrice, SalePrice) VALUES
+ (1, 5, 1, 60, 60, 60, 60, 60), (1, 3, 2, 50, 50, 50, 50, 50);
+INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaidByName) VALUES
+ (1, 5, 1, 5, 60, NULL), (1, 3, 2, 7, 40, ' CP-001 '), (2, 3, 2, 1, 15.35, NULL);
+INSERT INTO Vouchers VALUES (1, 1001, 1);
+INSERT INTO VoucherDetail VALUES (1, 5, 'GV');
+INSERT INTO PayByVoucher VALUES (5, 1, 1, 1001, 1);
