@@ -7,7 +7,8 @@ Namespace pRoMiSeCosting
         ''' Creates (or replaces) table TableName with one row per material of the approved stock
         ''' documents up to the end of that month: the stock on hand at the month's start valued at
         ''' the average cost of what was received before, the month's receipts, and their sums.
-        ''' ShopID 0 takes every shop.
+        ''' Received means brought into stock from outside (FromInvID 0), not transferred between
+        ''' shops. ShopID 0 takes every shop.
         ''' </summary>
         Public Sub MaterialStdCost(ByVal TableName As String, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal ShopID As Integer, ByVal objCnn As MySqlConnection)
             Dim objDB As New POSMySQL.POSControl.CDBUtil()
@@ -16,9 +17,9 @@ Namespace pRoMiSeCosting
             Dim command As New MySqlCommand("insert into " & TableName & " select MaterialID, BeginningAmount, BeginningPricePerUnit, RecTotalAmount, RecTotalPrice, " &
                 "BeginningAmount+RecTotalAmount, IFNULL(BeginningAmount*BeginningPricePerUnit,0)+RecTotalPrice from (" &
                 "select b.ProductID AS MaterialID, SUM(IF(a.DocumentDate < @StartDate, dt.MovementInStock*b.UnitSmallAmount, 0)) AS BeginningAmount, " &
-                "SUM(IF(a.DocumentDate < @StartDate AND dt.MovementInStock=1, b.ProductNetPrice, 0))/NULLIF(SUM(IF(a.DocumentDate < @StartDate AND dt.MovementInStock=1, b.UnitSmallAmount, 0)),0) AS BeginningPricePerUnit, " &
-                "SUM(IF(a.DocumentDate >= @StartDate AND dt.MovementInStock=1, b.UnitSmallAmount, 0)) AS RecTotalAmount, " &
-                "SUM(IF(a.DocumentDate >= @StartDate AND dt.MovementInStock=1, b.ProductNetPrice, 0)) AS RecTotalPrice " &
+                "SUM(IF(a.DocumentDate < @StartDate AND dt.MovementInStock=1 AND a.FromInvID=0, b.ProductNetPrice, 0))/NULLIF(SUM(IF(a.DocumentDate < @StartDate AND dt.MovementInStock=1 AND a.FromInvID=0, b.UnitSmallAmount, 0)),0) AS BeginningPricePerUnit, " &
+                "SUM(IF(a.DocumentDate >= @StartDate AND dt.MovementInStock=1 AND a.FromInvID=0, b.UnitSmallAmount, 0)) AS RecTotalAmount, " &
+                "SUM(IF(a.DocumentDate >= @StartDate AND dt.MovementInStock=1 AND a.FromInvID=0, b.ProductNetPrice, 0)) AS RecTotalPrice " &
                 "from document a inner join docdetail b ON a.DocumentID=b.DocumentID AND a.ShopID=b.ShopID " &
                 "inner join DocumentType dt ON a.DocumentTypeID=dt.DocumentTypeID AND a.ShopID=dt.ShopID AND dt.LangID=1 " &
                 "where a.DocumentStatus=2 AND a.DocumentDate < @EndDate AND (@ShopID=0 OR a.ProductLevelID=@ShopID) group by b.ProductID) std", objCnn)

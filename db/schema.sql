@@ -55,3 +55,38 @@ CREATE TABLE ProductNewGroupMapping (ProductDeptCode varchar(50), ProductNewGrou
 CREATE TABLE Vouchers (VoucherTypeID int, VoucherID int, ComputerID int, PRIMARY KEY (VoucherTypeID, VoucherID, ComputerID));
 CREATE TABLE VoucherDetail (VoucherTypeID int PRIMARY KEY, TypeID int, VoucherHeader varchar(50));
 CREATE TABLE PayByVoucher (TransactionID int, ComputerID int, VoucherTypeID int, VoucherID int, VoucherComputerID int);
+
+-- Stock: materials, documents and their lines, document types and their groups, vendors, staff, the report log.
+CREATE TABLE UnitSmall (UnitSmallID int PRIMARY KEY, UnitSmallName varchar(50));
+CREATE TABLE MaterialGroup (MaterialGroupID int PRIMARY KEY, MaterialGroupCode varchar(50), MaterialGroupName varchar(100));
+CREATE TABLE MaterialDept (MaterialDeptID int PRIMARY KEY, MaterialGroupID int, MaterialDeptCode varchar(50), MaterialDeptName varchar(100));
+CREATE TABLE Materials (MaterialID int PRIMARY KEY, MaterialDeptID int, MaterialCode varchar(50), MaterialName varchar(100), UnitSmallID int, Deleted int DEFAULT 0);
+CREATE TABLE Report_Material_Grouping (MaterialDeptCode varchar(50), GroupingID int, SubGroupingID int, GroupingName varchar(100));
+CREATE TABLE Staffs (StaffID int PRIMARY KEY, StaffFirstName varchar(100), StaffLastName varchar(100));
+CREATE TABLE Provinces (ProvinceID int, LangID int, ProvinceName varchar(100));
+CREATE TABLE Vendors (VendorID int, VendorGroupID int, ShopID int, VendorName varchar(100), VendorProvince int DEFAULT 0);
+CREATE TABLE DocumentStatus (DocumentStatusID int PRIMARY KEY, Description varchar(100));
+CREATE TABLE TermOfPayment (TermOfPaymentID int, LangID int, Description varchar(100));
+CREATE TABLE DocumentTypeGroup (DocumentTypeGroupID int PRIMARY KEY, GroupHeader varchar(50), GroupName varchar(100), GroupProperty int DEFAULT 0,
+  ActualCost int DEFAULT 0, Ordering int DEFAULT 0);
+CREATE TABLE DocumentTypeGroupValue (DocumentTypeGroupID int, DocumentTypeID int);
+CREATE TABLE Document (DocumentID int, ShopID int, VendorID int DEFAULT 0, VendorGroupID int DEFAULT 0, VendorShopID int DEFAULT 0, DocumentTypeID int,
+  DocumentYear int, DocumentMonth int, DocumentNumber int, DocumentDate datetime, InputBy int DEFAULT 0, UpdateBy int DEFAULT 0, ApproveBy int DEFAULT 0,
+  VoidBy int DEFAULT 0, ReceiveBy int DEFAULT 0, DocumentStatus int DEFAULT 2, InvoiceRef varchar(50), DocumentIDRef int DEFAULT 0, DocIDRefShopID int DEFAULT 0,
+  ProductLevelID int, ToInvID int DEFAULT 0, FromInvID int DEFAULT 0, IsSmallUnit int DEFAULT 1, Remark text, TermOfPayment int DEFAULT 0, DueDate datetime,
+  DocumentHeader int DEFAULT 0, CreditDay int DEFAULT 0, InsertDate datetime, UpdateDate datetime, NewSend int DEFAULT 0, CurrentAccessStaff int DEFAULT 0,
+  PRIMARY KEY (DocumentID, ShopID));
+CREATE TABLE DocDetail (DocDetailID int, DocumentID int, ShopID int, ProductID int, ProductUnit int, UnitSmallAmount decimal(18,4),
+  ProductAmount decimal(18,4), ProductPricePerUnit decimal(18,4), ProductNetPrice decimal(18,4), PRIMARY KEY (DocDetailID, DocumentID, ShopID));
+CREATE TABLE ReportLog (ReportLogID int PRIMARY KEY, ReportName varchar(100), LogDateTime datetime);
+CREATE TABLE HistoryGenData (GenDataID int, GenDataName varchar(100), GenMonth int, GenYear int, GenDateTime datetime, StartGenDateTime datetime);
+
+-- Each line of the approved stock documents with its material, unit and shop.
+CREATE VIEW DummyDocument AS SELECT a.DocumentID, a.ShopID, a.DocumentTypeID, a.DocumentDate, a.DocumentStatus, a.ProductLevelID, a.FromInvID,
+  a.ToInvID, a.Remark, dt.MovementInStock, b.UnitSmallAmount, b.ProductID AS MaterialID, m.MaterialCode, m.MaterialName, md.MaterialDeptCode,
+  mg.MaterialGroupCode, m.UnitSmallID, u.UnitSmallName, pl.ProductLevelCode AS ShopCode, pl.ProductLevelName AS ShopName
+  FROM Document a INNER JOIN DocDetail b ON a.DocumentID=b.DocumentID AND a.ShopID=b.ShopID
+  INNER JOIN DocumentType dt ON a.DocumentTypeID=dt.DocumentTypeID AND a.ShopID=dt.ShopID AND dt.LangID=1
+  LEFT OUTER JOIN Materials m ON b.ProductID=m.MaterialID LEFT OUTER JOIN MaterialDept md ON m.MaterialDeptID=md.MaterialDeptID
+  LEFT OUTER JOIN MaterialGroup mg ON md.MaterialGroupID=mg.MaterialGroupID LEFT OUTER JOIN UnitSmall u ON m.UnitSmallID=u.UnitSmallID
+  LEFT OUTER JOIN ProductLevel pl ON a.ProductLevelID=pl.ProductLevelID WHERE a.DocumentStatus=2;

@@ -208,7 +208,7 @@ Partial Public Class StReports
                     "tp.Description AS TermOfPaymentText,p.ProductLevelName AS ToInvName,pv.ProvinceName," & _
                     "dc.DocumentTypeID AS DocumentTypeIDRef, p1.ProductLevelName AS FromInvName" & _
                  " from document a" & _
-                " left outer join Vendors v ON a.VendorID=v.VendorID AND a.VendorGroupID=v.VendorGroupID AND a.ShopID=v.ShopID" & _
+                " left outer join Vendors v ON a.VendorID=v.VendorID AND a.VendorGroupID=v.VendorGroupID AND a.VendorShopID=v.ShopID" & _
                 " left outer join Staffs s1 ON a.InputBy=s1.StaffID" & _
                 " left outer join Staffs s2 ON a.UpdateBy=s2.StaffID" & _
                 " left outer join Staffs s3 ON a.ApproveBy=s3.StaffID" & _
@@ -259,7 +259,7 @@ Partial Public Class StReports
                  "tp.Description AS TermOfPaymentText,p.ProductLevelName AS ToInvName,pv.ProvinceName," & _
                  "dc.DocumentTypeID AS DocumentTypeIDRef, p1.ProductLevelName AS FromInvName" & _
                  " from document a" & _
-                 " left outer join Vendors v ON a.VendorID=v.VendorID AND a.VendorGroupID=v.VendorGroupID AND a.ShopID=v.ShopID" & _
+                 " left outer join Vendors v ON a.VendorID=v.VendorID AND a.VendorGroupID=v.VendorGroupID AND a.VendorShopID=v.ShopID" & _
                  " left outer join Staffs s1 ON a.InputBy=s1.StaffID" & _
                  " left outer join Staffs s2 ON a.UpdateBy=s2.StaffID" & _
                  " left outer join Staffs s3 ON a.ApproveBy=s3.StaffID" & _

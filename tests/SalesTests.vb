@@ -60,7 +60,8 @@ Public Class SalesTests
     <Fact>
     Public Sub GetDocTypeAndNotInRevenueType()
         Assert.Equal("RC", CStr(Reports.GetDocType(1, 0, 8, 1, Cnn).Rows(0)("DocumentTypeHeader")))
-        Assert.Equal({"Receipt"}, Reports.GetDocType(0, -1, "", 1, Cnn).AsEnumerable().Select(Function(r) CStr(r("DocumentTypeName"))))
+        Assert.DoesNotContain("Full Tax Invoice", Column(Reports.GetDocType(0, -1, "", 1, Cnn), "DocumentTypeName"))
+        Assert.Contains("Full Tax Invoice", Column(Reports.GetDocType(1, -1, "", 1, Cnn), "DocumentTypeName"))
         Assert.Equal({"Gift Voucher"}, Reports.NotInRevenueType(Cnn).AsEnumerable().Select(Function(r) CStr(r("NotInRevenueName"))))
     End Sub
 End Class

@@ -64,3 +64,38 @@ INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount
 INSERT INTO Vouchers VALUES (1, 1001, 1);
 INSERT INTO VoucherDetail VALUES (1, 5, 'GV');
 INSERT INTO PayByVoucher VALUES (5, 1, 1, 1001, 1);
+
+-- Stock: rice (kg) and eggs received at shop one in October and November 2026, a cancelled receipt, rice used,
+-- and transfers between the shops.
+INSERT INTO UnitSmall VALUES (1, 'kg'), (2, 'piece');
+INSERT INTO MaterialGroup VALUES (1, 'MG01', 'Dry goods');
+INSERT INTO MaterialDept VALUES (1, 1, 'MD01', 'Staples');
+INSERT INTO Materials (MaterialID, MaterialDeptID, MaterialCode, MaterialName, UnitSmallID) VALUES (1, 1, 'M001', 'Rice', 1), (2, 1, 'M002', 'Egg', 2);
+INSERT INTO Report_Material_Grouping VALUES ('MD01', 1, 1, 'Food cost');
+INSERT INTO Staffs VALUES (1, 'Ann', 'Lee'), (2, 'Bob', 'Roy');
+INSERT INTO Vendors VALUES (1, 1, 1, 'Rice Mill', 0);
+INSERT INTO DocumentStatus VALUES (2, 'Approved'), (99, 'Cancelled');
+INSERT INTO DocumentTypeGroup VALUES (1, 'REC', 'Receive', 1, 1, 1), (2, 'TRF', 'Transfer', 1, 0, 2), (3, 'USE', 'Usage', -1, 0, -1);
+INSERT INTO DocumentTypeGroupValue VALUES (1, 1), (2, 3), (2, 25), (3, 20);
+INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader, MovementInStock, CalculateStandardProfitLoss) VALUES
+ (1, 1, 0, 1, 'Receive', 'RV', 1, 0), (1, 2, 0, 1, 'Receive', 'RV', 1, 0), (3, 1, 0, 1, 'Transfer In', 'TI', 1, 0), (3, 2, 0, 1, 'Transfer In', 'TI', 1, 0),
+ (25, 1, 0, 1, 'Transfer Out', 'TO', -1, 0), (25, 2, 0, 1, 'Transfer Out', 'TO', -1, 0), (20, 1, 0, 1, 'Usage', 'US', -1, 1), (20, 2, 0, 1, 'Usage', 'US', -1, 1);
+INSERT INTO Document (DocumentID, ShopID, VendorID, VendorGroupID, VendorShopID, DocumentTypeID, DocumentYear, DocumentMonth, DocumentNumber, DocumentDate,
+  InputBy, ApproveBy, DocumentStatus, ProductLevelID, FromInvID, ToInvID, Remark) VALUES
+ (1, 1, 1, 1, 1, 1, 2026, 10, 1, '2026-10-05', 1, 2, 2, 1, 0, 0, 'October rice and eggs'),
+ (2, 1, 1, 1, 1, 1, 2026, 11, 1, '2026-11-03', 1, 2, 2, 1, 0, 0, 'November rice'),
+ (3, 1, 0, 0, 0, 20, 2026, 11, 1, '2026-11-20', 1, 2, 2, 1, 0, 0, 'Kitchen use'),
+ (4, 1, 0, 0, 0, 1, 2026, 11, 2, '2026-11-15', 1, 0, 99, 1, 0, 0, 'Entered twice'),
+ (5, 1, 0, 0, 0, 25, 2026, 11, 1, '2026-11-10', 1, 2, 2, 1, 1, 2, 'To shop two'),
+ (1, 2, 0, 0, 0, 3, 2026, 11, 1, '2026-11-10', 1, 2, 2, 2, 1, 2, 'From shop one'),
+ (2, 2, 0, 0, 0, 25, 2026, 11, 1, '2026-11-12', 1, 2, 2, 2, 2, 1, 'Back to shop one');
+INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductUnit, UnitSmallAmount, ProductAmount, ProductPricePerUnit, ProductNetPrice) VALUES
+ (1, 1, 1, 1, 1, 10, 10, 40, 400), (2, 1, 1, 2, 2, 30, 30, 3, 90), (1, 2, 1, 1, 1, 10, 10, 50, 500), (1, 3, 1, 1, 1, 4, 4, 0, 0),
+ (1, 4, 1, 1, 1, 100, 100, 1, 100), (1, 5, 1, 1, 1, 2, 2, 0, 0), (1, 1, 2, 1, 1, 2, 2, 0, 0), (1, 2, 2, 1, 1, 1, 1, 0, 0);
+INSERT INTO ReportLog VALUES (1, 'Stock card', '2026-11-30 18:00:00'), (2, 'Branch cost', '2026-12-01 08:00:00');
+-- December: shop two receives eggs from shop one's vendor, against shop one's November receipt.
+INSERT INTO Document (DocumentID, ShopID, VendorID, VendorGroupID, VendorShopID, DocumentTypeID, DocumentYear, DocumentMonth, DocumentNumber, DocumentDate,
+  InputBy, ApproveBy, DocumentStatus, ProductLevelID, DocumentIDRef, DocIDRefShopID, Remark) VALUES
+ (3, 2, 1, 1, 1, 1, 2026, 12, 1, '2026-12-02', 2, 1, 2, 2, 2, 1, 'Eggs for shop two');
+INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductUnit, UnitSmallAmount, ProductAmount, ProductPricePerUnit, ProductNetPrice) VALUES
+ (1, 3, 2, 2, 2, 12, 12, 3, 36);
