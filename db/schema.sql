@@ -90,3 +90,9 @@ CREATE VIEW DummyDocument AS SELECT a.DocumentID, a.ShopID, a.DocumentTypeID, a.
   LEFT OUTER JOIN Materials m ON b.ProductID=m.MaterialID LEFT OUTER JOIN MaterialDept md ON m.MaterialDeptID=md.MaterialDeptID
   LEFT OUTER JOIN MaterialGroup mg ON md.MaterialGroupID=mg.MaterialGroupID LEFT OUTER JOIN UnitSmall u ON m.UnitSmallID=u.UnitSmallID
   LEFT OUTER JOIN ProductLevel pl ON a.ProductLevelID=pl.ProductLevelID WHERE a.DocumentStatus=2;
+
+-- Recipes: a product's component groups (EndDate NULL = the current recipe) and their materials, or for a set
+-- product its component products; the child lines of flexible sets in an order.
+CREATE TABLE PComponentGroup (PGroupID int, ProductID int, EndDate datetime, PRIMARY KEY (PGroupID, ProductID));
+CREATE TABLE ProductComponent (PGroupID int, ProductID int, MaterialID int, MaterialAmount decimal(18,4), UnitSmallID int);
+CREATE TABLE OrderProductLinkDetail (OrderDetailID int, TransactionID int, ComputerID int, OrderLinkID int, ProductID int);

@@ -74,14 +74,12 @@ Partial Public Class StReports
         Dim SmallFont As String = "smallText"
 
         Counter = 1 'Initializing
-        Dim SumTotalAmount As Integer = 0
+        Dim SumTotalAmount As Double = 0
         Dim SumTotalDiscount As Double = 0
         Dim loop1 As Integer
         ' The first pass fills the denominators for the percentage columns before any row is
         ' written. SumTotalAmount is the total quantity, SumTotalDiscount is the total of
         ' SalePrice despite its name, and GrandTotalRetailPrice is the total retail.
-        ' SumTotalAmount is an Integer, so the running total is rounded to a whole number after
-        ' each addition.
         For loop1 = 0 To dtTable.Rows.Count - 1
             SumTotalAmount = SumTotalAmount + dtTable.Rows(loop1).Item("Amount")
             SumTotalDiscount = SumTotalDiscount + dtTable.Rows(loop1).Item("SalePrice")

@@ -100,7 +100,7 @@ Partial Public Class StReports
         Dim MemberDiscount As Double
         Dim TotalSale2 As Double = 0
         Dim itemPerDept As Integer
-        Dim tmpProductGroup2Qty As Integer = 0
+        Dim tmpProductGroup2Qty As Double = 0
         Dim itemPerSubDept As Integer
         Dim Color, ProductDeptName As String
         Dim i As Integer
@@ -109,9 +109,6 @@ Partial Public Class StReports
         ' without a null check, so every row must hold a value for them. A null TotalCost is
         ' left out of GrandCost.
         For x As Integer = 0 To dtTable.Rows.Count - 1
-            ' tmpProductGroup2Qty is an Integer, so each running sum is rounded on assignment.
-            ' For example, amounts 1.5 and 2.5 give 2 and then 4, and the Grand Total quantity
-            ' share can then differ from 100%.
             tmpProductGroup2Qty = tmpProductGroup2Qty + dtTable.Rows(x).Item("Amount")
             TotalSale2 = TotalSale2 + dtTable.Rows(x).Item("SalePrice")
             TotalSaleAmount2 = TotalSaleAmount2 + dtTable.Rows(x).Item("TotalRetailPrice")
