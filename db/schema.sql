@@ -24,7 +24,10 @@ CREATE TABLE ProductNotInRevenueType (NotInRevenueID int PRIMARY KEY, NotInReven
 CREATE TABLE BankName (BankNameID int PRIMARY KEY, BankName varchar(100));
 
 CREATE TABLE PayType (TypeID int PRIMARY KEY, PayType varchar(100), PayTypeOrdering int DEFAULT 0, PrepaidDiscountPercent decimal(10,4) DEFAULT 0,
-  IsSale int DEFAULT 1, IsVAT int DEFAULT 1, IsOtherReceipt int DEFAULT 0, IsPrepaid int DEFAULT 0);
+  IsSale int DEFAULT 1, IsVAT int DEFAULT 1, IsOtherReceipt int DEFAULT 0, IsPrepaid int DEFAULT 0, PayTypeGroupID int DEFAULT 1, Deleted int DEFAULT 0);
+CREATE TABLE PayTypeGroup (PayTypeGroupID int PRIMARY KEY, LangID int DEFAULT 1, PayTypeGroupName varchar(100));
+CREATE TABLE PaymentTypeMaterialDocument (PayTypeID int, SaleDocumentTypeID int, DocumentTypeID int);
+CREATE TABLE CreditCardType (CCTypeID int PRIMARY KEY, CreditCardType varchar(100));
 
 CREATE TABLE DocumentType (DocumentTypeID int, ShopID int, ComputerID int DEFAULT 0, LangID int DEFAULT 1, DocumentTypeName varchar(100),
   DocumentTypeHeader varchar(50), ShowOnSearch int DEFAULT 1, MovementInStock int DEFAULT 0, CalculateStandardProfitLoss int DEFAULT 0);
@@ -46,7 +49,7 @@ CREATE TABLE OrderDiscountDetail (OrderDetailID int, TransactionID int, Computer
   OtherPercentDiscount decimal(18,4) DEFAULT 0, EachProductOtherDiscount decimal(18,4) DEFAULT 0, PricePromotionDiscount decimal(18,4) DEFAULT 0,
   PRIMARY KEY (OrderDetailID, TransactionID, ComputerID));
 CREATE TABLE PayDetail (PayDetailID int, TransactionID int, ComputerID int, PayTypeID int, Amount decimal(18,4), PaymentVAT decimal(18,4) DEFAULT 0,
-  PrepaidDiscountPercent decimal(10,4) DEFAULT 0, PaidByName varchar(100), PRIMARY KEY (PayDetailID, TransactionID, ComputerID));
+  PrepaidDiscountPercent decimal(10,4) DEFAULT 0, PaidByName varchar(100), CreditCardType int DEFAULT 0, PRIMARY KEY (PayDetailID, TransactionID, ComputerID));
 CREATE TABLE PayByCreditMoney (PayByCreditMoneyID int PRIMARY KEY, ShopID int, PayDate datetime, PayTypeID int, PayAmount decimal(18,4),
   PaymentVAT decimal(18,4) DEFAULT 0, CreditMoneyStatusID int);
 CREATE TABLE ProductNewGroup (ProductNewGroupID int PRIMARY KEY, ProductNewGroupCode varchar(50), ProductNewGroupName varchar(100),
@@ -96,3 +99,43 @@ CREATE VIEW DummyDocument AS SELECT a.DocumentID, a.ShopID, a.DocumentTypeID, a.
 CREATE TABLE PComponentGroup (PGroupID int, ProductID int, EndDate datetime, PRIMARY KEY (PGroupID, ProductID));
 CREATE TABLE ProductComponent (PGroupID int, ProductID int, MaterialID int, MaterialAmount decimal(18,4), UnitSmallID int);
 CREATE TABLE OrderProductLinkDetail (OrderDetailID int, TransactionID int, ComputerID int, OrderLinkID int, ProductID int);
+
+-- Sale by group: sessions, registered computers, full-tax invoices, and the report tables as views over the paid
+-- receipts (TransactionStatusID 2): per receipt and product group, per shop and day, and the voided receipts.
+CREATE TABLE Session (SessionID int, ComputerID int, OpenStaffID int, CloseStaffID int, OpenSessionDateTime datetime,
+  CloseSessionDateTime datetime, PRIMARY KEY (SessionID, ComputerID));
+CREATE TABLE ComputerName (ComputerID int PRIMARY KEY, ComputerName varchar(100), RegistrationNumber varchar(50));
+CREATE TABLE OrderTransactionFullTaxInvoice (TransactionID int, ComputerID int, ReceiptID int, ReceiptMonth int, ReceiptYear int, DocType int,
+  PRIMARY KEY (TransactionID, ComputerID));
+CREATE VIEW DummySaleGroupSummary_Report AS SELECT a.ShopID, a.SaleDate, a.TransactionID, a.ComputerID, pl.DisplayReceiptVATableType AS ShopVATType,
+  pg.ProductGroupCode, pg.ProductGroupName, pg.ProductGroupID AS ProductGroupOrdering, SUM(b.Amount) AS Amount, SUM(c.TotalPrice) AS Price,
+  SUM(IF(b.ProductSetType >= 0, c.TotalRetailPrice, 0)) AS RetailPrice, SUM(c.TotalRetailPrice) AS TotalRetailPrice,
+  SUM(CASE b.VATType WHEN 1 THEN c.SalePrice*cp.CompanyVAT/(100+cp.CompanyVAT) WHEN 2 THEN c.SalePrice*cp.CompanyVAT/100 ELSE 0 END) AS VATAmount,
+  SUM(c.SalePrice) AS SalePrice, SUM(c.MemberDiscount) AS MemberDiscount, SUM(c.StaffDiscount) AS StaffDiscount, SUM(c.CouponDiscount) AS CouponDiscount,
+  SUM(c.VoucherDiscount) AS VoucherDiscount, SUM(c.OtherPercentDiscount) AS OtherPercentDiscount, SUM(c.EachProductOtherDiscount) AS EachProductOtherDiscount,
+  SUM(c.PricePromotionDiscount) AS PricePromotionDiscount
+  FROM OrderTransaction a INNER JOIN OrderDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID
+  INNER JOIN OrderDiscountDetail c ON b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID
+  INNER JOIN ProductLevel pl ON a.ShopID=pl.ProductLevelID LEFT OUTER JOIN CompanyProfile cp ON a.ShopID=cp.CompanyID
+  LEFT OUTER JOIN Products p ON b.ProductID=p.ProductID LEFT OUTER JOIN ProductDept pd ON p.ProductDeptID=pd.ProductDeptID
+  LEFT OUTER JOIN ProductGroup pg ON pd.ProductGroupID=pg.ProductGroupID
+  WHERE a.TransactionStatusID=2 AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3) AND b.OrderStatusID NOT IN (3,4)
+  GROUP BY a.ShopID, a.SaleDate, a.TransactionID, a.ComputerID, pl.DisplayReceiptVATableType, pg.ProductGroupID, pg.ProductGroupCode, pg.ProductGroupName;
+CREATE VIEW DummySaleGroupSummary_ReportByShop AS SELECT ShopID, SaleDate, ShopVATType, ProductGroupCode, ProductGroupName, SUM(Amount) AS Amount,
+  SUM(Price) AS Price, SUM(RetailPrice) AS RetailPrice, SUM(TotalRetailPrice) AS TotalRetailPrice, SUM(VATAmount) AS VATAmount, SUM(SalePrice) AS SalePrice,
+  SUM(MemberDiscount) AS MemberDiscount, SUM(StaffDiscount) AS StaffDiscount, SUM(CouponDiscount) AS CouponDiscount, SUM(VoucherDiscount) AS VoucherDiscount,
+  SUM(OtherPercentDiscount) AS OtherPercentDiscount, SUM(EachProductOtherDiscount) AS EachProductOtherDiscount, SUM(PricePromotionDiscount) AS PricePromotionDiscount
+  FROM DummySaleGroupSummary_Report GROUP BY ShopID, SaleDate, ShopVATType, ProductGroupCode, ProductGroupName;
+CREATE VIEW DummySaleGroupSummary_ReportByDate AS SELECT * FROM DummySaleGroupSummary_ReportByShop;
+CREATE VIEW DummyOrderTransactionByShop_Report AS SELECT a.ShopID, a.SaleDate, pl.DisplayReceiptVATableType AS ShopVATType, pl.ProductLevelCode AS ShopCode,
+  pl.ProductLevelName AS ShopName, SUM(a.TransactionVatable) AS TransactionVATable, COUNT(*) AS TotalBill, SUM(a.NoCustomer) AS NoCustomer,
+  SUM(a.TransactionVAT) AS TransactionVAT, SUM(a.TransactionExcludeVAT) AS TransactionExcludeVAT, SUM(a.ServiceCharge) AS ServiceCharge,
+  SUM(a.ServiceChargeVAT) AS ServiceChargeVAT
+  FROM OrderTransaction a INNER JOIN ProductLevel pl ON a.ShopID=pl.ProductLevelID WHERE a.TransactionStatusID=2 AND a.ReceiptID > 0
+  GROUP BY a.ShopID, a.SaleDate, pl.DisplayReceiptVATableType, pl.ProductLevelCode, pl.ProductLevelName;
+CREATE VIEW DummyOrderTransactionByDate_Report AS SELECT * FROM DummyOrderTransactionByShop_Report;
+CREATE VIEW DummySaleSummaryPayment_Report AS SELECT a.ShopID, a.SaleDate, pl.ProductLevelCode AS TransactionKey,
+  COUNT(DISTINCT a.TransactionID, a.ComputerID) AS NoVoid, SUM(b.Amount) AS VoidAmount
+  FROM OrderTransaction a INNER JOIN PayDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID
+  INNER JOIN ProductLevel pl ON a.ShopID=pl.ProductLevelID WHERE a.ReceiptID > 0 AND a.TransactionStatusID<>2
+  GROUP BY a.ShopID, a.SaleDate, pl.ProductLevelCode;

@@ -116,3 +116,15 @@ INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price
  (1, 6, 1, 90, 90, 90, 90, 90), (2, 6, 1, 30, 30, 30, 30, 30), (3, 6, 1, 20, 20, 20, 20, 20);
 INSERT INTO OrderProductLinkDetail VALUES (3, 6, 1, 2, 2);
 INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaymentVAT) VALUES (1, 6, 1, 1, 140, 9.1589);
+
+-- Sale by group: the card type of the November credit-card payment, the sessions of shop one, its computer's
+-- registration number, a full-tax invoice for the second receipt, and a stock-only pay type.
+INSERT INTO CreditCardType VALUES (1, 'VISA'), (2, 'Master');
+UPDATE PayDetail SET CreditCardType=1 WHERE PayTypeID=2;
+INSERT INTO Session VALUES (1, 1, 1, 2, '2026-11-02 08:00:00', '2026-11-02 22:00:00'), (2, 1, 2, 1, '2026-11-03 08:00:00', '2026-11-03 22:00:00');
+INSERT INTO ComputerName VALUES (1, 'POS 1', 'REG-0001'), (2, 'POS 2', 'REG-0002');
+INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader) VALUES (11, 1, 1, 1, 'Tax Invoice', 'FTI');
+INSERT INTO OrderTransactionFullTaxInvoice VALUES (2, 1, 7, 11, 2026, 11);
+INSERT INTO PayTypeGroup VALUES (1, 1, 'Money'), (2, 1, 'Stock');
+INSERT INTO PayType (TypeID, PayType, PayTypeOrdering, IsSale, IsOtherReceipt, PayTypeGroupID) VALUES (20, 'Staff Meal', 20, 0, 1, 2);
+INSERT INTO PaymentTypeMaterialDocument VALUES (20, 33, 20);

@@ -1,0 +1,58 @@
+''' <summary>The sale-by-group report: its data by shop, by bill and by date, pay and card types, and its HTML.</summary>
+Public Class SaleByGroupTests
+    Inherits ReportTest
+
+    Public Sub New(fixture As DatabaseFixture)
+        MyBase.New(fixture)
+    End Sub
+
+    ''' <summary>Runs SaleReportByGroupMySQL5 for November 2026 and renders its tables with GenSaleReportByGroup.</summary>
+    Function SaleByGroup(shopID As Integer, viewOption As Integer, ByRef main As DataTable, ByRef payData As DataTable, ByRef ccData As DataTable, ByRef voids As DataTable) As String
+        Dim columns As DataTable = Nothing, payList As DataTable = Nothing, ccList As DataTable = Nothing
+        main = Reports.SaleReportByGroupMySQL5(columns, payList, payData, ccList, ccData, voids, viewOption, November, December, shopID, 0, 0, 1, Cnn)
+        Assert.Equal({"G01", "G02"}, Column(columns, "ProductGroupCode").OrderBy(Function(c) c))
+        Assert.Equal({"VISA"}, Column(ccList, "CreditCardType"))
+        Return Reports.GenSaleReportByGroup(20, "#eee", "#ccc", shopID, viewOption, November, December, columns, main, payList, payData, ccList, ccData, voids, "November 2026", Cnn)
+    End Function
+
+    <Fact>
+    Public Sub SaleReportByGroupByShop()
+        Dim main As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
+        Dim html = SaleByGroup(0, 0, main, payData, ccData, voids)
+        Assert.Equal({"S01:G01:100.0000", "S01:G02:170.0000", "S02:G01:70.0000"}, main.AsEnumerable().Select(Function(r) r("ShopCode") & ":" & r("ProductGroupCode") & ":" & r("SalePrice")).OrderBy(Function(s) s))
+        Assert.Equal({"160.0000", "110.0000", "70.0000"}, Column(payData, "TotalPay"))
+        Assert.Equal({"S01:1:50.0000"}, voids.AsEnumerable().Select(Function(r) r("TransactionKey") & ":" & r("NoVoid") & ":" & r("VoidAmount")))
+        Dim shopOne = RowCells(html, "S01")
+        Assert.Equal({"S01", "Shop One", "2", "3", "100.00", "180.00", "280.00", "10.00", "270.00"}, shopOne.Take(9))
+        Assert.Equal({"1", "50.00"}, shopOne.Skip(shopOne.Length - 2))
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportByGroupByBillWithSessionsAndTheFullTaxInvoice()
+        Dim main As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
+        Dim html = SaleByGroup(1, 1, main, payData, ccData, voids)
+        Assert.Equal({"S=1:C=1", "S=1:C=1", "S=2:C=1"}, Column(main, "SessionKey"))
+        Assert.Equal({"", "", "7"}, Column(main, "FReceiptID"))
+        Assert.Equal({"T=2:C=1:VISA:110.0000"}, ccData.AsEnumerable().Select(Function(r) r("TransactionKey") & ":" & r("CreditCardType") & ":" & r("TotalPay")))
+        Assert.Equal({"RC2611/00001", "1", "2", "100.00", "60.00", "160.00"}, RowCells(html, "RC2611/00001").Take(6))
+        Assert.Contains("FTI2611/00007", html)
+        Assert.Equal({"Sub Total", "1", "2", "100.00", "60.00", "160.00"}, RowCells(html, "Sub Total").Take(6))
+        Assert.Contains("Bob Roy (closed by: Ann Lee) Terminal: REG-0001", html)
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportByGroupByDate()
+        Dim main As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
+        Dim html = SaleByGroup(1, 0, main, payData, ccData, voids)
+        Assert.Equal({"02112026:G01:100.0000", "02112026:G02:60.0000", "03112026:G02:110.0000"}, main.AsEnumerable().Select(Function(r) r("TransactionKey") & ":" & r("ProductGroupCode") & ":" & r("SalePrice")).OrderBy(Function(s) s))
+        Assert.Equal({"03112026:1:50.0000"}, voids.AsEnumerable().Select(Function(r) r("TransactionKey") & ":" & r("NoVoid") & ":" & r("VoidAmount")))
+        Assert.Equal({"02/11/2026", "1", "2", "100.00", "60.00", "160.00"}, RowCells(html, "02/11/2026").Take(6))
+    End Sub
+
+    <Fact>
+    Public Sub PayTypeListsLeaveOutStockOnlyReceipts()
+        Assert.Equal({"Staff Meal"}, Column(Reports.PayTypeOnlyStockData(0, 0, 1, Cnn), "PayType"))
+        Assert.Equal({"Cash", "Credit Card"}, Column(Reports.GetSalePayType("0", November, December, Cnn), "PayTypeName"))
+        Assert.Equal({"VISA"}, Column(Reports.GetSaleCCType("1", November, December, Cnn), "CreditCardType"))
+    End Sub
+End Class
