@@ -7,13 +7,31 @@ Public Class SaleByGroupTests
     End Sub
 
     ''' <summary>Runs SaleReportByGroupMySQL5 for November 2026 and renders its tables with GenSaleReportByGroup.</summary>
-    Function SaleByGroup(shopID As Integer, viewOption As Integer, ByRef main As DataTable, ByRef payData As DataTable, ByRef ccData As DataTable, ByRef voids As DataTable) As String
+    Function SaleByGroup(shopID As Integer, viewOption As Integer, ByRef main As DataTable, ByRef payData As DataTable, ByRef ccData As DataTable, ByRef voids As DataTable,
+                         Optional fromDate As String = November, Optional toDate As String = December) As String
         Dim columns As DataTable = Nothing, payList As DataTable = Nothing, ccList As DataTable = Nothing
-        main = Reports.SaleReportByGroupMySQL5(columns, payList, payData, ccList, ccData, voids, viewOption, November, December, shopID, 0, 0, 1, Cnn)
-        Assert.Equal({"G01", "G02"}, Column(columns, "ProductGroupCode").OrderBy(Function(c) c))
-        Assert.Equal({"VISA"}, Column(ccList, "CreditCardType"))
-        Return Reports.GenSaleReportByGroup(20, "#eee", "#ccc", shopID, viewOption, November, December, columns, main, payList, payData, ccList, ccData, voids, "November 2026", Cnn)
+        main = Reports.SaleReportByGroupMySQL5(columns, payList, payData, ccList, ccData, voids, viewOption, fromDate, toDate, shopID, 0, 0, 1, Cnn)
+        If fromDate = November Then
+            Assert.Equal({"G01", "G02"}, Column(columns, "ProductGroupCode").OrderBy(Function(c) c))
+            Assert.Equal({"VISA"}, Column(ccList, "CreditCardType"))
+        End If
+        Return Reports.GenSaleReportByGroup(20, "#eee", "#ccc", shopID, viewOption, fromDate, toDate, columns, main, payList, payData, ccList, ccData, voids, "", Cnn)
     End Function
+
+    <Fact>
+    Public Sub SaleByGroupReceiptPrefixesBakeryModeAndTheFocLink()
+        Dim main As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
+        Dim html = SaleByGroup(1, 1, main, payData, ccData, voids, "'2027-03-01'", "'2027-04-01'")
+        Assert.Contains(">INV2703/00001<", html)
+        Assert.Contains("report_creditmoney.aspx?ViewOption=1&PayTypeID=9&", html)
+        Assert.Contains(">RC2703/00001<", SaleByGroup(2, 1, main, payData, ccData, voids, "'2027-03-01'", "'2027-04-01'"))
+        Scalar("update Property set FrontSystemType=1")
+        Try
+            Assert.Contains(">RB2703/00001<", SaleByGroup(2, 1, main, payData, ccData, voids, "'2027-03-01'", "'2027-04-01'"))
+        Finally
+            Scalar("update Property set FrontSystemType=0")
+        End Try
+    End Sub
 
     <Fact>
     Public Sub SaleReportByGroupByShop()

@@ -128,3 +128,15 @@ INSERT INTO OrderTransactionFullTaxInvoice VALUES (2, 1, 7, 11, 2026, 11);
 INSERT INTO PayTypeGroup VALUES (1, 1, 'Money'), (2, 1, 'Stock');
 INSERT INTO PayType (TypeID, PayType, PayTypeOrdering, IsSale, IsOtherReceipt, PayTypeGroupID) VALUES (20, 'Staff Meal', 20, 0, 1, 2);
 INSERT INTO PaymentTypeMaterialDocument VALUES (20, 33, 20);
+-- March 2027: a sale invoice (document type 37) paid free of charge at shop one, and a receipt at shop two, whose
+-- computer prints its own receipt header.
+INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader) VALUES
+ (37, 1, 1, 1, 'Sale Invoice', 'INV'), (8, 2, 2, 1, 'Bakery Receipt', 'RB');
+INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptID, ReceiptMonth, ReceiptYear, SessionID,
+  CloseComputerID, OpenTime, TransactionStatusID, TransactionVatable, TransactionVAT, NoCustomer) VALUES
+ (7, 1, 1, '2027-03-01', 37, 1, 3, 2027, 9, 1, '2027-03-01 10:00:00', 2, 0, 0, 1),
+ (4, 2, 2, '2027-03-01', 8, 1, 3, 2027, 10, 2, '2027-03-01 10:00:00', 2, 23.3645, 1.6355, 1);
+INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount) VALUES (1, 7, 1, 1, 1), (1, 4, 2, 4, 1);
+INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price, RetailPrice, TotalPrice, TotalRetailPrice, SalePrice) VALUES
+ (1, 7, 1, 50, 50, 50, 50, 50), (1, 4, 2, 25, 25, 25, 25, 25);
+INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount) VALUES (1, 7, 1, 9, 50), (1, 4, 2, 1, 25);
