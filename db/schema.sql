@@ -38,7 +38,7 @@ CREATE TABLE OrderTransaction (TransactionID int, ComputerID int, ShopID int, Sa
   TransactionVAT decimal(18,4) DEFAULT 0, TransactionExcludeVAT decimal(18,4) DEFAULT 0, ServiceCharge decimal(18,4) DEFAULT 0,
   ServiceChargeVAT decimal(18,4) DEFAULT 0, OtherAmountDiscount decimal(18,4) DEFAULT 0, NoCustomer int DEFAULT 1,
   MemberDiscountID int DEFAULT 0, MemberPriceDiscountID int DEFAULT 0, StaffDiscountID int DEFAULT 0, CouponDiscountID int DEFAULT 0,
-  CouponDiscountTypeID int DEFAULT 0, MemberPriceGroupID int DEFAULT 0, StaffPriceGroupID int DEFAULT 0, TableID int DEFAULT 0,
+  CouponDiscountTypeID int DEFAULT 0, MemberPriceGroupID int DEFAULT 0, StaffPriceGroupID int DEFAULT 0, TableID int DEFAULT 0, ReceiptPayPrice decimal(18,4) DEFAULT 0,
   PRIMARY KEY (TransactionID, ComputerID));
 CREATE TABLE OrderDetail (OrderDetailID int, TransactionID int, ComputerID int, ProductID int, OtherFoodName varchar(100), VATType int DEFAULT 1,
   ProductSetType int DEFAULT 0, OrderStatusID int DEFAULT 1, Amount decimal(18,4), PromotionPriceID int DEFAULT 0, PromotionNPriceID int DEFAULT 0,
@@ -51,12 +51,13 @@ CREATE TABLE OrderDiscountDetail (OrderDetailID int, TransactionID int, Computer
 CREATE TABLE PayDetail (PayDetailID int, TransactionID int, ComputerID int, PayTypeID int, Amount decimal(18,4), PaymentVAT decimal(18,4) DEFAULT 0,
   PrepaidDiscountPercent decimal(10,4) DEFAULT 0, PaidByName varchar(100), CreditCardType int DEFAULT 0, PRIMARY KEY (PayDetailID, TransactionID, ComputerID));
 CREATE TABLE PayByCreditMoney (PayByCreditMoneyID int PRIMARY KEY, ShopID int, PayDate datetime, PayTypeID int, PayAmount decimal(18,4),
-  PaymentVAT decimal(18,4) DEFAULT 0, CreditMoneyStatusID int);
+  PaymentVAT decimal(18,4) DEFAULT 0, CreditMoneyStatusID int, TransactionID int, ComputerID int, ReceiptID int, ReceiptMonth int,
+  ReceiptYear int, CMTransactionID int, CMComputerID int);
 CREATE TABLE ProductNewGroup (ProductNewGroupID int PRIMARY KEY, ProductNewGroupCode varchar(50), ProductNewGroupName varchar(100),
   ProductNewGroupOrdering int DEFAULT 0, ProductNewGroupType int DEFAULT 1);
 CREATE TABLE ProductNewGroupMapping (ProductDeptCode varchar(50), ProductNewGroupID int);
 CREATE TABLE Vouchers (VoucherTypeID int, VoucherID int, ComputerID int, PRIMARY KEY (VoucherTypeID, VoucherID, ComputerID));
-CREATE TABLE VoucherDetail (VoucherTypeID int PRIMARY KEY, TypeID int, VoucherHeader varchar(50));
+CREATE TABLE VoucherDetail (VoucherTypeID int PRIMARY KEY, TypeID int, VoucherHeader varchar(50), PriceGroupID int DEFAULT 0);
 CREATE TABLE PayByVoucher (TransactionID int, ComputerID int, VoucherTypeID int, VoucherID int, VoucherComputerID int);
 
 -- Stock: materials, documents and their lines, document types and their groups, vendors, staff, the report log.
@@ -106,7 +107,8 @@ CREATE TABLE Session (SessionID int, ComputerID int, OpenStaffID int, CloseStaff
   CloseSessionDateTime datetime, PRIMARY KEY (SessionID, ComputerID));
 CREATE TABLE ComputerName (ComputerID int PRIMARY KEY, ComputerName varchar(100), RegistrationNumber varchar(50));
 CREATE TABLE OrderTransactionFullTaxInvoice (TransactionID int, ComputerID int, ReceiptID int, ReceiptMonth int, ReceiptYear int, DocType int,
-  PRIMARY KEY (TransactionID, ComputerID));
+  RefDocType int DEFAULT 8, CloseComputerID int, InvoiceName varchar(200), InvoiceNote varchar(255), InvoiceDate datetime,
+  PaymentAmount decimal(18,4), PaymentVAT decimal(18,4), PRIMARY KEY (TransactionID, ComputerID));
 CREATE VIEW DummySaleGroupSummary_Report AS SELECT a.ShopID, a.SaleDate, a.TransactionID, a.ComputerID, pl.DisplayReceiptVATableType AS ShopVATType,
   pg.ProductGroupCode, pg.ProductGroupName, pg.ProductGroupID AS ProductGroupOrdering, SUM(b.Amount) AS Amount, SUM(c.TotalPrice) AS Price,
   SUM(IF(b.ProductSetType >= 0, c.TotalRetailPrice, 0)) AS RetailPrice, SUM(c.TotalRetailPrice) AS TotalRetailPrice,
@@ -139,3 +141,13 @@ CREATE VIEW DummySaleSummaryPayment_Report AS SELECT a.ShopID, a.SaleDate, pl.Pr
   FROM OrderTransaction a INNER JOIN PayDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID
   INNER JOIN ProductLevel pl ON a.ShopID=pl.ProductLevelID WHERE a.ReceiptID > 0 AND a.TransactionStatusID<>2
   GROUP BY a.ShopID, a.SaleDate, pl.ProductLevelCode;
+
+-- Promotions and members: price groups, members with their age groups and user-defined fields, and the coupon (TypeID 4)
+-- and voucher (TypeID 5) payments of each receipt with their price group.
+CREATE TABLE PromotionPriceGroup (PriceGroupID int PRIMARY KEY, PromotionPriceName varchar(100));
+CREATE TABLE Members (MemberID int PRIMARY KEY, MemberCode varchar(50), MemberFirstName varchar(100), MemberLastName varchar(100), MemberBirthDay date);
+CREATE TABLE MemberAgeGroupForReport (Age int PRIMARY KEY, GroupID int, GroupName varchar(100));
+CREATE TABLE UserDefineOption (UDDID int, OptionID int, OptionName varchar(100), PRIMARY KEY (UDDID, OptionID));
+CREATE TABLE UserDefineValue (UDDID int, MemberStaffID int, MemberOrStaff int, OptionID int);
+CREATE VIEW DummyPromotionPayByVoucher AS SELECT DISTINCT g.TransactionID, g.ComputerID, i.TypeID, i.PriceGroupID
+  FROM PayByVoucher g INNER JOIN VoucherDetail i ON g.VoucherTypeID=i.VoucherTypeID WHERE i.TypeID IN (4,5);

@@ -15,9 +15,9 @@ Public Class SalesTests
 
     <Fact>
     Public Sub GenSaleDataCopiesEveryOrderAndPaymentLine()
-        Assert.Equal(15L, Scalar("select count(*) from DummyTran"))
-        Assert.Equal(12L, Scalar("select count(*) from DummyTranPayment"))
-        Assert.Equal(790D, CDec(Scalar("select sum(SalePrice) from DummyTran where TransactionStatusID=2")))
+        Assert.Equal(16L, Scalar("select count(*) from DummyTran"))
+        Assert.Equal(13L, Scalar("select count(*) from DummyTranPayment"))
+        Assert.Equal(830D, CDec(Scalar("select sum(SalePrice) from DummyTran where TransactionStatusID=2")))
         Assert.Equal({"P003", "Sugar kg", "D01", "Rice", "G01", "Food"}, Table("select ProductCode, ProductName, ProductDeptCode, ProductDeptName, ProductGroupCode, ProductGroupName from DummyTran where ProductID=3").Rows(0).ItemArray.Select(Function(v) CStr(v)))
     End Sub
 

@@ -10,7 +10,7 @@ INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName) VALUES
  (1, 1, 'P001', 'Fried Rice'), (2, 2, 'P002', 'Latte'), (3, 1, 'P003', 'Sugar kg');
 INSERT INTO PayType (TypeID, PayType, PayTypeOrdering) VALUES (1, 'Cash', 1), (2, 'Credit Card', 2), (9, 'FOC', 9);
 INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader) VALUES
- (8, 1, 0, 1, 'Receipt', 'RC');
+ (8, 0, 0, 1, 'Receipt', 'RC'), (8, 1, 1, 1, 'Receipt', 'RC');
 INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader, ShowOnSearch) VALUES
  (35, 1, 0, 1, 'Full Tax Invoice', 'FT', 0);
 INSERT INTO ProductNotInRevenueType VALUES (1, 'Gift Voucher'), (2, 'Deposit');
@@ -62,7 +62,7 @@ INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price
 INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaidByName) VALUES
  (1, 5, 1, 5, 60, NULL), (1, 3, 2, 7, 40, ' CP-001 '), (2, 3, 2, 1, 15.35, NULL);
 INSERT INTO Vouchers VALUES (1, 1001, 1);
-INSERT INTO VoucherDetail VALUES (1, 5, 'GV');
+INSERT INTO VoucherDetail (VoucherTypeID, TypeID, VoucherHeader) VALUES (1, 5, 'GV');
 INSERT INTO PayByVoucher VALUES (5, 1, 1, 1001, 1);
 
 -- Stock: rice (kg) and eggs received at shop one in October and November 2026, a cancelled receipt, rice used,
@@ -124,7 +124,8 @@ UPDATE PayDetail SET CreditCardType=1 WHERE PayTypeID=2;
 INSERT INTO Session VALUES (1, 1, 1, 2, '2026-11-02 08:00:00', '2026-11-02 22:00:00'), (2, 1, 2, 1, '2026-11-03 08:00:00', '2026-11-03 22:00:00');
 INSERT INTO ComputerName VALUES (1, 'POS 1', 'REG-0001'), (2, 'POS 2', 'REG-0002');
 INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader) VALUES (11, 1, 1, 1, 'Tax Invoice', 'FTI');
-INSERT INTO OrderTransactionFullTaxInvoice VALUES (2, 1, 7, 11, 2026, 11);
+INSERT INTO OrderTransactionFullTaxInvoice (TransactionID, ComputerID, ReceiptID, ReceiptMonth, ReceiptYear, DocType, RefDocType, CloseComputerID,
+  InvoiceName, InvoiceDate, PaymentAmount, PaymentVAT) VALUES (2, 1, 7, 11, 2026, 11, 8, 1, 'Acme Ltd', '2026-11-03 12:50:00', 110, 7.1963);
 INSERT INTO PayTypeGroup VALUES (1, 1, 'Money'), (2, 1, 'Stock');
 INSERT INTO PayType (TypeID, PayType, PayTypeOrdering, IsSale, IsOtherReceipt, PayTypeGroupID) VALUES (20, 'Staff Meal', 20, 0, 1, 2);
 INSERT INTO PaymentTypeMaterialDocument VALUES (20, 33, 20);
@@ -140,3 +141,23 @@ INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Am
 INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price, RetailPrice, TotalPrice, TotalRetailPrice, SalePrice) VALUES
  (1, 7, 1, 50, 50, 50, 50, 50), (1, 4, 2, 25, 25, 25, 25, 25);
 INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount) VALUES (1, 7, 1, 9, 50), (1, 4, 2, 1, 25);
+
+-- Promotions and members. Mary (30 years old, option Gold) had the November member discount; in April 2027 Nick (no
+-- birthday) buys a latte at shop one with a happy-hour price discount, a coupon and a gift voucher.
+INSERT INTO PromotionPriceGroup VALUES (1, 'Member Discount'), (2, 'Happy Hour'), (3, 'Coupon 5'), (4, 'Gift Voucher 10');
+UPDATE VoucherDetail SET PriceGroupID=4;
+INSERT INTO VoucherDetail VALUES (2, 4, 'CP', 3);
+INSERT INTO Vouchers VALUES (2, 501, 1), (1, 1002, 1);
+INSERT INTO Members VALUES (1, 'M001', 'Mary', 'Moo', MAKEDATE(YEAR(NOW()) - 30, 100)), (2, 'M002', 'Nick', 'Noage', NULL);
+INSERT INTO MemberAgeGroupForReport VALUES (30, 1, 'Thirties');
+INSERT INTO UserDefineOption VALUES (1, 1, 'Gold');
+INSERT INTO UserDefineValue VALUES (1, 1, 1, 1);
+UPDATE OrderTransaction SET MemberPriceGroupID=1, ReceiptPayPrice=110 WHERE TransactionID=2 AND ComputerID=1;
+INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptID, ReceiptMonth, ReceiptYear, SessionID,
+  CloseComputerID, OpenTime, TransactionStatusID, TransactionVatable, TransactionVAT, NoCustomer, MemberDiscountID, ReceiptPayPrice) VALUES
+ (8, 1, 1, '2027-04-01', 8, 1, 4, 2027, 11, 1, '2027-04-01 15:00:00', 2, 37.3832, 2.6168, 1, 2, 40);
+INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount, PromotionNPriceID) VALUES (1, 8, 1, 2, 1, 2);
+INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price, RetailPrice, TotalPrice, TotalRetailPrice, PricePromotionDiscount,
+  CouponDiscount, VoucherDiscount, SalePrice) VALUES (1, 8, 1, 60, 60, 60, 60, 5, 5, 10, 40);
+INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaymentVAT) VALUES (1, 8, 1, 1, 40, 2.6168);
+INSERT INTO PayByVoucher VALUES (8, 1, 2, 501, 1), (8, 1, 1, 1002, 1);
