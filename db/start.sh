@@ -6,7 +6,7 @@
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 datadir=${REPORT_DB_DATADIR:-/tmp/reportmodule-mariadb}
-port=${REPORT_DB_PORT:-3306}
+port=${REPORT_DB_PORT:-3307}
 database=${REPORT_DB_NAME:-shop}
 
 if ! command -v mariadbd >/dev/null 2>&1 && ! command -v mysqld >/dev/null 2>&1; then
@@ -33,6 +33,7 @@ for _ in $(seq 1 60); do
     mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" -e 'select 1' >/dev/null 2>&1 && break
     sleep 1
 done
+mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" -e 'select 1' >/dev/null || { cat "$datadir/server.log"; exit 1; }
 mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" -e "DROP DATABASE IF EXISTS \`$database\`; CREATE DATABASE \`$database\` CHARACTER SET utf8mb4;"
 mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" "$database" <"$here/schema.sql"
 for extra in "$@"; do

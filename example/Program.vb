@@ -5,7 +5,7 @@
 Module Program
     Sub Main(args As String())
         Dim connectionString = If(Environment.GetEnvironmentVariable("REPORT_DB_CONNECTION"),
-            "Server=127.0.0.1;Port=3306;Uid=root;Database=shop;CharSet=utf8mb4;SslMode=None")
+            "Server=127.0.0.1;Port=3307;Uid=root;Database=shop;CharSet=utf8mb4;SslMode=None")
         Dim startDate = If(args.Length > 1, args(0), Today.AddDays(1 - Today.Day).ToString("yyyy-MM-dd"))
         Dim endDate = If(args.Length > 1, args(1), Today.AddDays(1 - Today.Day).AddMonths(1).ToString("yyyy-MM-dd"))
         Using connection As New MySqlConnection(connectionString)

@@ -13,7 +13,7 @@ Public Class DatabaseFixture
 
     Public Sub New()
         Dim builder As New MySqlConnectionStringBuilder(If(Environment.GetEnvironmentVariable("REPORT_DB_CONNECTION"),
-            "Server=127.0.0.1;Port=3306;Uid=root;Database=shop;CharSet=utf8mb4;SslMode=None"))
+            "Server=127.0.0.1;Port=3307;Uid=root;Database=shop;CharSet=utf8mb4;SslMode=None"))
         builder.Database = builder.Database & "_test"
         Dim database As String = builder.Database
         builder.Database = ""
