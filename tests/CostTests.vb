@@ -10,7 +10,7 @@ Public Class CostTests
     Public Sub ProductStdCostPricesRecipesAndSetsAtTheMaterialStandardCost()
         Reports.ProductStdCost("CostTest", 0, 11, 2026, Cnn)
         Dim cost = Table("select ProductID, TotalProductCost from CostTest where TotalProductCost is not NULL order by ProductID")
-        Assert.Equal({"1:12.0000", "5:24.0000"}, cost.AsEnumerable().Select(Function(r) r(0) & ":" & r(1)))
+        Assert.Equal({"1:12.0000", "5:24.0000"}, Rows(cost, "ProductID", "TotalProductCost"))
     End Sub
 
     <Fact>

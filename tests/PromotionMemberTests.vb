@@ -8,10 +8,6 @@ Public Class PromotionMemberTests
 
     Const May As String = "'2027-05-01'"
 
-    Shared Function Rows(data As DataTable, ParamArray names As String()) As String()
-        Return data.AsEnumerable().Select(Function(r) String.Join(":", names.Select(Function(n) Convert.ToString(r(n))))).ToArray()
-    End Function
-
     ' Discounts from November 2026 to April 2027: Mary's member discount (10 on two lattes), and on Nick's latte a
     ' happy-hour price discount (5), a coupon (5) and a gift voucher (10).
     ReadOnly Discounts As String() = {"1:Member Discount:10.0000", "2:Happy Hour:5.0000", "3:Coupon 5:5.0000", "4:Gift Voucher 10:10.0000"}

@@ -22,4 +22,9 @@ Public MustInherit Class ReportTest
     Protected Shared Function Column(data As DataTable, name As String) As String()
         Return data.AsEnumerable().Select(Function(r) Convert.ToString(r(name), Globalization.CultureInfo.InvariantCulture)).ToArray()
     End Function
+
+    ''' <summary>Each row of a DataTable as the values of the named columns joined with ":".</summary>
+    Protected Shared Function Rows(data As DataTable, ParamArray names As String()) As String()
+        Return data.AsEnumerable().Select(Function(r) String.Join(":", names.Select(Function(n) Convert.ToString(r(n))))).ToArray()
+    End Function
 End Class

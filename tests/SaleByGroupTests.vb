@@ -37,9 +37,9 @@ Public Class SaleByGroupTests
     Public Sub SaleReportByGroupByShop()
         Dim main As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
         Dim html = SaleByGroup(0, 0, main, payData, ccData, voids)
-        Assert.Equal({"S01:G01:100.0000", "S01:G02:170.0000", "S02:G01:70.0000"}, main.AsEnumerable().Select(Function(r) r("ShopCode") & ":" & r("ProductGroupCode") & ":" & r("SalePrice")).OrderBy(Function(s) s))
+        Assert.Equal({"S01:G01:100.0000", "S01:G02:170.0000", "S02:G01:70.0000"}, Rows(main, "ShopCode", "ProductGroupCode", "SalePrice").OrderBy(Function(s) s))
         Assert.Equal({"160.0000", "110.0000", "70.0000"}, Column(payData, "TotalPay"))
-        Assert.Equal({"S01:1:50.0000"}, voids.AsEnumerable().Select(Function(r) r("TransactionKey") & ":" & r("NoVoid") & ":" & r("VoidAmount")))
+        Assert.Equal({"S01:1:50.0000"}, Rows(voids, "TransactionKey", "NoVoid", "VoidAmount"))
         Dim shopOne = RowCells(html, "S01")
         Assert.Equal({"S01", "Shop One", "2", "3", "100.00", "180.00", "280.00", "10.00", "270.00"}, shopOne.Take(9))
         Assert.Equal({"1", "50.00"}, shopOne.Skip(shopOne.Length - 2))
@@ -51,7 +51,7 @@ Public Class SaleByGroupTests
         Dim html = SaleByGroup(1, 1, main, payData, ccData, voids)
         Assert.Equal({"S=1:C=1", "S=1:C=1", "S=2:C=1"}, Column(main, "SessionKey"))
         Assert.Equal({"", "", "7"}, Column(main, "FReceiptID"))
-        Assert.Equal({"T=2:C=1:VISA:110.0000"}, ccData.AsEnumerable().Select(Function(r) r("TransactionKey") & ":" & r("CreditCardType") & ":" & r("TotalPay")))
+        Assert.Equal({"T=2:C=1:VISA:110.0000"}, Rows(ccData, "TransactionKey", "CreditCardType", "TotalPay"))
         Assert.Equal({"RC2611/00001", "1", "2", "100.00", "60.00", "160.00"}, RowCells(html, "RC2611/00001").Take(6))
         Assert.Contains("FTI2611/00007", html)
         Assert.Equal({"Sub Total", "1", "2", "100.00", "60.00", "160.00"}, RowCells(html, "Sub Total").Take(6))
@@ -62,8 +62,8 @@ Public Class SaleByGroupTests
     Public Sub SaleReportByGroupByDate()
         Dim main As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
         Dim html = SaleByGroup(1, 0, main, payData, ccData, voids)
-        Assert.Equal({"02112026:G01:100.0000", "02112026:G02:60.0000", "03112026:G02:110.0000"}, main.AsEnumerable().Select(Function(r) r("TransactionKey") & ":" & r("ProductGroupCode") & ":" & r("SalePrice")).OrderBy(Function(s) s))
-        Assert.Equal({"03112026:1:50.0000"}, voids.AsEnumerable().Select(Function(r) r("TransactionKey") & ":" & r("NoVoid") & ":" & r("VoidAmount")))
+        Assert.Equal({"02112026:G01:100.0000", "02112026:G02:60.0000", "03112026:G02:110.0000"}, Rows(main, "TransactionKey", "ProductGroupCode", "SalePrice").OrderBy(Function(s) s))
+        Assert.Equal({"03112026:1:50.0000"}, Rows(voids, "TransactionKey", "NoVoid", "VoidAmount"))
         Assert.Equal({"02/11/2026", "1", "2", "100.00", "60.00", "160.00"}, RowCells(html, "02/11/2026").Take(6))
     End Sub
 

@@ -9,7 +9,7 @@ Public Class SalesTests
         Dim payTypes As DataTable = Nothing, output As String = "", total As Double, graph As New DataSet
         Dim html = Reports.SaleReportsAll(payTypes, output, total, graph, True, "#eee", "#ccc", 1, 0, byShop, False, False, groupBy,
             November, December, shopID, 0, 0, True, False, False, Cnn)
-        Assert.Equal({"Cash", "Credit Card"}, payTypes.AsEnumerable().Select(Function(r) CStr(r("PayTypeName"))))
+        Assert.Equal({"Cash", "Credit Card"}, Column(payTypes, "PayTypeName"))
         Return html
     End Function
 
@@ -62,6 +62,6 @@ Public Class SalesTests
         Assert.Equal("RC", CStr(Reports.GetDocType(1, 0, 8, 1, Cnn).Rows(0)("DocumentTypeHeader")))
         Assert.DoesNotContain("Full Tax Invoice", Column(Reports.GetDocType(0, -1, "", 1, Cnn), "DocumentTypeName"))
         Assert.Contains("Full Tax Invoice", Column(Reports.GetDocType(1, -1, "", 1, Cnn), "DocumentTypeName"))
-        Assert.Equal({"Gift Voucher"}, Reports.NotInRevenueType(Cnn).AsEnumerable().Select(Function(r) CStr(r("NotInRevenueName"))))
+        Assert.Equal({"Gift Voucher"}, Column(Reports.NotInRevenueType(Cnn), "NotInRevenueName"))
     End Sub
 End Class

@@ -59,7 +59,7 @@ Public Class StockTests
         Reports.GenBranchCostData(0, 0, 11, 2026, Cnn)
         Dim cost = Table("select ShopID, DocumentTypeGroupID, TotalPrice from ReportBranchCostTable_11_2026 order by ShopID, DocumentTypeGroupID")
         Assert.Equal({"1:1:450.0000", "1:2:-90.0000", "1:3:-180.0000", "1:7777:180.0000", "2:2:90.0000", "2:7777:45.0000", "2:8888:45.0000"},
-            cost.AsEnumerable().Select(Function(r) r(0) & ":" & r(1) & ":" & r(2)))
+            Rows(cost, "ShopID", "DocumentTypeGroupID", "TotalPrice"))
         Assert.Equal(1L, Scalar("select count(*) from HistoryGenData where GenMonth=11 AND GenYear=2026"))
     End Sub
 
@@ -74,7 +74,7 @@ Public Class StockTests
     <Fact>
     Public Sub BranchTransferAndReportLog()
         Dim transfers = Reports.BranchTransfer("", "", 0, November, December, 1, "", Cnn)
-        Assert.Equal({"1:1.0000", "2:2.0000"}, transfers.AsEnumerable().Select(Function(r) r("Property") & ":" & r("TotalQty")))
+        Assert.Equal({"1:1.0000", "2:2.0000"}, Rows(transfers, "Property", "TotalQty"))
         Assert.Equal({"Branch cost", "Stock card"}, Column(Reports.ReportLog(Cnn), "ReportName"))
     End Sub
 End Class
