@@ -38,7 +38,7 @@ Public Class SaleByGroupTests
         Dim main As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
         Dim html = SaleByGroup(0, 0, main, payData, ccData, voids)
         Assert.Equal({"S01:G01:100.0000", "S01:G02:170.0000", "S02:G01:70.0000"}, Rows(main, "ShopCode", "ProductGroupCode", "SalePrice").OrderBy(Function(s) s))
-        Assert.Equal({"160.0000", "110.0000", "70.0000"}, Column(payData, "TotalPay"))
+        Assert.Equal({"S01:1:160.0000", "S01:2:110.0000", "S02:1:70.0000"}, Rows(payData, "TransactionKey", "PayTypeID", "TotalPay").OrderBy(Function(s) s))
         Assert.Equal({"S01:1:50.0000"}, Rows(voids, "TransactionKey", "NoVoid", "VoidAmount"))
         Dim shopOne = RowCells(html, "S01")
         Assert.Equal({"S01", "Shop One", "2", "3", "100.00", "180.00", "280.00", "10.00", "270.00"}, shopOne.Take(9))
