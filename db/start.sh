@@ -14,6 +14,7 @@ if ! command -v mariadbd >/dev/null 2>&1 && ! command -v mysqld >/dev/null 2>&1;
     DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mariadb-server >/dev/null
 fi
 server=$(command -v mariadbd || command -v mysqld)
+client() { mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" "$@"; }
 
 if [ -f "$datadir/mariadb.pid" ]; then
     kill "$(cat "$datadir/mariadb.pid")" 2>/dev/null || true
@@ -30,13 +31,13 @@ mariadb-install-db --no-defaults --user=root --datadir="$datadir/data" --auth-ro
     >"$datadir/server.log" 2>&1 &
 
 for _ in $(seq 1 60); do
-    mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" -e 'select 1' >/dev/null 2>&1 && break
+    client -e 'select 1' >/dev/null 2>&1 && break
     sleep 1
 done
-mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" -e 'select 1' >/dev/null || { cat "$datadir/server.log"; exit 1; }
-mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" -e "DROP DATABASE IF EXISTS \`$database\`; CREATE DATABASE \`$database\` CHARACTER SET utf8mb4;"
-mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" "$database" <"$here/schema.sql"
+client -e 'select 1' >/dev/null || { cat "$datadir/server.log"; exit 1; }
+client -e "DROP DATABASE IF EXISTS \`$database\`; CREATE DATABASE \`$database\` CHARACTER SET utf8mb4;"
+client "$database" <"$here/schema.sql"
 for extra in "$@"; do
-    mariadb --no-defaults -uroot --socket="$datadir/mariadb.sock" "$database" <"$extra"
+    client "$database" <"$extra"
 done
 echo "database $database ready on 127.0.0.1:$port"
