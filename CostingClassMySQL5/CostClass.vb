@@ -4,25 +4,25 @@ Namespace pRoMiSeCosting
     ''' </summary>
     Public Class CostClass
         ''' <summary>
-        ''' Creates (or replaces) table TableName with one row per material of the approved stock
-        ''' documents up to the end of that month: the stock on hand at the month's start valued at
-        ''' the average cost of what was received before, the month's receipts, and their sums.
-        ''' Received means brought into stock from outside (FromInvID 0), not transferred between
-        ''' shops. ShopID 0 takes every shop.
+        ''' Creates (or replaces) table TableName with one row per material (every row of Materials) for that
+        ''' month: the stock at the month's start, from its approved opening documents (DocumentTypeID 10), valued
+        ''' at what they carry; the month's approved receipts into stock from outside (FromInvID 0), the opening
+        ''' documents left out; and their sums. Zeros where a material has no document in the month. ShopID 0
+        ''' takes every shop.
         ''' </summary>
         Public Sub MaterialStdCost(ByVal TableName As String, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal ShopID As Integer, ByVal objCnn As MySqlConnection)
             Dim objDB As New POSMySQL.POSControl.CDBUtil()
             objDB.sqlExecute("DROP TABLE IF EXISTS " & TableName, objCnn)
             objDB.sqlExecute("create table " & TableName & " (MaterialID int, BeginningAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), RecTotalAmount decimal(18,4), RecTotalPrice decimal(18,4), TotalAmount decimal(18,4), TotalPrice decimal(18,4), KEY MaterialIndex (MaterialID))", objCnn)
-            Dim command As New MySqlCommand("insert into " & TableName & " select MaterialID, BeginningAmount, BeginningPricePerUnit, RecTotalAmount, RecTotalPrice, " &
-                "BeginningAmount+RecTotalAmount, IFNULL(BeginningAmount*BeginningPricePerUnit,0)+RecTotalPrice from (" &
-                "select b.ProductID AS MaterialID, SUM(IF(a.DocumentDate < @StartDate, dt.MovementInStock*b.UnitSmallAmount, 0)) AS BeginningAmount, " &
-                "SUM(IF(a.DocumentDate < @StartDate AND dt.MovementInStock=1 AND a.FromInvID=0, b.ProductNetPrice, 0))/NULLIF(SUM(IF(a.DocumentDate < @StartDate AND dt.MovementInStock=1 AND a.FromInvID=0, b.UnitSmallAmount, 0)),0) AS BeginningPricePerUnit, " &
-                "SUM(IF(a.DocumentDate >= @StartDate AND dt.MovementInStock=1 AND a.FromInvID=0, b.UnitSmallAmount, 0)) AS RecTotalAmount, " &
-                "SUM(IF(a.DocumentDate >= @StartDate AND dt.MovementInStock=1 AND a.FromInvID=0, b.ProductNetPrice, 0)) AS RecTotalPrice " &
+            Dim command As New MySqlCommand("insert into " & TableName & " select m.MaterialID, IFNULL(BeginningAmount,0), IFNULL(BeginningPrice/NULLIF(BeginningAmount,0),0), " &
+                "IFNULL(RecTotalAmount,0), IFNULL(RecTotalPrice,0), IFNULL(BeginningAmount+RecTotalAmount,0), IFNULL(BeginningPrice+RecTotalPrice,0) from Materials m left outer join (" &
+                "select b.ProductID, SUM(IF(a.DocumentTypeID=10, b.UnitSmallAmount, 0)) AS BeginningAmount, SUM(IF(a.DocumentTypeID=10, b.ProductNetPrice, 0)) AS BeginningPrice, " &
+                "SUM(IF(a.DocumentTypeID<>10 AND dt.MovementInStock=1 AND a.FromInvID=0, b.UnitSmallAmount, 0)) AS RecTotalAmount, " &
+                "SUM(IF(a.DocumentTypeID<>10 AND dt.MovementInStock=1 AND a.FromInvID=0, b.ProductNetPrice, 0)) AS RecTotalPrice " &
                 "from document a inner join docdetail b ON a.DocumentID=b.DocumentID AND a.ShopID=b.ShopID " &
-                "inner join DocumentType dt ON a.DocumentTypeID=dt.DocumentTypeID AND a.ShopID=dt.ShopID AND dt.LangID=1 " &
-                "where a.DocumentStatus=2 AND a.DocumentDate < @EndDate AND (@ShopID=0 OR a.ProductLevelID=@ShopID) group by b.ProductID) std", objCnn)
+                "left outer join DocumentType dt ON a.DocumentTypeID=dt.DocumentTypeID AND a.ShopID=dt.ShopID AND dt.LangID=1 " &
+                "where a.DocumentStatus=2 AND a.DocumentDate >= @StartDate AND a.DocumentDate < @EndDate AND (@ShopID=0 OR a.ProductLevelID=@ShopID) " &
+                "group by b.ProductID) std ON m.MaterialID=std.ProductID", objCnn)
             Dim StartDate As New Date(SelYear, SelMonth, 1)
             command.Parameters.AddWithValue("@StartDate", StartDate)
             command.Parameters.AddWithValue("@EndDate", StartDate.AddMonths(1))

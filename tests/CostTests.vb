@@ -14,10 +14,17 @@ Public Class CostTests
     End Sub
 
     <Fact>
-    Public Sub MaterialStdCostValuesBeginningStockAndTheMonthsReceipts()
-        Call New CostingClassMySQL5.pRoMiSeCosting.CostClass().MaterialStdCost("StdTest", 11, 2026, 1, Cnn)
-        Dim rice = Table("select BeginningAmount, BeginningPricePerUnit, RecTotalAmount, RecTotalPrice, TotalAmount, TotalPrice from StdTest where MaterialID=1")
-        Assert.Equal({"10.0000", "40.0000", "10.0000", "500.0000", "20.0000", "900.0000"}, rice.Rows(0).ItemArray.Select(Function(v) CStr(v)))
+    Public Sub MaterialStdCostValuesTheOpeningDocumentAndTheMonthsReceipts()
+        Dim costing As New CostingClassMySQL5.pRoMiSeCosting.CostClass()
+        costing.MaterialStdCost("StdTest", 11, 2026, 1, Cnn)
+        Dim std = Table("select * from StdTest order by MaterialID")
+        Dim columns = {"MaterialID", "BeginningAmount", "BeginningPricePerUnit", "RecTotalAmount", "RecTotalPrice", "TotalAmount", "TotalPrice"}
+        Assert.Equal({"1:10.0000:40.0000:10.0000:500.0000:20.0000:900.0000", "2:30.0000:3.0000:0.0000:0.0000:30.0000:90.0000",
+            "3:0.0000:0.0000:5.0000:300.0000:5.0000:300.0000"}, Rows(std, columns))
+        ' December has no document at shop one: every material has its row, and nothing is carried over from November.
+        costing.MaterialStdCost("StdTest", 12, 2026, 1, Cnn)
+        Assert.Equal({"1:0.0000:0.0000:0.0000:0.0000:0.0000:0.0000", "2:0.0000:0.0000:0.0000:0.0000:0.0000:0.0000",
+            "3:0.0000:0.0000:0.0000:0.0000:0.0000:0.0000"}, Rows(Table("select * from StdTest order by MaterialID"), columns))
     End Sub
 
     Function SaleCost(byDept As Boolean, fromDate As String, toDate As String) As String

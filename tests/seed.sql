@@ -65,12 +65,14 @@ INSERT INTO Vouchers VALUES (1, 1001, 1);
 INSERT INTO VoucherDetail (VoucherTypeID, TypeID, VoucherHeader) VALUES (1, 5, 'GV');
 INSERT INTO PayByVoucher VALUES (5, 1, 1, 1001, 1);
 
--- Stock: rice (kg) and eggs received at shop one in October and November 2026, a cancelled receipt, rice used,
--- and transfers between the shops.
+-- Stock: rice (kg) and eggs received at shop one in October 2026 and carried into November by its opening document
+-- (type 10; a second one was not approved); in November rice and palm oil (new) received, a cancelled receipt,
+-- rice and palm oil used, and transfers between the shops.
 INSERT INTO UnitSmall VALUES (1, 'kg'), (2, 'piece');
 INSERT INTO MaterialGroup VALUES (1, 'MG01', 'Dry goods');
 INSERT INTO MaterialDept VALUES (1, 1, 'MD01', 'Staples');
-INSERT INTO Materials (MaterialID, MaterialDeptID, MaterialCode, MaterialName, UnitSmallID) VALUES (1, 1, 'M001', 'Rice', 1), (2, 1, 'M002', 'Egg', 2);
+INSERT INTO Materials (MaterialID, MaterialDeptID, MaterialCode, MaterialName, UnitSmallID) VALUES (1, 1, 'M001', 'Rice', 1), (2, 1, 'M002', 'Egg', 2),
+ (3, 1, 'M003', 'Palm Oil', 1);
 INSERT INTO Report_Material_Grouping VALUES ('MD01', 1, 1, 'Food cost');
 INSERT INTO Staffs VALUES (1, 'Ann', 'Lee'), (2, 'Bob', 'Roy');
 INSERT INTO Vendors VALUES (1, 1, 1, 'Rice Mill', 0);
@@ -79,7 +81,8 @@ INSERT INTO DocumentTypeGroup VALUES (1, 'REC', 'Receive', 1, 1, 1), (2, 'TRF', 
 INSERT INTO DocumentTypeGroupValue VALUES (1, 1), (2, 3), (2, 25), (3, 20);
 INSERT INTO DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName, DocumentTypeHeader, MovementInStock, CalculateStandardProfitLoss) VALUES
  (1, 1, 0, 1, 'Receive', 'RV', 1, 0), (1, 2, 0, 1, 'Receive', 'RV', 1, 0), (3, 1, 0, 1, 'Transfer In', 'TI', 1, 0), (3, 2, 0, 1, 'Transfer In', 'TI', 1, 0),
- (25, 1, 0, 1, 'Transfer Out', 'TO', -1, 0), (25, 2, 0, 1, 'Transfer Out', 'TO', -1, 0), (20, 1, 0, 1, 'Usage', 'US', -1, 1), (20, 2, 0, 1, 'Usage', 'US', -1, 1);
+ (25, 1, 0, 1, 'Transfer Out', 'TO', -1, 0), (25, 2, 0, 1, 'Transfer Out', 'TO', -1, 0), (20, 1, 0, 1, 'Usage', 'US', -1, 1), (20, 2, 0, 1, 'Usage', 'US', -1, 1),
+ (10, 1, 0, 1, 'Opening Balance', 'OB', 1, 0), (10, 2, 0, 1, 'Opening Balance', 'OB', 1, 0);
 INSERT INTO Document (DocumentID, ShopID, VendorID, VendorGroupID, VendorShopID, DocumentTypeID, DocumentYear, DocumentMonth, DocumentNumber, DocumentDate,
   InputBy, ApproveBy, DocumentStatus, ProductLevelID, FromInvID, ToInvID, Remark) VALUES
  (1, 1, 1, 1, 1, 1, 2026, 10, 1, '2026-10-05', 1, 2, 2, 1, 0, 0, 'October rice and eggs'),
@@ -88,10 +91,14 @@ INSERT INTO Document (DocumentID, ShopID, VendorID, VendorGroupID, VendorShopID,
  (4, 1, 0, 0, 0, 1, 2026, 11, 2, '2026-11-15', 1, 0, 99, 1, 0, 0, 'Entered twice'),
  (5, 1, 0, 0, 0, 25, 2026, 11, 1, '2026-11-10', 1, 2, 2, 1, 1, 2, 'To shop two'),
  (1, 2, 0, 0, 0, 3, 2026, 11, 1, '2026-11-10', 1, 2, 2, 2, 1, 2, 'From shop one'),
- (2, 2, 0, 0, 0, 25, 2026, 11, 1, '2026-11-12', 1, 2, 2, 2, 2, 1, 'Back to shop one');
+ (2, 2, 0, 0, 0, 25, 2026, 11, 1, '2026-11-12', 1, 2, 2, 2, 2, 1, 'Back to shop one'),
+ (6, 1, 0, 0, 0, 10, 2026, 11, 1, '2026-11-01', 1, 2, 2, 1, 0, 0, 'Opening stock'),
+ (7, 1, 0, 0, 0, 10, 2026, 11, 2, '2026-11-01', 1, 0, 99, 1, 0, 0, 'Opening entered twice');
 INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductUnit, UnitSmallAmount, ProductAmount, ProductPricePerUnit, ProductNetPrice) VALUES
  (1, 1, 1, 1, 1, 10, 10, 40, 400), (2, 1, 1, 2, 2, 30, 30, 3, 90), (1, 2, 1, 1, 1, 10, 10, 50, 500), (1, 3, 1, 1, 1, 4, 4, 0, 0),
- (1, 4, 1, 1, 1, 100, 100, 1, 100), (1, 5, 1, 1, 1, 2, 2, 0, 0), (1, 1, 2, 1, 1, 2, 2, 0, 0), (1, 2, 2, 1, 1, 1, 1, 0, 0);
+ (1, 4, 1, 1, 1, 100, 100, 1, 100), (1, 5, 1, 1, 1, 2, 2, 0, 0), (1, 1, 2, 1, 1, 2, 2, 0, 0), (1, 2, 2, 1, 1, 1, 1, 0, 0),
+ (2, 2, 1, 3, 1, 5, 5, 60, 300), (2, 3, 1, 3, 1, 1, 1, 0, 0),
+ (1, 6, 1, 1, 1, 10, 10, 40, 400), (2, 6, 1, 2, 2, 30, 30, 3, 90), (1, 7, 1, 1, 1, 10, 10, 40, 400);
 INSERT INTO ReportLog VALUES (1, 'Stock card', '2026-11-30 18:00:00'), (2, 'Branch cost', '2026-12-01 08:00:00');
 -- December: shop two receives eggs from shop one's vendor, against shop one's November receipt.
 INSERT INTO Document (DocumentID, ShopID, VendorID, VendorGroupID, VendorShopID, DocumentTypeID, DocumentYear, DocumentMonth, DocumentNumber, DocumentDate,
