@@ -169,13 +169,13 @@ Partial Public Class StReports
             dbCon = objDB.List("select * from ProductGroup where ProductGroupCode IN ('" & Replace(GroupCode, "'", "''") & "')", objCnn)
 
             RegionName = dbCon.Rows(0)("ProductGroupCode")
-            StringProductCondition = StringProductCondition & " AND ProductGroupCode IN ('" & Replace(RegionName, "'", "''") & "')"
+            StringProductCondition = StringProductCondition & " AND a.ProductGroupCode IN ('" & Replace(RegionName, "'", "''") & "')"
         End If
         If DeptCode <> "0" Then
             dbCon = objDB.List("select * from ProductDept where ProductDeptCode IN ('" & Replace(DeptCode, "'", "''") & "')", objCnn)
 
             RegionName = dbCon.Rows(0)("ProductDeptCode")
-            StringProductCondition = StringProductCondition & " AND ProductDeptCode IN ('" & Replace(RegionName, "'", "''") & "')"
+            StringProductCondition = StringProductCondition & " AND a.ProductDeptCode IN ('" & Replace(RegionName, "'", "''") & "')"
         End If
 
         If (StartDate <> "") And (EndDate <> "") Then
@@ -265,13 +265,13 @@ Partial Public Class StReports
             dbCon = objDB.List("select * from ProductGroup where ProductGroupCode IN ('" & Replace(GroupCode, "'", "''") & "')", objCnn)
 
             RegionName = dbCon.Rows(0)("ProductGroupCode")
-            StringProductCondition = StringProductCondition & " AND ProductGroupCode IN ('" & Replace(RegionName, "'", "''") & "')"
+            StringProductCondition = StringProductCondition & " AND a.ProductGroupCode IN ('" & Replace(RegionName, "'", "''") & "')"
         End If
         If DeptCode <> "0" Then
             dbCon = objDB.List("select * from ProductDept where ProductDeptCode IN ('" & Replace(DeptCode, "'", "''") & "')", objCnn)
 
             RegionName = dbCon.Rows(0)("ProductDeptCode")
-            StringProductCondition = StringProductCondition & " AND ProductDeptCode IN ('" & Replace(RegionName, "'", "''") & "')"
+            StringProductCondition = StringProductCondition & " AND a.ProductDeptCode IN ('" & Replace(RegionName, "'", "''") & "')"
         End If
 
         If (StartDate <> "") And (EndDate <> "") Then

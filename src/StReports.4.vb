@@ -406,7 +406,7 @@ Partial Public Class StReports
             discountArray(1) = discountArray(1) + DeptTotalServiceDis
 
             'Void
-            Dim dTableVoid As DataTable = objDB.List("select SUM(a.SalePrice) AS TotalVoid from  DummyTran a WHERE TransactionStatusID IN (5,8) AND ReceiptID > 0 AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & SQl, objCnn)
+            Dim dTableVoid As DataTable = objDB.List("select SUM(a.SalePrice) AS TotalVoid from  DummyTran a WHERE TransactionStatusID IN (5,8) AND ReceiptID > 0 AND DocType=8 AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & SQl, objCnn)
             If Not IsDBNull(dTableVoid.Rows(0).Item("TotalVoid")) Then
                 VoidTotal = dTableVoid.Rows(0).Item("TotalVoid")
             End If

@@ -440,7 +440,7 @@ Partial Public Class StReports
 
                     If grandTotalVoid = 0 And VoidedBill > 0 Then
 
-                        objResult = objDB.List("select SUM(SalePrice) AS TransactionPrice from DummyTran a where a.receiptid>0 and a.transactionstatusid<>2 AND (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ") " & SQL, objCnn)
+                        objResult = objDB.List("select SUM(SalePrice) AS TransactionPrice from DummyTran a where a.receiptid>0 and a.transactionstatusid<>2 AND DocType=8 AND (SaleDate >= " & StartDate & " and SaleDate < " & EndDate & ") " & SQL, objCnn)
 
                         If Not IsDBNull(objResult.Rows(0).Item("TransactionPrice")) Then
                             grandTotalVoid = objResult.Rows(0).Item("TransactionPrice")

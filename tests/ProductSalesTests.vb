@@ -49,15 +49,23 @@ Public Class ProductSalesTests
 
     <Fact>
     Public Sub SaleReportByNewGroupAndItsSummaryByShop()
-        Dim output As String = "", grandTotal, vat As Double, graph As New DataSet, payments As DataTable = Nothing, credit As DataTable = Nothing
-        Dim byGroup = Reports.SaleReportByNewGroup(1, output, grandTotal, vat, graph, payments, credit, November, December, 0, 0, 0, Cnn)
-        Assert.Equal({"P001", "P002", "P003"}, Column(byGroup, "ProductDeptCode"))
-        Assert.Equal({"150.0000", "170.0000", "20.0000"}, Column(byGroup, "SalePrice"))
-        Assert.Equal({"Kitchen", "Kitchen", "Kitchen"}, Column(byGroup, "ProductGroupName"))
-        payments = Nothing
-        Dim byShop = Reports.SaleReportByNewGroupSummary(1, output, grandTotal, vat, graph, payments, credit, November, December, 0, 0, 0, Cnn)
-        Assert.Equal({"S01", "S01", "S02", "S02"}, Column(byShop, "ShopCode"))
-        Assert.Equal({"230.0000", "110.0000"}, Column(payments, "TotalPay"))
+        ' Coffee is mapped into a group of type 2 as well; the first receipt gets a voided latte line.
+        Scalar("insert into OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount, OrderStatusID) values (3, 1, 1, 2, 1, 3)")
+        Scalar("insert into OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price, RetailPrice, TotalPrice, TotalRetailPrice, SalePrice) values (3, 1, 1, 45, 45, 45, 45, 45)")
+        Try
+            Reports.GenSaleData(Cnn)
+            Dim output As String = "", grandTotal, vat As Double, graph As New DataSet, payments As DataTable = Nothing, credit As DataTable = Nothing
+            Dim byGroup = Reports.SaleReportByNewGroup(1, output, grandTotal, vat, graph, payments, credit, November, December, 0, 0, 0, Cnn)
+            Assert.Equal({"P001:Kitchen:150.0000", "P002:Kitchen:170.0000", "P003:Kitchen:20.0000"}, Rows(byGroup, "ProductDeptCode", "ProductGroupName", "SalePrice"))
+            Assert.Equal({"230.0000", "110.0000"}, Column(payments, "TotalPay"))
+            payments = Nothing
+            Dim byShop = Reports.SaleReportByNewGroupSummary(1, output, grandTotal, vat, graph, payments, credit, November, December, 0, 0, 0, Cnn)
+            Assert.Equal({"S01:P001:100.0000", "S01:P002:170.0000", "S02:P001:50.0000", "S02:P003:20.0000"}, Rows(byShop, "ShopCode", "ProductDeptCode", "SalePrice"))
+            Assert.Equal({"230.0000", "110.0000"}, Column(payments, "TotalPay"))
+        Finally
+            Scalar("delete from OrderDetail where OrderStatusID=3")
+            Scalar("delete from OrderDiscountDetail where TransactionID=1 AND ComputerID=1 AND OrderDetailID=3")
+        End Try
     End Sub
 
     <Fact>

@@ -14,7 +14,7 @@ Public Class RankingTests
         Assert.Equal({"170.0000", "150.0000"}, Column(top, "TotalSale"))
         Assert.Equal(6.5, qty)
         Assert.Equal(340, sale)
-        Reports.TopSaleReports(top, qty, price, sale, New DataSet, 4, November, December, "", "", "1", "G01", "0", 0, False, 1, "", 0, Cnn)
+        Reports.TopSaleReports(top, qty, price, sale, New DataSet, 4, November, December, "", "", "1", "G01", "D01", 0, False, 1, "", 0, Cnn)
         Assert.Equal({"P001"}, Column(top, "ProductCode"))
         Assert.Equal(100, sale)
     End Sub
@@ -25,6 +25,8 @@ Public Class RankingTests
         Reports.SharingSaleReports(shares, qty, price, sale, New DataSet, November, December, "", "0", "0", False, 1, "", 0, False, Cnn)
         Assert.Equal({"G02", "G01"}, Column(shares, "PCode"))
         Assert.Equal(340, sale)
+        Reports.SharingSaleReports(shares, qty, price, sale, New DataSet, November, December, "", "0", "D01", False, 1, "", 1, False, Cnn)
+        Assert.Equal({"G01:3.5000:170.0000"}, Rows(shares, "PCode", "TotalQty", "TotalSale"))
         Reports.SharingSaleReports(shares, qty, price, sale, New DataSet, November, December, "", "G01", "0", False, 1, "", 0, False, Cnn)
         Assert.Equal({"Rice"}, Column(shares, "PName"))
         Reports.SharingSaleReports(shares, qty, price, sale, New DataSet, November, December, "", "G02", "D02", False, 1, "", 0, False, Cnn)

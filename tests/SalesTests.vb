@@ -15,7 +15,7 @@ Public Class SalesTests
 
     <Fact>
     Public Sub GenSaleDataCopiesEveryOrderAndPaymentLine()
-        Assert.Equal(16L, Scalar("select count(*) from DummyTran"))
+        Assert.Equal(17L, Scalar("select count(*) from DummyTran"))
         Assert.Equal(13L, Scalar("select count(*) from DummyTranPayment"))
         Assert.Equal(830D, CDec(Scalar("select sum(SalePrice) from DummyTran where TransactionStatusID=2")))
         Assert.Equal({"P003", "Sugar kg", "D01", "Rice", "G01", "Food"}, Table("select ProductCode, ProductName, ProductDeptCode, ProductDeptName, ProductGroupCode, ProductGroupName from DummyTran where ProductID=3").Rows(0).ItemArray.Select(Function(v) CStr(v)))
@@ -30,7 +30,9 @@ Public Class SalesTests
         Assert.Equal({"1", "70.00"}, RowCells(html, "Shop Two").Skip(1).Take(2))
         Assert.Equal({"3", "350.00", "10.00", "340.00"}, summary.Skip(1).Take(4))
         Assert.Equal({"Cash", "230.00", "67.65%"}, RowCells(html, "Cash"))
+        ' The voided sale invoice is no voided bill.
         Assert.Equal({"Voided Bills", "1.0", "50.00"}, RowCells(html, "Voided Bills"))
+        Assert.Equal({"Total Bills", "4.0", "390.00"}, RowCells(html, "Total Bills"))
     End Sub
 
     <Fact>

@@ -1,5 +1,5 @@
 -- Seed rows of the tests: two shops, two groups with one department each, three products, three pay
--- types; in November 2026 three paid receipts (one with a half-kilo line) and one voided receipt.
+-- types; in November 2026 three paid receipts (one with a half-kilo line), one voided receipt and one voided sale invoice.
 INSERT INTO Property (PropertyID) VALUES (1);
 INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, ProductLevelName, ProductLevelOrder) VALUES
  (1, 'S01', 'Shop One', 1), (2, 'S02', 'Shop Two', 2);
@@ -21,22 +21,23 @@ INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, DocTy
  (1, 1, 1, '2026-11-02', 8, 1, 11, 2026, 1, 1, '2026-11-02 10:15:00', '2026-11-02 10:40:00', '2026-11-02 10:40:00', 2, 149.5327, 10.4673, 2, 0),
  (2, 1, 1, '2026-11-03', 8, 2, 11, 2026, 2, 1, '2026-11-03 12:30:00', '2026-11-03 12:50:00', '2026-11-03 12:50:00', 2, 102.8037, 7.1963, 1, 1),
  (3, 1, 1, '2026-11-03', 8, 3, 11, 2026, 2, 1, '2026-11-03 13:00:00', '2026-11-03 13:05:00', NULL, 5, 46.7290, 3.2710, 1, 0),
- (1, 2, 2, '2026-11-02', 8, 1, 11, 2026, 3, 2, '2026-11-02 18:00:00', '2026-11-02 18:20:00', '2026-11-02 18:20:00', 2, 65.4206, 4.5794, 1, 0);
+ (1, 2, 2, '2026-11-02', 8, 1, 11, 2026, 3, 2, '2026-11-02 18:00:00', '2026-11-02 18:20:00', '2026-11-02 18:20:00', 2, 65.4206, 4.5794, 1, 0),
+ (9, 1, 1, '2026-11-03', 37, 2, 11, 2026, 2, 1, '2026-11-03 14:00:00', '2026-11-03 14:05:00', NULL, 5, 56.0748, 3.9252, 1, 0);
 INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount) VALUES
- (1, 1, 1, 1, 2), (2, 1, 1, 2, 1), (1, 2, 1, 2, 2), (1, 3, 1, 1, 1), (1, 1, 2, 1, 1), (2, 1, 2, 3, 0.5);
+ (1, 1, 1, 1, 2), (2, 1, 1, 2, 1), (1, 2, 1, 2, 2), (1, 3, 1, 1, 1), (1, 1, 2, 1, 1), (2, 1, 2, 3, 0.5), (1, 9, 1, 2, 1);
 INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price, RetailPrice, TotalPrice, TotalRetailPrice, MemberDiscount, SalePrice) VALUES
  (1, 1, 1, 50, 50, 100, 100, 0, 100), (2, 1, 1, 60, 60, 60, 60, 0, 60), (1, 2, 1, 60, 60, 120, 120, 10, 110),
- (1, 3, 1, 50, 50, 50, 50, 0, 50), (1, 1, 2, 50, 50, 50, 50, 0, 50), (2, 1, 2, 40, 40, 20, 20, 0, 20);
+ (1, 3, 1, 50, 50, 50, 50, 0, 50), (1, 1, 2, 50, 50, 50, 50, 0, 50), (2, 1, 2, 40, 40, 20, 20, 0, 20), (1, 9, 1, 60, 60, 60, 60, 0, 60);
 INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaymentVAT) VALUES
  (1, 1, 1, 1, 160, 10.4673), (1, 2, 1, 2, 110, 7.1963), (1, 3, 1, 1, 50, 3.2710), (1, 1, 2, 1, 70, 4.5794);
 
 -- New groups and the bakery: the bakery group belongs to ProductLevelID 2, its department's code holds a C and
--- its name the price; two bakery receipts on 1 December 2026, one in each shop.
+-- its name the price; coffee is mapped into a group of type 2 too; two bakery receipts on 1 December 2026, one in each shop.
 INSERT INTO ProductGroup (ProductGroupID, ProductGroupCode, ProductGroupName, ProductLevelID) VALUES (3, 'G03', 'Bakery', 2);
 INSERT INTO ProductDept VALUES (3, 3, 'C25', 'BAKERY 25');
 INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName) VALUES (4, 3, 'P004', 'Croissant');
-INSERT INTO ProductNewGroup VALUES (1, 'NG1', 'Kitchen', 1, 1), (2, 'NG2', 'Bakery', 2, 1);
-INSERT INTO ProductNewGroupMapping VALUES ('D01', 1), ('D02', 1), ('C25', 2);
+INSERT INTO ProductNewGroup VALUES (1, 'NG1', 'Kitchen', 1, 1), (2, 'NG2', 'Bakery', 2, 1), (3, 'NG3', 'Beverages', 3, 2);
+INSERT INTO ProductNewGroupMapping VALUES ('D01', 1), ('D02', 1), ('C25', 2), ('D02', 3);
 INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptID, ReceiptMonth, ReceiptYear, SessionID,
   CloseComputerID, OpenTime, CloseTime, PaidTime, TransactionStatusID, TransactionVatable, TransactionVAT, NoCustomer) VALUES
  (4, 1, 1, '2026-12-01', 8, 1, 12, 2026, 4, 1, '2026-12-01 09:30:00', '2026-12-01 09:35:00', '2026-12-01 09:35:00', 2, 46.7290, 3.2710, 1),
