@@ -98,6 +98,9 @@ Partial Public Class StReports
 
 
         ProductStdCost(CostTable, ShopID, SelMonth, SelYear, objCnn)
+        If CostInfo.ChkCostingType(objCnn) <> -1 Then
+            objDB.sqlExecute("update " & CostTable & " std, (select ProductID,SUM(Amount) AS TotalQty from DummyTran a where TransactionStatusID=2 AND ReceiptID > 0 AND ProductSetType IN (6,7) " & WhereExtend & " group by ProductID) y set std.TotalProductCost=std.TotalProductCost*y.TotalQty where std.ProductID=y.ProductID", objCnn)
+        End If
         FlexibleQuantityTable = "Flexible_" & CurrDate
         objDB.sqlExecute("DROP TABLE IF EXISTS " & FlexibleQuantityTable, objCnn)
         objDB.sqlExecute("create table if not exists " & FlexibleQuantityTable & " (TransactionID int, ComputerID int, OrderLinkID int, TotalLinkPrice decimal(18,4), KEY KEYIndex(TransactionID,ComputerID,OrderLinkID))", objCnn)

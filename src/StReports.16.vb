@@ -375,7 +375,7 @@ Partial Public Class StReports
                 End If
                 If Not IsDBNull(dtTable.Rows(loop1).Item("SalePrice")) Then
                     If dtTable.Rows(loop1).Item("SalePrice") <> 0 Then
-                        If dtTable.Rows(loop1).Item("ProductSetType") = 6 Or dtTable.Rows(loop1).Item("ProductSetType") = 7 Then
+                        If (dtTable.Rows(loop1).Item("ProductSetType") = 6 Or dtTable.Rows(loop1).Item("ProductSetType") = 7) And costingType <> -1 Then
                             ' Cost as a share of the row's sale price uses the same line cost as
                             ' the cost cell. A dash replaces it when SalePrice is null or zero.
                             strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td align=""right"" class=""" & SmallFont & """>" & Format((dtTable.Rows(loop1).Item("CostPerUnit") * 100) / dtTable.Rows(loop1).Item("SalePrice"), "##,##0.00") & "%" & "</td>")

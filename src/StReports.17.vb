@@ -131,6 +131,9 @@ Partial Public Class StReports
                 " GROUP BY ProductID"
 
         objDB.sqlExecute("insert into " & DummyFlexQtyTable & " " & SQL, objCnn)
+        If CostingType <> -1 Then
+            objDB.sqlExecute("update " & DummyTable & " std, " & DummyFlexQtyTable & " y set std.TotalProductCost=std.TotalProductCost*y.TotalQty where std.ProductID=y.ProductID", objCnn)
+        End If
 
         If CostingType = -1 Then
 
@@ -162,7 +165,7 @@ Partial Public Class StReports
                 " group by a.ProductDeptCode,a.ProductGroupCode, a.ProductDeptName,a.ProductGroupName order by g1.GroupOrdering,d1.DeptOrdering"
 
         Else
-            SQL = "SELECT a.ProductDeptCode,a.ProductGroupCode, a.ProductDeptName,a.ProductGroupName,SUM(IF(ProductSetType = 6 Or ProductSetType = 7,std.TotalProductCost/y.TotalQty,std.TotalProductCost*Amount)) As " & _
+            SQL = "SELECT a.ProductDeptCode,a.ProductGroupCode, a.ProductDeptName,a.ProductGroupName,SUM(IF(ProductSetType = 6 Or ProductSetType = 7,std.TotalProductCost/y.TotalQty*Amount,std.TotalProductCost*Amount)) As " & _
                     "TotalCost,SUM(Amount) AS Amount," & _
                     "SUM(TotalPrice) AS TotalPrice," & _
                     "SUM(IF(ProductSetType>=0,IF(z.TotalLinkPrice is NULL,TotalRetailPrice,TotalRetailPrice+z.TotalLinkPrice),IF(ProductSetType=-4,SalePrice,0))) AS TotalRetailPrice," & _

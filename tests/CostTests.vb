@@ -10,7 +10,8 @@ Public Class CostTests
     Public Sub ProductStdCostPricesRecipesAndSetsAtTheMaterialStandardCost()
         Reports.ProductStdCost("CostTest", 0, 11, 2026, Cnn)
         Dim cost = Table("select ProductID, TotalProductCost from CostTest where TotalProductCost is not NULL order by ProductID")
-        Assert.Equal({"1:12.0000", "5:24.0000"}, Rows(cost, "ProductID", "TotalProductCost"))
+        ' The duo set's fried rice and rice bowl each give 0.2 kg of rice; the bowl's ended recipe counts nowhere.
+        Assert.Equal({"1:12.0000", "5:24.0000", "6:11.2500", "7:21.0000", "8:9.0000"}, Rows(cost, "ProductID", "TotalProductCost"))
     End Sub
 
     <Fact>
@@ -38,21 +39,29 @@ Public Class CostTests
     End Function
 
     <Fact>
-    Public Sub SaleCostReportByProductForBothCostingTypes()
+    Public Sub SaleCostReportByProductGivesUnitAndLineCosts()
         Dim html = SaleCost(False, November, December)
         ' Fried rice: 3 sold for 150 at a unit cost of 12; the half kilo of sugar keeps its 7.69% share of 6.5 items.
         Assert.Equal({"P001", "Fried Rice", "50.00", "3.0", "46.15%", "150.00"}, RowCells(html, "1)").Skip(1).Take(6))
         Assert.Equal({"12.00", "36.00", "24.00%", "114.00", "76.00%"}, RowCells(html, "1)").Skip(11).Take(5))
         Assert.Equal({"0.5", "7.69%"}, RowCells(html, "2)").Skip(4).Take(2))
-        ' The lunch box carries its flexible latte line (30 + 20); the rice set costs two fried rice.
+        ' Two lunch boxes carry their flexible latte line (30 + 20) and cost 2 x 11.25; the rice set costs two fried rice.
         Dim sets = SaleCost(False, "'2027-02-01'", "'2027-03-01'")
-        Assert.Equal({"P006", "Lunch Box", "50.00"}, RowCells(sets, "1)").Skip(1).Take(3))
+        Assert.Equal({"P006", "Lunch Box", "25.00"}, RowCells(sets, "1)").Skip(1).Take(3))
+        Assert.Equal({"11.25", "22.50", "45.00%", "27.50", "55.00%"}, RowCells(sets, "1)").Skip(11).Take(5))
         Assert.Equal({"24.00", "24.00", "26.67%", "66.00", "73.33%"}, RowCells(sets, "2)").Skip(11).Take(5))
-        Scalar("update Property set CostingType=1")
+    End Sub
+
+    <Fact>
+    Public Sub FlexibleSetsCostTheSameWhenACostingMethodIsSet()
+        Scalar("update Property set CostingType=2")
         Try
             Dim linked = SaleCost(False, "'2027-02-01'", "'2027-03-01'")
             Assert.Contains("product_details.aspx?ProductID=5&", linked)
+            Assert.Equal({"11.25", "22.50", "45.00%", "27.50"}, RowCells(linked, "1)").Skip(11).Take(4))
             Assert.Equal({"24.00", "24.00", "26.67%", "66.00"}, RowCells(linked, "2)").Skip(11).Take(4))
+            Assert.Equal({"46.50", "33.21%"}, RowCells(linked, "Grand Total").Skip(9).Take(2))
+            Assert.Equal({"46.50", "33.21%"}, RowCells(SaleCost(True, "'2027-02-01'", "'2027-03-01'"), "1)").Skip(11).Take(2))
         Finally
             Scalar("update Property set CostingType=-1")
         End Try

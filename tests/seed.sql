@@ -109,19 +109,22 @@ INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductUnit, 
  (1, 3, 2, 2, 2, 12, 12, 3, 36);
 
 -- Costs: fried rice takes 0.2 kg rice and one egg (standard cost of November 2026: 0.2 x 45 + 3 = 12); the rice set
--- (ProductSet 1) holds two fried rice (24). In February 2027 shop one sells a rice set, and a lunch box whose
--- flexible line holds a latte.
+-- (ProductSet 1) holds two fried rice (24); the lunch box takes 0.25 kg rice (11.25); the rice bowl takes 0.2 kg rice
+-- (9) and has an ended recipe; the duo set holds a fried rice and a rice bowl (21). In February 2027 shop one sells a
+-- rice set, and two lunch boxes whose flexible line holds a latte.
 INSERT INTO ProductDept VALUES (4, 1, 'D04', 'Sets');
-INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName, ProductSet) VALUES (5, 4, 'P005', 'Rice Set', 1), (6, 4, 'P006', 'Lunch Box', 0);
-INSERT INTO PComponentGroup VALUES (1, 1, NULL), (1, 5, NULL);
-INSERT INTO ProductComponent VALUES (1, 1, 1, 0.2, 1), (1, 1, 2, 1, 2), (1, 5, 1, 2, 0);
+INSERT INTO Products (ProductID, ProductDeptID, ProductCode, ProductName, ProductSet) VALUES (5, 4, 'P005', 'Rice Set', 1), (6, 4, 'P006', 'Lunch Box', 0),
+ (7, 4, 'P007', 'Duo Set', 1), (8, 1, 'P008', 'Rice Bowl', 0);
+INSERT INTO PComponentGroup VALUES (1, 1, NULL), (1, 5, NULL), (1, 6, NULL), (1, 7, NULL), (1, 8, '2026-10-01'), (2, 8, NULL);
+INSERT INTO ProductComponent VALUES (1, 1, 1, 0.2, 1), (1, 1, 2, 1, 2), (1, 5, 1, 2, 0), (1, 6, 1, 0.25, 1), (1, 7, 1, 1, 0), (1, 7, 8, 1, 0),
+ (1, 8, 1, 1, 1), (2, 8, 1, 0.2, 1);
 INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptID, ReceiptMonth, ReceiptYear, SessionID,
   CloseComputerID, OpenTime, CloseTime, PaidTime, TransactionStatusID, TransactionVatable, TransactionVAT, NoCustomer) VALUES
  (6, 1, 1, '2027-02-01', 8, 1, 2, 2027, 8, 1, '2027-02-01 12:00:00', '2027-02-01 12:30:00', '2027-02-01 12:30:00', 2, 130.8411, 9.1589, 2);
 INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, ProductSetType, Amount) VALUES
- (1, 6, 1, 5, 1, 1), (2, 6, 1, 6, 6, 1), (3, 6, 1, 2, 7, 1);
+ (1, 6, 1, 5, 1, 1), (2, 6, 1, 6, 6, 2), (3, 6, 1, 2, 7, 1);
 INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price, RetailPrice, TotalPrice, TotalRetailPrice, SalePrice) VALUES
- (1, 6, 1, 90, 90, 90, 90, 90), (2, 6, 1, 30, 30, 30, 30, 30), (3, 6, 1, 20, 20, 20, 20, 20);
+ (1, 6, 1, 90, 90, 90, 90, 90), (2, 6, 1, 15, 15, 30, 30, 30), (3, 6, 1, 20, 20, 20, 20, 20);
 INSERT INTO OrderProductLinkDetail VALUES (3, 6, 1, 2, 2);
 INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaymentVAT) VALUES (1, 6, 1, 1, 140, 9.1589);
 
