@@ -101,15 +101,16 @@ CREATE TABLE PComponentGroup (PGroupID int, ProductID int, EndDate datetime, PRI
 CREATE TABLE ProductComponent (PGroupID int, ProductID int, MaterialID int, MaterialAmount decimal(18,4), UnitSmallID int);
 CREATE TABLE OrderProductLinkDetail (OrderDetailID int, TransactionID int, ComputerID int, OrderLinkID int, ProductID int);
 
--- Sale by group: sessions, registered computers, full-tax invoices, and the report tables as views over the paid
--- receipts (TransactionStatusID 2): per receipt and product group, per shop and day, and the voided receipts.
+-- Sale by group: sessions, registered computers, full-tax invoices, and the report tables as views: per receipt and
+-- product group (voided receipts too); per day and group, and per shop with a row for each of the shop's groups on
+-- every day that it traded (paid receipts, TransactionStatusID 2); per shop and day; and the voided receipts.
 CREATE TABLE Session (SessionID int, ComputerID int, OpenStaffID int, CloseStaffID int, OpenSessionDateTime datetime,
   CloseSessionDateTime datetime, PRIMARY KEY (SessionID, ComputerID));
 CREATE TABLE ComputerName (ComputerID int PRIMARY KEY, ComputerName varchar(100), RegistrationNumber varchar(50));
 CREATE TABLE OrderTransactionFullTaxInvoice (TransactionID int, ComputerID int, ReceiptID int, ReceiptMonth int, ReceiptYear int, DocType int,
   RefDocType int DEFAULT 8, CloseComputerID int, InvoiceName varchar(200), InvoiceNote varchar(255), InvoiceDate datetime,
   PaymentAmount decimal(18,4), PaymentVAT decimal(18,4), PRIMARY KEY (TransactionID, ComputerID));
-CREATE VIEW DummySaleGroupSummary_Report AS SELECT a.ShopID, a.SaleDate, a.TransactionID, a.ComputerID, pl.DisplayReceiptVATableType AS ShopVATType,
+CREATE VIEW DummySaleGroupSummary_Report AS SELECT a.ShopID, a.SaleDate, a.TransactionID, a.ComputerID, a.TransactionStatusID, pl.DisplayReceiptVATableType AS ShopVATType,
   pg.ProductGroupCode, pg.ProductGroupName, pg.ProductGroupID AS ProductGroupOrdering, SUM(b.Amount) AS Amount, SUM(c.TotalPrice) AS Price,
   SUM(IF(b.ProductSetType >= 0, c.TotalRetailPrice, 0)) AS RetailPrice, SUM(c.TotalRetailPrice) AS TotalRetailPrice,
   SUM(CASE b.VATType WHEN 1 THEN c.SalePrice*cp.CompanyVAT/(100+cp.CompanyVAT) WHEN 2 THEN c.SalePrice*cp.CompanyVAT/100 ELSE 0 END) AS VATAmount,
@@ -121,14 +122,13 @@ CREATE VIEW DummySaleGroupSummary_Report AS SELECT a.ShopID, a.SaleDate, a.Trans
   INNER JOIN ProductLevel pl ON a.ShopID=pl.ProductLevelID LEFT OUTER JOIN CompanyProfile cp ON a.ShopID=cp.CompanyID
   LEFT OUTER JOIN Products p ON b.ProductID=p.ProductID LEFT OUTER JOIN ProductDept pd ON p.ProductDeptID=pd.ProductDeptID
   LEFT OUTER JOIN ProductGroup pg ON pd.ProductGroupID=pg.ProductGroupID
-  WHERE a.TransactionStatusID=2 AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3) AND b.OrderStatusID NOT IN (3,4)
-  GROUP BY a.ShopID, a.SaleDate, a.TransactionID, a.ComputerID, pl.DisplayReceiptVATableType, pg.ProductGroupID, pg.ProductGroupCode, pg.ProductGroupName;
-CREATE VIEW DummySaleGroupSummary_ReportByShop AS SELECT ShopID, SaleDate, ShopVATType, ProductGroupCode, ProductGroupName, SUM(Amount) AS Amount,
+  WHERE a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3) AND b.OrderStatusID NOT IN (3,4)
+  GROUP BY a.ShopID, a.SaleDate, a.TransactionID, a.ComputerID, a.TransactionStatusID, pl.DisplayReceiptVATableType, pg.ProductGroupID, pg.ProductGroupCode, pg.ProductGroupName;
+CREATE VIEW DummySaleGroupSummary_ReportByDate AS SELECT ShopID, SaleDate, ShopVATType, ProductGroupCode, ProductGroupName, SUM(Amount) AS Amount,
   SUM(Price) AS Price, SUM(RetailPrice) AS RetailPrice, SUM(TotalRetailPrice) AS TotalRetailPrice, SUM(VATAmount) AS VATAmount, SUM(SalePrice) AS SalePrice,
   SUM(MemberDiscount) AS MemberDiscount, SUM(StaffDiscount) AS StaffDiscount, SUM(CouponDiscount) AS CouponDiscount, SUM(VoucherDiscount) AS VoucherDiscount,
   SUM(OtherPercentDiscount) AS OtherPercentDiscount, SUM(EachProductOtherDiscount) AS EachProductOtherDiscount, SUM(PricePromotionDiscount) AS PricePromotionDiscount
-  FROM DummySaleGroupSummary_Report GROUP BY ShopID, SaleDate, ShopVATType, ProductGroupCode, ProductGroupName;
-CREATE VIEW DummySaleGroupSummary_ReportByDate AS SELECT * FROM DummySaleGroupSummary_ReportByShop;
+  FROM DummySaleGroupSummary_Report WHERE TransactionStatusID=2 GROUP BY ShopID, SaleDate, ShopVATType, ProductGroupCode, ProductGroupName;
 CREATE VIEW DummyOrderTransactionByShop_Report AS SELECT a.ShopID, a.SaleDate, pl.DisplayReceiptVATableType AS ShopVATType, pl.ProductLevelCode AS ShopCode,
   pl.ProductLevelName AS ShopName, SUM(a.TransactionVatable) AS TransactionVATable, COUNT(*) AS TotalBill, SUM(a.NoCustomer) AS NoCustomer,
   SUM(a.TransactionVAT) AS TransactionVAT, SUM(a.TransactionExcludeVAT) AS TransactionExcludeVAT, SUM(a.ServiceCharge) AS ServiceCharge,
@@ -136,6 +136,14 @@ CREATE VIEW DummyOrderTransactionByShop_Report AS SELECT a.ShopID, a.SaleDate, p
   FROM OrderTransaction a INNER JOIN ProductLevel pl ON a.ShopID=pl.ProductLevelID WHERE a.TransactionStatusID=2 AND a.ReceiptID > 0
   GROUP BY a.ShopID, a.SaleDate, pl.DisplayReceiptVATableType, pl.ProductLevelCode, pl.ProductLevelName;
 CREATE VIEW DummyOrderTransactionByDate_Report AS SELECT * FROM DummyOrderTransactionByShop_Report;
+CREATE VIEW DummySaleGroupSummary_ReportByShop AS SELECT d.ShopID, d.SaleDate, d.ShopVATType, g.ProductGroupCode, g.ProductGroupName,
+  IFNULL(c.Amount,0) AS Amount, IFNULL(c.Price,0) AS Price, IFNULL(c.RetailPrice,0) AS RetailPrice, IFNULL(c.TotalRetailPrice,0) AS TotalRetailPrice,
+  IFNULL(c.VATAmount,0) AS VATAmount, IFNULL(c.SalePrice,0) AS SalePrice, IFNULL(c.MemberDiscount,0) AS MemberDiscount, IFNULL(c.StaffDiscount,0) AS StaffDiscount,
+  IFNULL(c.CouponDiscount,0) AS CouponDiscount, IFNULL(c.VoucherDiscount,0) AS VoucherDiscount, IFNULL(c.OtherPercentDiscount,0) AS OtherPercentDiscount,
+  IFNULL(c.EachProductOtherDiscount,0) AS EachProductOtherDiscount, IFNULL(c.PricePromotionDiscount,0) AS PricePromotionDiscount
+  FROM DummyOrderTransactionByShop_Report d
+  INNER JOIN (SELECT DISTINCT ShopID, ProductGroupCode, ProductGroupName FROM DummySaleGroupSummary_ReportByDate) g ON d.ShopID=g.ShopID
+  LEFT OUTER JOIN DummySaleGroupSummary_ReportByDate c ON d.ShopID=c.ShopID AND d.SaleDate=c.SaleDate AND g.ProductGroupCode<=>c.ProductGroupCode;
 CREATE VIEW DummySaleSummaryPayment_Report AS SELECT a.ShopID, a.SaleDate, pl.ProductLevelCode AS TransactionKey,
   COUNT(DISTINCT a.TransactionID, a.ComputerID) AS NoVoid, SUM(b.Amount) AS VoidAmount
   FROM OrderTransaction a INNER JOIN PayDetail b ON a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID

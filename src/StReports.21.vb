@@ -231,7 +231,7 @@ Partial Public Class StReports
                 ProductGroupMapping = True
             End If
         End If
-        strSQL = "select sum(Amount),ProductGroupCode,ProductGroupName from DummySaleGroupSummary_Report a where 0=0 " & strTransactionID & " group by ProductGroupCode,ProductGroupName having sum(Amount)<>0 AND sum(SalePrice)<>0 order by ProductGroupOrdering,ProductGroupName"
+        strSQL = "select sum(Amount),ProductGroupCode,ProductGroupName from DummySaleGroupSummary_Report a where a.TransactionStatusID=2 " & strTransactionID & " group by ProductGroupCode,ProductGroupName having sum(Amount)<>0 AND sum(SalePrice)<>0 order by ProductGroupOrdering,ProductGroupName"
         ColumnData = objDB.List(strSQL, objCnn)
 
 
@@ -258,7 +258,7 @@ Partial Public Class StReports
                     "from ordertransaction" & strNewShopCode & " a left outer join paydetail" & strNewShopCode & " b ON a.transactionid=b.transactionid and a.computerid=b.computerid " + _
                     "left outer join CreditCardType c ON b.CreditCardType=c.CCTypeID left outer join ProductLevel pl ON a.ShopID=pl.ProductLevelID where a.ReceiptID>0 AND a.TransactionStatusID=2 AND b.PayTypeID=2 " & strTransactionID & " " + _
                     "group by c.CCTypeID,c.CreditCardType,a.ShopID,pl.ProductLevelCode,pl.ProductLevelName order by pl.ProductLevelCode"
-            strVoidSQL = "select * from DummySaleSummaryPayment_Report a where 0=0 " & strTransactionID
+            strVoidSQL = "select a.ShopID,a.TransactionKey,SUM(a.NoVoid) AS NoVoid,SUM(a.VoidAmount) AS VoidAmount from DummySaleSummaryPayment_Report a where 0=0 " & strTransactionID & " group by a.ShopID,a.TransactionKey"
         ElseIf ViewOption = 1 Then 'view by transaction
             strSQL = "select c.ShopVATType,a.ShopID,CAST(CONCAT('S=',a.SessionID,':C=',a.CloseComputerID) AS CHAR(200)) AS SessionKey,CAST(CONCAT('T=',a.TransactionID,':C=',a.ComputerID) AS CHAR(200)) AS TransactionKey," + _
                        "a.TransactionID,a.ComputerID,c.ProductGroupCode,c.ProductGroupName,a.TransactionStatusID,a.ReceiptID,a.ReceiptMonth,a.ReceiptYear,a.DocType,dt.DocumentTypeHeader," + _

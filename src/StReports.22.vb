@@ -307,8 +307,8 @@ Partial Public Class StReports
                         dblGrandTotalVATable = dblGrandTotalVATable + (dtTable.Rows(i).Item("TransactionVATable") - dtTable.Rows(i).Item("TransactionVAT"))
                         dblSubTotalVATable = dblSubTotalVATable + (dtTable.Rows(i).Item("TransactionVATable") - dtTable.Rows(i).Item("TransactionVAT"))
 
-                        dblSubTotalServiceCharge = dblSubTotalServiceCharge + dtTable.Rows(i).Item("ServiceCharge")
-                        dblGrandTotalServiceCharge = dblGrandTotalServiceCharge + dtTable.Rows(i).Item("ServiceCharge")
+                        dblSubTotalServiceCharge = dblSubTotalServiceCharge + dtTable.Rows(i).Item("ServiceCharge") + If(dtTable.Rows(i).Item("ShopVATType") <> 2, dtTable.Rows(i).Item("ServiceChargeVAT"), 0)
+                        dblGrandTotalServiceCharge = dblGrandTotalServiceCharge + dtTable.Rows(i).Item("ServiceCharge") + If(dtTable.Rows(i).Item("ShopVATType") <> 2, dtTable.Rows(i).Item("ServiceChargeVAT"), 0)
                     End If
                 Else
                     HyperLinkClass = "smallRedText"
@@ -518,8 +518,10 @@ Partial Public Class StReports
                                     strReturnString = strReturnString.Append("<td bgColor=""#ffff99"" align=""right"" class=""" + HyperLinkClass + """>" + Format(drSelectCCData(0).Item("TotalPay"), "##,##0.00") + "</td>")
                                 End If
 
-                                TotalPayCC(cc) += CDbl(drSelectCCData(0).Item("TotalPay"))
-                                TotalCC(cc) += drSelectCCData(0).Item("TotalPay")
+                                If dtTable.Rows(i).Item("TransactionStatusID") = 2 Then
+                                    TotalPayCC(cc) += CDbl(drSelectCCData(0).Item("TotalPay"))
+                                    TotalCC(cc) += drSelectCCData(0).Item("TotalPay")
+                                End If
                             Else
                                 strReturnString = strReturnString.Append("<td bgColor=""#ffff99"" align=""right"" class=""" + HyperLinkClass + """></td>")
                             End If

@@ -37,7 +37,9 @@ Public Class SaleByGroupTests
     Public Sub SaleReportByGroupByShop()
         Dim main As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
         Dim html = SaleByGroup(0, 0, main, payData, ccData, voids)
-        Assert.Equal({"S01:G01:100.0000", "S01:G02:170.0000", "S02:G01:70.0000"}, Rows(main, "ShopCode", "ProductGroupCode", "SalePrice").OrderBy(Function(s) s))
+        ' Each group of a shop has its row, with zeros for the bakery that sold in December only.
+        Assert.Equal({"S01:G01:100.0000", "S01:G02:170.0000", "S01:G03:0.0000", "S02:G01:70.0000", "S02:G03:0.0000"},
+            Rows(main, "ShopCode", "ProductGroupCode", "SalePrice").OrderBy(Function(s) s))
         Assert.Equal({"S01:1:160.0000", "S01:2:110.0000", "S02:1:70.0000"}, Rows(payData, "TransactionKey", "PayTypeID", "TotalPay").OrderBy(Function(s) s))
         Assert.Equal({"S01:1:50.0000"}, Rows(voids, "TransactionKey", "NoVoid", "VoidAmount"))
         Dim shopOne = RowCells(html, "S01")
@@ -46,11 +48,40 @@ Public Class SaleByGroupTests
     End Sub
 
     <Fact>
+    Public Sub SaleReportByGroupByShopCountsEveryDayOfTheShop()
+        ' May 2027: shop one sold food on the 3rd and drinks on the 4th, with a void on each day; shop three adds VAT on top.
+        Dim main As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
+        Dim html = SaleByGroup(0, 0, main, payData, ccData, voids, "'2027-05-01'", "'2027-06-01'")
+        Assert.Equal({"S01:2:110.0000"}, Rows(voids, "TransactionKey", "NoVoid", "VoidAmount"))
+        Dim shopOne = RowCells(html, "S01"), grand = RowCells(html, "Grand Total")
+        Assert.Equal({"2", "3", "100.00", "60.00"}, shopOne.Skip(2).Take(4))
+        Assert.Equal({"2", "110.00"}, shopOne.Skip(shopOne.Length - 2))
+        ' The service charge of shop one shows with its VAT (10.70), shop three's without (5.00).
+        Assert.Equal({"10.70", "5.00"}, {shopOne(9), RowCells(html, "S03")(9)})
+        Assert.Equal({"3", "7"}, grand.Skip(1).Take(2))
+        Assert.Equal("15.70", grand(8))
+        Assert.Equal({"2", "110.00"}, grand.Skip(grand.Length - 2))
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportByGroupByBillListsVoidedReceiptsOutsideTheTotals()
+        Dim main As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
+        Dim html = SaleByGroup(1, 1, main, payData, ccData, voids, "'2027-05-01'", "'2027-06-01'")
+        Assert.Contains("smallRedText", html.Split("<tr").Single(Function(row) row.Contains(">RC2705/00002<")))
+        Assert.Equal({"1", "1", "50.00"}, RowCells(html, "RC2705/00002 (Voided)").Skip(1).Take(3))
+        ' Cash, Credit Card, VISA and the total pay leave out the voided card payment of 50.
+        Dim grand = RowCells(html, "Grand Total")
+        Assert.Equal({"2", "3", "100.00", "60.00", "160.00"}, grand.Skip(1).Take(5))
+        Assert.Equal({"110.70", "60.00", "60.00", "170.70"}, grand.Skip(14).Take(4))
+    End Sub
+
+    <Fact>
     Public Sub SaleReportByGroupByBillWithSessionsAndTheFullTaxInvoice()
         Dim main As DataTable = Nothing, payData As DataTable = Nothing, ccData As DataTable = Nothing, voids As DataTable = Nothing
         Dim html = SaleByGroup(1, 1, main, payData, ccData, voids)
-        Assert.Equal({"S=1:C=1", "S=1:C=1", "S=2:C=1"}, Column(main, "SessionKey"))
-        Assert.Equal({"", "", "7"}, Column(main, "FReceiptID"))
+        ' Receipt 1 has two groups; receipt 3 and the sale invoice (9) were voided.
+        Assert.Equal({"T=1:C=1:S=1:C=1:", "T=1:C=1:S=1:C=1:", "T=2:C=1:S=2:C=1:7", "T=3:C=1:S=2:C=1:", "T=9:C=1:S=2:C=1:"},
+            Rows(main, "TransactionKey", "SessionKey", "FReceiptID").OrderBy(Function(s) s))
         Assert.Equal({"T=2:C=1:VISA:110.0000"}, Rows(ccData, "TransactionKey", "CreditCardType", "TotalPay"))
         Assert.Equal({"RC2611/00001", "1", "2", "100.00", "60.00", "160.00"}, RowCells(html, "RC2611/00001").Take(6))
         Assert.Contains("FTI2611/00007", html)

@@ -15,9 +15,9 @@ Public Class SalesTests
 
     <Fact>
     Public Sub GenSaleDataCopiesEveryOrderAndPaymentLine()
-        Assert.Equal(17L, Scalar("select count(*) from DummyTran"))
-        Assert.Equal(13L, Scalar("select count(*) from DummyTranPayment"))
-        Assert.Equal(830D, CDec(Scalar("select sum(SalePrice) from DummyTran where TransactionStatusID=2")))
+        Assert.Equal(23L, Scalar("select count(*) from DummyTran"))
+        Assert.Equal(18L, Scalar("select count(*) from DummyTranPayment"))
+        Assert.Equal(1100D, CDec(Scalar("select sum(SalePrice) from DummyTran where TransactionStatusID=2")))
         Assert.Equal({"P003", "Sugar kg", "D01", "Rice", "G01", "Food"}, Table("select ProductCode, ProductName, ProductDeptCode, ProductDeptName, ProductGroupCode, ProductGroupName from DummyTran where ProductID=3").Rows(0).ItemArray.Select(Function(v) CStr(v)))
     End Sub
 

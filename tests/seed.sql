@@ -172,3 +172,24 @@ INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price
   CouponDiscount, VoucherDiscount, SalePrice) VALUES (1, 8, 1, 60, 60, 60, 60, 5, 5, 10, 40);
 INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaymentVAT) VALUES (1, 8, 1, 1, 40, 2.6168);
 INSERT INTO PayByVoucher VALUES (8, 1, 2, 501, 1), (8, 1, 1, 1002, 1);
+
+-- Sale by group in May 2027: shop one (VAT included) sells food on the 3rd and a latte paid by card on the 4th, with
+-- a voided receipt on each day (the first paid by card); shop three (VAT excluded) sells both groups on the 3rd. Both
+-- take a service charge with its VAT.
+INSERT INTO ProductLevel (ProductLevelID, ProductLevelCode, ProductLevelName, ProductLevelOrder, DisplayReceiptVATableType) VALUES (3, 'S03', 'Shop Three', 3, 2);
+INSERT INTO CompanyProfile VALUES (3, 7);
+INSERT INTO OrderTransaction (TransactionID, ComputerID, ShopID, SaleDate, DocType, ReceiptID, ReceiptMonth, ReceiptYear, SessionID,
+  CloseComputerID, OpenTime, TransactionStatusID, TransactionVatable, TransactionVAT, ServiceCharge, ServiceChargeVAT, NoCustomer) VALUES
+ (10, 1, 1, '2027-05-03', 8, 1, 5, 2027, 12, 1, '2027-05-03 12:00:00', 2, 103.4579, 7.2421, 10, 0.70, 2),
+ (11, 1, 1, '2027-05-03', 8, 2, 5, 2027, 12, 1, '2027-05-03 13:00:00', 5, 46.7290, 3.2710, 0, 0, 1),
+ (12, 1, 1, '2027-05-04', 8, 3, 5, 2027, 13, 1, '2027-05-04 12:00:00', 2, 56.0748, 3.9252, 0, 0, 1),
+ (13, 1, 1, '2027-05-04', 8, 4, 5, 2027, 13, 1, '2027-05-04 13:00:00', 5, 56.0748, 3.9252, 0, 0, 1),
+ (1, 3, 3, '2027-05-03', 8, 1, 5, 2027, 1, 3, '2027-05-03 19:00:00', 2, 115, 8.05, 5, 0.35, 4);
+INSERT INTO OrderDetail (OrderDetailID, TransactionID, ComputerID, ProductID, Amount) VALUES
+ (1, 10, 1, 1, 2), (1, 11, 1, 1, 1), (1, 12, 1, 2, 1), (1, 13, 1, 2, 1), (1, 1, 3, 1, 1), (2, 1, 3, 2, 1);
+INSERT INTO OrderDiscountDetail (OrderDetailID, TransactionID, ComputerID, Price, RetailPrice, TotalPrice, TotalRetailPrice, SalePrice) VALUES
+ (1, 10, 1, 50, 50, 100, 100, 100), (1, 11, 1, 50, 50, 50, 50, 50), (1, 12, 1, 60, 60, 60, 60, 60), (1, 13, 1, 60, 60, 60, 60, 60),
+ (1, 1, 3, 50, 50, 50, 50, 50), (2, 1, 3, 60, 60, 60, 60, 60);
+INSERT INTO PayDetail (PayDetailID, TransactionID, ComputerID, PayTypeID, Amount, PaymentVAT, CreditCardType) VALUES
+ (1, 10, 1, 1, 110.70, 7.2421, 0), (1, 11, 1, 2, 50, 3.2710, 1), (1, 12, 1, 2, 60, 3.9252, 1), (1, 13, 1, 1, 60, 3.9252, 0),
+ (1, 1, 3, 1, 123.05, 8.05, 0);
