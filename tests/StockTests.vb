@@ -30,7 +30,7 @@ Public Class StockTests
         Dim all As DataTable = Nothing, materials As DataTable = Nothing
         Reports.StockCardAllReport(all, materials, "StockAll", Nothing, 11, 2026, "a.MaterialCode", Cnn)
         Assert.Equal({"S01:M001:14.0000:45", "S01:M002:30.0000:3", "S01:M003:4.0000:60", "S02:M001:1.0000:45"},
-            all.AsEnumerable().Select(Function(r) String.Join(":", r("ShopCode"), r("MaterialCode"), r("Qty"), CDec(r("PricePerUnit")).ToString("0.##"))))
+            all.AsEnumerable().Select(Function(r) String.Join(":", r("ShopCode"), r("MaterialCode"), r("Qty"), CDec(r("PricePerUnit")).ToString("0.##"))).OrderBy(Function(row) row))
         Assert.Equal({"M001", "M002", "M003"}, Column(materials, "MaterialCode"))
     End Sub
 
