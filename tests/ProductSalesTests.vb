@@ -63,7 +63,7 @@ Public Class ProductSalesTests
             Assert.Equal({"S01:P001:100.0000", "S01:P002:170.0000", "S02:P001:50.0000", "S02:P003:20.0000"}, Rows(byShop, "ShopCode", "ProductDeptCode", "SalePrice"))
             Assert.Equal({"230.0000", "110.0000"}, Column(payments, "TotalPay"))
         Finally
-            Scalar("delete from OrderDetail where OrderStatusID=3")
+            Scalar("delete from OrderDetail where TransactionID=1 AND ComputerID=1 AND OrderDetailID=3")
             Scalar("delete from OrderDiscountDetail where TransactionID=1 AND ComputerID=1 AND OrderDetailID=3")
         End Try
     End Sub
