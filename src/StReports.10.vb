@@ -177,7 +177,7 @@ Partial Public Class StReports
 
 		Timer = Timer & "<br>" & DateTimeUtil.CurrentDateTime
 
-        Dim TempPath As String = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+        Dim TempPath As String = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
         StdTableName = "StandardCost_" & TempPath
         StdTableNamePrevMonth = "StandardCostPrevious_" & TempPath
 

@@ -132,7 +132,7 @@ Partial Public Class StReports
                   "UNION select 2 As Property,a.ShopCode,a.ShopName,a.MaterialCode,a.MaterialName,pl.ProductLevelCode As ShopCode2,pl.ProductLevelName As ShopName2,a.MaterialDeptCode," & _
                   "a.UnitSmallID,a.MaterialID,a.UnitSmallName,a.Remark,SUM(UnitSmallAmount) As TotalQty from dummydocument a left outer join ProductLevel pl ON a.ToInvID=pl.ProductLevelID" & _
                   " where a.DocumentStatus=2 AND a.ToInvID NOT IN (0,1) AND a.DocumentTypeID IN (3,1000) " & str_Criteria & _
-                  " group by a.ShopCode,a.ShopName,a.MaterialCode,a.MaterialName,pl.ProductLevelCode,pl.ProductLevelName) aa order by aa.ShopCode,aa.MaterialDeptCode,aa.MaterialCode,aa.Property,aa.ShopCode2 "
+                  " group by a.ShopCode,a.ShopName,a.MaterialCode,a.MaterialName,pl.ProductLevelCode,pl.ProductLevelName) aa " & If(Trim(OrderByString) <> "", OrderByString, "order by aa.ShopCode,aa.MaterialDeptCode,aa.MaterialCode,aa.Property,aa.ShopCode2 ")
         TotalStock_DT = objDB.List(str_Sql, objCnn)
         strTrack &= "<br>" & DateTimeUtil.CurrentDateTime
 

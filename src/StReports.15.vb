@@ -86,7 +86,7 @@ Partial Public Class StReports
         Dim SQLQuery As String
 
         Dim CurrDate As String
-        CurrDate = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+        CurrDate = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
         CostTable = "DummyCostTable_" & CurrDate
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering_" & CurrDate, objCnn)
         objDB.sqlExecute("create table DummyGroupOrdering_" & CurrDate & " (GroupOrdering int NOT NULL AUTO_INCREMENT PRIMARY KEY, ProductGroupCode varchar(100))", objCnn)

@@ -353,8 +353,8 @@ Partial Public Class StReports
                     ''for composite Product
                     If dtTable.Rows(loop1).Item("ProductSetType") = 6 Or dtTable.Rows(loop1).Item("ProductSetType") = 7 Then
                         ' For set types 6 and 7, the unit cost shown is the line cost divided by
-                        ' quantity; for example, 12.00 over 3 gives 4.00.
-                        strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td align=""right"" class=""" & SmallFont & """>" & Format(dtTable.Rows(loop1).Item("CostPerUnit") / dtTable.Rows(loop1).Item("Amount"), "##,##0.00") & "</td>")
+                        ' quantity; for example, 12.00 over 3 gives 4.00. A zero quantity shows a dash.
+                        strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td align=""right"" class=""" & SmallFont & """>" & If(dtTable.Rows(loop1).Item("Amount") <> 0, Format(dtTable.Rows(loop1).Item("CostPerUnit") / dtTable.Rows(loop1).Item("Amount"), "##,##0.00"), "-") & "</td>")
                     Else
                         ' Other set types link the unit cost to the product detail page. The dates
                         ' are URL-escaped and any single quote is backslash-escaped, because the

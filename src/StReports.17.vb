@@ -93,7 +93,7 @@ Partial Public Class StReports
         DummyGroupOrdering = ""
         DummyDeptOrdering = ""
 
-        RandomKey = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+        RandomKey = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
 
         DummyTable = "DummyCostTable_" & RandomKey
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering_" & RandomKey, objCnn)
@@ -204,6 +204,7 @@ Partial Public Class StReports
         SaleCostReportByProductDeptOutput(outputString, grandTotal, VATTotal, ShowSummary, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, RS, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS " & DummyFlexTable, objCnn)
+        objDB.sqlExecute("DROP TABLE IF EXISTS " & DummyFlexQtyTable, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS " & DummyTable, objCnn)
 

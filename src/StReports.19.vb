@@ -41,7 +41,7 @@ Partial Public Class StReports
         str_Where = str_Where + " AND a.DocType=8 AND a.TransactionStatusID=2 AND a.ReceiptID>0"
 
         ''Prepare Result Page''
-        SQL = "select a.PayTypeID,a.PayTypeName,SUM(a.PaidAmount*(a.ServiceCharge+a.ServiceChargeVAT)/d.PayAmount) As ServiceChargePay from DummyTranPayment a, (select a.TransactionID,a.ComputerID,SUM(a.PaidAmount) As PayAmount From DummyTranPayment a where 0=0 " & str_Where & " group by a.TransactionID,a.ComputerID) d where a.TransactionID=d.TransactionID AND a.ComputerID=d.ComputerID " & str_Where & " group by a.PayTypeID,a.PayTypeName order by a.PayTypeID"
+        SQL = "select a.PayTypeID,a.PayTypeName,IFNULL(SUM(a.PaidAmount*(a.ServiceCharge+a.ServiceChargeVAT)/d.PayAmount),0) As ServiceChargePay from DummyTranPayment a, (select a.TransactionID,a.ComputerID,SUM(a.PaidAmount) As PayAmount From DummyTranPayment a where 0=0 " & str_Where & " group by a.TransactionID,a.ComputerID) d where a.TransactionID=d.TransactionID AND a.ComputerID=d.ComputerID " & str_Where & " group by a.PayTypeID,a.PayTypeName order by a.PayTypeID"
 
         returnStr = ""
         returnStr = returnStr & "<br><table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">"
@@ -66,7 +66,7 @@ Partial Public Class StReports
             returnStr = returnStr & "<tr>"
             returnStr += "<td align=""right"" class=""" + tmpStr + """>" + myTable.Rows(i)("PayTypeName") + "</td>"
             returnStr = returnStr & "<td class=""" & tmpStr & """ align=""right"">" & Format(myTable.Rows(i)("ServiceChargePay"), "##,##0.00") & "</td>"
-            returnStr = returnStr & "<td class=""" & tmpStr & """ align=""right"">" & Format(((myTable.Rows(i)("ServiceChargePay") * 100) / subTotal), "##,##0.00") & "%</td>"
+            returnStr = returnStr & "<td class=""" & tmpStr & """ align=""right"">" & If(subTotal <> 0, Format(((myTable.Rows(i)("ServiceChargePay") * 100) / subTotal), "##,##0.00") & "%", "-") & "</td>"
 
             returnStr = returnStr & "</tr>"
         Next
@@ -138,7 +138,7 @@ Partial Public Class StReports
         Dim tmpStr, DummyNo As String
 
         '============================================================== Start of Create Auto Group and Dept Ordering ===================================================================
-        DummyNo = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+        DummyNo = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
 
         If groupOfShopID <> "" Then
             SQL = "Select Distinct ProductLevelID From ProductLevel " & _

@@ -135,7 +135,7 @@ Partial Public Class StReports
             Dim dtHeader35 As DataTable
             dtHeader35 = GetDocType(1, 0, 35, 1, objCnn)
             If dtHeader35.Rows.Count > 0 Then
-                SaveFullReceiptNumber = dtHeader35.Rows(0)("DocumentTypeHeader")
+                If Not IsDBNull(dtHeader35.Rows(0)("DocumentTypeHeader")) Then SaveFullReceiptNumber = CStr(dtHeader35.Rows(0)("DocumentTypeHeader"))
 
             End If
         End If
@@ -352,6 +352,7 @@ Partial Public Class StReports
                     TotalPrivilegeDiscountVatable += dtTable.Rows(dtRow)("TransactionVAT")
                     TotalSaleRetailPrice += HourLabel
                     TotalSalePrice += dtTable.Rows(dtRow)("TransactionVATable")
+                    If dtTable.Columns.Contains("TotalCustomer") Then TotalCustomer += dtTable.Rows(dtRow)("TotalCustomer")
                 Else
                     strColor = "smallRedText"
                     Svdate += " (Voided)"
@@ -368,8 +369,8 @@ Partial Public Class StReports
                 TotalSaleRetailPrice += HourLabel
                 TotalSalePrice += dtTable.Rows(dtRow)("TransactionVATable")
 
-                ' The customer count is summed only outside receipt mode. The totals row shows
-                ' customer cells only when this sum is above zero.
+                ' The customer count is summed wherever the column is present (in receipt mode for
+                ' paid receipts only), and the totals row shows customer cells whenever it is.
                 If dtTable.Columns.Contains("TotalCustomer") Then
                     TotalCustomer += dtTable.Rows(dtRow)("TotalCustomer")
                 End If
@@ -549,7 +550,7 @@ Partial Public Class StReports
             End If
             If dtTable.Columns.Contains("TotalCustomer") Then
                 TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(dtTable.Rows(dtRow)("TotalCustomer"), "##,##0") & "</td>")
-                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(SumPayPrice / dtTable.Rows(dtRow)("TotalCustomer"), "##,##0.00") & "</td>")
+                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & If(dtTable.Rows(dtRow)("TotalCustomer") <> 0, Format(SumPayPrice / dtTable.Rows(dtRow)("TotalCustomer"), "##,##0.00"), "-") & "</td>")
             End If
             If EnableNotInRevenue Then
                 ' These values are reset for every row. SumUsedPackage stays 0 when the row's
@@ -694,9 +695,9 @@ Partial Public Class StReports
             TextBuilder = TextBuilder.Append("<td align=""right"" class=""smallText"">-</td>")
 
         End If
-        If TotalCustomer > 0 Then
+        If dtTable.Columns.Contains("TotalCustomer") Then
             TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(TotalCustomer, "##,##0") & "</td>")
-            TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(TotalPaySpecial / TotalCustomer, "##,##0.00") & "</td>")
+            TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & If(TotalCustomer <> 0, Format(TotalPaySpecial / TotalCustomer, "##,##0.00"), "-") & "</td>")
 
         End If
 

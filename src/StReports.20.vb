@@ -81,6 +81,11 @@ Partial Public Class StReports
         objDB.sqlExecute("insert into DummyPromotionDiscountBill (ShopID,PromotionID,TotalBill) select ShopID,PromotionPriceID,count(distinct TransactionID,ComputerID) from DummyPromotionDiscount where PromotionPriceID<>0 group by ShopID,PromotionPriceID", objCnn)
         objDB.sqlExecute("insert into DummyPromotionDiscountBill (ShopID,PromotionID,TotalBill) select ShopID,PromotionNPriceID,count(distinct TransactionID,ComputerID) from DummyPromotionDiscount where PromotionNPriceID<>0 AND OrderStatusID=5 group by ShopID,PromotionNPriceID", objCnn)
         objDB.sqlExecute("insert into DummyPromotionDiscountBill (ShopID,PromotionID,TotalBill) select ShopID,0,count(distinct TransactionID,ComputerID) from DummyPromotionDiscount where OtherPercentDiscount<>0 OR EachProductOtherDiscount<>0 group by ShopID", objCnn)
+        If PromotionID > 0 Then
+            Dim PromotionFilter As New MySqlCommand("delete from DummyPromotionDiscountSummary where PromotionID<>@PromotionID; delete from DummyPromotionDiscountBill where PromotionID<>@PromotionID", objCnn)
+            PromotionFilter.Parameters.AddWithValue("@PromotionID", PromotionID)
+            PromotionFilter.ExecuteNonQuery()
+        End If
         BillData = objDB.List("select SUM(TotalBill) As TotalBill,PromotionID from DummyPromotionDiscountBill group by PromotionID", objCnn)
 
 
@@ -134,7 +139,7 @@ Partial Public Class StReports
             strWh = strWh & " AND a.ShopID=" & ShopID.ToString
         End If
         strWh = strWh & " AND a.DocType=8 AND a.ReceiptID>0"
-        NumTemp = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+        NumTemp = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
         sSQL = "select count(distinct a.TransactionID,a.ComputerID) As TotalBill,SUM(b.Amount) As TotalPaid,m.MemberID,m.MemberCode,TRIM(CONCAT(m.MemberFirstName,' ',m.MemberLastName)) As MemberFullName from OrderTransaction a, PayDetail b, Members m" & _
                                     " where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND a.MemberDiscountID=m.MemberID AND a.MemberDiscountID>0 AND a.TransactionStatusID=2 " & strWh & " group by m.MemberID,m.MemberCode,m.MemberFirstName,m.MemberLastName order by SUM(b.Amount) DESC LIMIT 0," & TopData.ToString
         sSQL = "select count(distinct a.TransactionID,a.ComputerID) As TotalBill,SUM(a.ReceiptPayPrice) As TotalPaid,m.MemberID,m.MemberCode,  TRIM(CONCAT(m.MemberFirstName,' ',m.MemberLastName)) As MemberFullName from OrderTransaction a, Members m" & _

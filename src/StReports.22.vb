@@ -179,7 +179,7 @@ Partial Public Class StReports
 
                     closeStaff = ""
                     If Not IsDBNull(dtTable.Rows(i).Item("CloseStaff")) Then
-                        closeStaff += " (closed by: " + dtTable.Rows(i).Item("CloseStaff") + ")"
+                        closeStaff += " (closed by: " + System.Net.WebUtility.HtmlEncode(dtTable.Rows(i).Item("CloseStaff").ToString()) + ")"
                     Else
                         closeStaff += " (closed by: -)"
                     End If
@@ -200,7 +200,7 @@ Partial Public Class StReports
 
                     ''String Report For Open Bal
                     strReturnString = strReturnString.Append("<tr bgColor=""white"">")
-                    strReturnString = strReturnString.Append("<td colspan=""" + ColSpan.ToString + """ align=""left"" class=""smallText"">" + dtTable.Rows(i).Item("OpenStaff") + closeStaff + "</td>")
+                    strReturnString = strReturnString.Append("<td colspan=""" + ColSpan.ToString + """ align=""left"" class=""smallText"">" + System.Net.WebUtility.HtmlEncode(dtTable.Rows(i).Item("OpenStaff").ToString()) + closeStaff + "</td>")
 
                     For j = 0 To ColumnData.Rows.Count - 1
                         TotalVAT(j) = 0
@@ -272,6 +272,7 @@ Partial Public Class StReports
                             ShopName = ReceiptNo + ReceiptSuffix
                         End If
                     Else
+                        HyperLinkClass = If(dtTable.Rows(i).Item("TransactionStatusID") = 2, "smallText", "smallRedText")
                         LinkStartDate = DateTimeUtil.FormatDate(Day(dtTable.Rows(i).Item("SaleDate")), Month(dtTable.Rows(i).Item("SaleDate")), CType(dtTable.Rows(i).Item("SaleDate"), DateTime).ToString("yyyy", ci))
 
                         Dim d As New DateTime(CType(CType(dtTable.Rows(i).Item("SaleDate"), DateTime).ToString("yyyy", ci), Integer), Month(dtTable.Rows(i).Item("SaleDate")), Day(dtTable.Rows(i).Item("SaleDate")), 0, 0, 0)
@@ -357,7 +358,7 @@ Partial Public Class StReports
                                 HyperLinkClass = "smallRedText"
                             End If
 
-                            If dblGroupTotalAmount <> 0 Then
+                            If Unit <> 0 Then
                                 strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format(Unit, "##,##0.00") + "</td>")
                             Else
                                 strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + "-" + "</td>")
@@ -393,7 +394,7 @@ Partial Public Class StReports
                     strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format(dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - dblTotalDisc, "##,##0.00") + "</td>")
                     strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format(dtTable.Rows(i).Item("TransactionVATable") - dtTable.Rows(i).Item("TransactionVAT"), "##,##0.00") + "</td>")
                     strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format(dtTable.Rows(i).Item("TransactionVAT"), "##,##0.00") + "</td>")
-                    strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format((dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - dblTotalDisc) / dtTable.Rows(i).Item("TotalCustomer"), "##,##0.00") + "</td>")
+                    strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + If(dtTable.Rows(i).Item("TotalCustomer") <> 0, Format((dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - dblTotalDisc) / dtTable.Rows(i).Item("TotalCustomer"), "##,##0.00"), "-") + "</td>")
                     strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format((dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - dblTotalDisc) / dtTable.Rows(i).Item("TotalBill"), "##,##0.00") + "</td>")
 
                     dblBillAmount = dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - dblTotalDisc
@@ -436,7 +437,7 @@ Partial Public Class StReports
                         strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format(dtTable.Rows(i).Item("TransactionVATable") - dtTable.Rows(i).Item("TransactionVAT"), "##,##0.00") + "</td>")
                         strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format(dtTable.Rows(i).Item("TransactionVAT"), "##,##0.00") + "</td>")
                         strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format(dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") - dblTotalDisc + dtTable.Rows(i).Item("TransactionVAT"), "##,##0.00") + "</td>")
-                        strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format((dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") - dblTotalDisc) / dtTable.Rows(i).Item("TotalCustomer"), "##,##0.00") + "</td>")
+                        strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + If(dtTable.Rows(i).Item("TotalCustomer") <> 0, Format((dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") - dblTotalDisc) / dtTable.Rows(i).Item("TotalCustomer"), "##,##0.00"), "-") + "</td>")
                         strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format((dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") - dblTotalDisc) / dtTable.Rows(i).Item("TotalBill"), "##,##0.00") + "</td>")
 
                         dblBillAmount = dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") - dblTotalDisc + dtTable.Rows(i).Item("TransactionVAT")
@@ -446,7 +447,7 @@ Partial Public Class StReports
                         strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format(dtTable.Rows(i).Item("TransactionVATable") - dtTable.Rows(i).Item("TransactionVAT"), "##,##0.00") + "</td>")
                         strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format(dtTable.Rows(i).Item("TransactionVAT"), "##,##0.00") + "</td>")
                         strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format(dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - dblTotalDisc, "##,##0.00") + "</td>")
-                        strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format((dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - dblTotalDisc) / dtTable.Rows(i).Item("TotalCustomer"), "##,##0.00") + "</td>")
+                        strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + If(dtTable.Rows(i).Item("TotalCustomer") <> 0, Format((dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - dblTotalDisc) / dtTable.Rows(i).Item("TotalCustomer"), "##,##0.00"), "-") + "</td>")
                         strReturnString = strReturnString.Append("<td align=""right"" class=""" + HyperLinkClass + """>" + Format((dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - dblTotalDisc) / dtTable.Rows(i).Item("TotalBill"), "##,##0.00") + "</td>")
 
                         dblBillAmount = dblGroupTotalAmount + dtTable.Rows(i).Item("ServiceCharge") + dtTable.Rows(i).Item("ServiceChargeVAT") - dblTotalDisc
@@ -623,8 +624,8 @@ Partial Public Class StReports
             strReturnString = strReturnString.Append("<td align=""right"" class=""smallText"">" + Format(dblGrandTotalIncVAT, "##,##0.00") + "</td>")
         End If
 
-        strReturnString = strReturnString.Append("<td align=""right"" class=""smallText"">" + Format(dblGrandTotalExcVAT / grandTotalCustomer, "##,##0.00") + "</td>")
-        strReturnString = strReturnString.Append("<td align=""right"" class=""smallText"">" + Format(dblGrandTotalExcVAT / grandTotalBill, "##,##0.00") + "</td>")
+        strReturnString = strReturnString.Append("<td align=""right"" class=""smallText"">" + If(grandTotalCustomer <> 0, Format(dblGrandTotalExcVAT / grandTotalCustomer, "##,##0.00"), "-") + "</td>")
+        strReturnString = strReturnString.Append("<td align=""right"" class=""smallText"">" + If(grandTotalBill <> 0, Format(dblGrandTotalExcVAT / grandTotalBill, "##,##0.00"), "-") + "</td>")
 
         For i = 0 To PayTypeList.Rows.Count - 1
             If PayTypeList.Rows(i).Item("IsSale") = 1 Then

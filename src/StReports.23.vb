@@ -17,9 +17,11 @@ Partial Public Class StReports
         PrepaidDis = 0
         msg = msg.Append("<tr bgColor=""#ebebeb"">")
         msg = msg.Append("<td align=""right"" class=""smallText"">Sub Total</td>")
-        ' When the bill count is zero, this cell is left out and the row has one cell fewer.
+        ' When the bill count is zero, this cell shows a dash, so the row keeps its columns.
         If SubTotalBill > 0 Then
             msg = msg.Append("<td align=""right"" class=""smallText"">" & Format(SubTotalBill, "##,##0") & "</td>")
+        Else
+            msg = msg.Append("<td align=""right"" class=""smallText"">-</td>")
         End If
         msg = msg.Append("<td align=""right"" class=""smallText"">" & Format(SubTotalCustomer, "##,##0") & "</td>")
         For i = 0 To (ColumnData.Rows.Count - 1)
@@ -51,8 +53,8 @@ Partial Public Class StReports
         Else
             SubNetSale = SubTotalSale
         End If
-        msg = msg.Append("<td align=""right"" class=""smallText"">" & Format(SubTotalSale / SubTotalCustomer, "##,##0.00") & "</td>")
-        msg = msg.Append("<td align=""right"" class=""smallText"">" & Format(SubTotalSale / SubTotalBill, "##,##0.00") & "</td>")
+        msg = msg.Append("<td align=""right"" class=""smallText"">" & If(SubTotalCustomer <> 0, Format(SubTotalSale / SubTotalCustomer, "##,##0.00"), "-") & "</td>")
+        msg = msg.Append("<td align=""right"" class=""smallText"">" & If(SubTotalBill <> 0, Format(SubTotalSale / SubTotalBill, "##,##0.00"), "-") & "</td>")
         For i = 0 To (PayTypeList.Rows.Count - 1)
             ' A payment discount is shown after a slash, e.g. "1,000.00/50.00". It is added to
             ' PrepaidDis even when that payment's own cell shows "-".

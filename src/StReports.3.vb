@@ -70,7 +70,7 @@ Partial Public Class StReports
 
         Dim sql, sql2, sql21, sql3, sql4 As String
 
-        TempTableName = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+        TempTableName = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
         j = 0
         If PropertyInfo.Rows(0).Item("ImportDataToCopyTable") = 0 Then
             DBDateOri = ""

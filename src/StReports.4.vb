@@ -278,7 +278,7 @@ Partial Public Class StReports
             End If
         Next
 
-        If seq > 0 Then
+        If dtTable.Rows.Count > 0 Then
             'If Department Change
             strHTML = strHTML.Append("<tr bgColor=""" & StrBGColor & """>")
             strHTML = strHTML.Append("<td colspan=""4"" align=""right"" class=""" & SFont & """>Summary</td>")
@@ -394,7 +394,7 @@ Partial Public Class StReports
                 strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(grandSubTotalLessDiscount + totalService, "##,##0.00") & "</td>")
             Else
                 strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(CDbl(totalService) - dblVAT, "##,##0.00") & "</td>")
-                Dim dTableProductVAT As DataTable = objDB.List("select SUM(a.TransactionExcludeVAT) AS TotalVAT from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0 AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & SQl, objCnn)
+                Dim dTableProductVAT As DataTable = objDB.List("select IFNULL(SUM(a.TransactionExcludeVAT),0) AS TotalVAT from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0 AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & SQl, objCnn)
                 strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(dTableProductVAT.Rows(0).Item("TotalVAT") + dblVAT, "##,##0.00") & "</td>")
                 strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(grandSubTotalLessDiscount + totalService + dTableProductVAT.Rows(0).Item("TotalVAT"), "##,##0.00") & "</td>")
             End If

@@ -59,7 +59,7 @@ Partial Public Class StReports
                 TotalVATColspan = "3"
             End If
         Else
-            TotalVATColspan = "4"
+            TotalVATColspan = If(blnHaveDiscount, "7", "4")
         End If
         SummaryOutput = SummaryOutput & "<br><table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">"
 
@@ -205,6 +205,7 @@ Partial Public Class StReports
         PayTypeStatus = "smallText"
         'Credit Money 
         TotalCreditMoney = 0
+        FinalSaleAmount = grandTotalAfterVAT
         CreditMoneyBackOffice = 0
 
         If PayByCreditMoney.Rows.Count > 0 Then
@@ -265,7 +266,6 @@ Partial Public Class StReports
         End If
         SummaryOutput = SummaryOutput & "</table>"
 
-        FinalSaleAmount = grandTotalAfterVAT
         GrandTotalEC = grandTotalAfterVAT
 
         If ShowStatistics Then
@@ -394,20 +394,20 @@ Partial Public Class StReports
                 SummaryOutput = SummaryOutput & "<td align=""left"" class=""smallText"">Avg Per Customer</td>"
                 SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & Format(TotalCustomer, "##,##0.0") & " </td>"
                 SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & Format(grandTotalAfterVAT, "##,##0.00") & " </td>"
-                SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & Format(grandTotalAfterVAT / TotalCustomer, "##,##0.00") & "</td>"
+                SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & If(TotalCustomer <> 0, Format(grandTotalAfterVAT / TotalCustomer, "##,##0.00"), "-") & "</td>"
                 SummaryOutput = SummaryOutput & "</tr>"
                 SummaryOutput = SummaryOutput & "<tr>"
                 SummaryOutput = SummaryOutput & "<td align=""left"" class=""smallText"">Avg Per Bill</td>"
                 SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & Format(UsedBill, "##,##0.0") & " </td>"
                 SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & Format(grandTotalAfterVAT, "##,##0.0") & " </td>"
-                SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & Format(grandTotalAfterVAT / UsedBill, "##,##0.00") & "</td>"
+                SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & If(UsedBill <> 0, Format(grandTotalAfterVAT / UsedBill, "##,##0.00"), "-") & "</td>"
                 SummaryOutput = SummaryOutput & "</tr>"
                 If Not IsDBNull(TransactionQty.Rows(0).Item("totalQty")) Then
                     SummaryOutput = SummaryOutput & "<tr>"
                     SummaryOutput = SummaryOutput & "<td align=""left"" class=""smallText"">Avg Items Per Bill</td>"
                     SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & Format(UsedBill, "##,##0.0") & " </td>"
                     SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & Format(TransactionQty.Rows(0).Item("totalQty"), "##,##0.00") & " </td>"
-                    SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & Format(TransactionQty.Rows(0).Item("totalQty") / UsedBill, "##,##0.00") & "</td>"
+                    SummaryOutput = SummaryOutput & "<td align=""right"" class=""smallText"">" & If(UsedBill <> 0, Format(TransactionQty.Rows(0).Item("totalQty") / UsedBill, "##,##0.00"), "-") & "</td>"
                     SummaryOutput = SummaryOutput & "</tr>"
                 End If
                 SummaryOutput = SummaryOutput & "</table>"

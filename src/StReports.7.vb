@@ -43,21 +43,19 @@ Partial Public Class StReports
         SQLstr = SQLstr & " AND a.DocType=8"
         strField = " a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMinMaxTran", objCnn)
-        If dtPropInfo.Rows(0)("FrontSystemType") = 1 Then
-            If ShopID = 0 Then
-                objDB.sqlExecute("create table DummyMinMaxTran (ShopID int,ComputerID int, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
-                OrderlySQl = "select a.ShopID,a.CloseComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear,MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction a WHERE a.ReceiptID > 0 " & SQLstr & " group by a.ShopID,a.CloseComputerID"
-                objDB.sqlExecute("insert into DummyMinMaxTran " & OrderlySQl, objCnn)
-                OrderlySQl = "select a.ShopID,pl.ProductLevelName AS ShopName,a.CloseComputerID AS ComputerID,t.RegistrationNumber,e.ReceiptID,e.ReceiptMonth,e.ReceiptYear,e.MaxReceiptID,e.MaxReceiptMonth,e.MaxReceiptYear,DocumentTypeHeader,SUM(Round(a.TransactionVatable,2)) AS TransactionVatable,SUM(Round(a.TransactionVAT,2)) AS TransactionVAT" & _
-                " from ordertransaction a inner join (select a.ShopID,a.CloseComputerID As ComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear,MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction a WHERE a.ReceiptID > 0 " & SQLstr & " group by a.ShopID,a.CloseComputerID) e ON a.ShopID=e.ShopID AND a.CloseComputerID=e.ComputerID" & _
-                " inner join ComputerName t ON a.CloseComputerID=t.ComputerID inner join ProductLevel pl ON a.ShopID=pl.ProductLevelID left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND a.CloseComputerID=dt.ComputerID " & _
-                " where a.TransactionStatusID=2 AND a.ReceiptID > 0 AND dt.LangID=" & LangID.ToString & SQLstr & " group by a.ShopID,pl.ProductLevelName,a.CloseComputerID,t.RegistrationNumber Order By a.ShopID,a.CloseComputerID"
-            Else
-                OrderlySQl = "select a.SaleDate,a.CloseComputerID AS ComputerID,t.RegistrationNumber,e.ReceiptID,e.ReceiptMonth,e.ReceiptYear,e.MaxReceiptID,e.MaxReceiptMonth,e.MaxReceiptYear,DocumentTypeHeader,SUM(Round(a.TransactionVatable,2)) AS TransactionVatable,SUM(Round(a.TransactionVAT,2)) AS TransactionVAT" & _
-                " from ordertransaction a inner join (select a.SaleDate,a.CloseComputerID AS ComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear,MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction a WHERE a.ReceiptID > 0 " & SQLstr & " group by a.SaleDate,a.CloseComputerID) e ON a.SaleDate=e.SaleDate AND a.CloseComputerID=e.ComputerID" & _
-                " inner join ComputerName t ON a.CloseComputerID=t.ComputerID left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND a.CloseComputerID=dt.ComputerID " & _
-                " where a.TransactionStatusID=2 AND a.ReceiptID > 0 AND dt.LangID=" & LangID.ToString & SQLstr & " group by a.SaleDate,a.CloseComputerID,t.RegistrationNumber Order By a.SaleDate,a.CloseComputerID"
-            End If
+        If ShopID = 0 Then
+            objDB.sqlExecute("create table DummyMinMaxTran (ShopID int,ComputerID int, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
+            OrderlySQl = "select a.ShopID,a.CloseComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear,MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction a WHERE a.ReceiptID > 0 " & SQLstr & " group by a.ShopID,a.CloseComputerID"
+            objDB.sqlExecute("insert into DummyMinMaxTran " & OrderlySQl, objCnn)
+            OrderlySQl = "select a.ShopID,pl.ProductLevelName AS ShopName,a.CloseComputerID AS ComputerID,t.RegistrationNumber,e.ReceiptID,e.ReceiptMonth,e.ReceiptYear,e.MaxReceiptID,e.MaxReceiptMonth,e.MaxReceiptYear,DocumentTypeHeader,SUM(Round(a.TransactionVatable,2)) AS TransactionVatable,SUM(Round(a.TransactionVAT,2)) AS TransactionVAT" & _
+            " from ordertransaction a inner join (select a.ShopID,a.CloseComputerID As ComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear,MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction a WHERE a.ReceiptID > 0 " & SQLstr & " group by a.ShopID,a.CloseComputerID) e ON a.ShopID=e.ShopID AND a.CloseComputerID=e.ComputerID" & _
+            " inner join ComputerName t ON a.CloseComputerID=t.ComputerID inner join ProductLevel pl ON a.ShopID=pl.ProductLevelID left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND a.CloseComputerID=dt.ComputerID " & _
+            " where a.TransactionStatusID=2 AND a.ReceiptID > 0 AND dt.LangID=" & LangID.ToString & SQLstr & " group by a.ShopID,pl.ProductLevelName,a.CloseComputerID,t.RegistrationNumber Order By a.ShopID,a.CloseComputerID"
+        Else
+            OrderlySQl = "select a.SaleDate,a.CloseComputerID AS ComputerID,t.RegistrationNumber,e.ReceiptID,e.ReceiptMonth,e.ReceiptYear,e.MaxReceiptID,e.MaxReceiptMonth,e.MaxReceiptYear,DocumentTypeHeader,SUM(Round(a.TransactionVatable,2)) AS TransactionVatable,SUM(Round(a.TransactionVAT,2)) AS TransactionVAT" & _
+            " from ordertransaction a inner join (select a.SaleDate,a.CloseComputerID AS ComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear,MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction a WHERE a.ReceiptID > 0 " & SQLstr & " group by a.SaleDate,a.CloseComputerID) e ON a.SaleDate=e.SaleDate AND a.CloseComputerID=e.ComputerID" & _
+            " inner join ComputerName t ON a.CloseComputerID=t.ComputerID left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND a.CloseComputerID=dt.ComputerID " & _
+            " where a.TransactionStatusID=2 AND a.ReceiptID > 0 AND dt.LangID=" & LangID.ToString & SQLstr & " group by a.SaleDate,a.CloseComputerID,t.RegistrationNumber Order By a.SaleDate,a.CloseComputerID"
         End If
 
         dt = objDB.List(OrderlySQl, objCnn)
@@ -90,7 +88,7 @@ Partial Public Class StReports
         Dim MM, YY, MM2, YY2 As Integer
 
         SQLstr = ""
-        strTime = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString
+        strTime = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
         If Trim(GroupCode) <> "" Then
             SQLstr = SQLstr & " AND mg.MaterialGroupCode IN (" & GroupCode & ")"
         End If

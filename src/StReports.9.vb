@@ -57,9 +57,7 @@ Partial Public Class StReports
             For i = 0 To tmpdt.Rows.Count - 1
                 scanstr = scanstr + "," & tmpdt.Rows(i)("DocumentTypeID").ToString
             Next
-            If scanstr <> "" Then
-                WhereStr1 = WhereStr1 + " DocumentTypeID NOT IN (-999" & scanstr & ")"
-            End If
+            WhereStr1 = WhereStr1 + " DocumentTypeID NOT IN (-999" & scanstr & ")"
         ElseIf DocumentTypeGroupID = 0 Then
             WhereStr1 = WhereStr1 + " DocumentTypeID NOT IN (10)"
         ElseIf DocumentTypeGroupID = -99 Then
@@ -72,7 +70,7 @@ Partial Public Class StReports
         objDB.sqlExecute("Drop Table If Exists " & Document1, objCnn)
         objDB.sqlExecute("CREATE TABLE " & Document1 & " ( DocumentID int(11) NOT NULL default '0', ShopID int(11) NOT NULL default '0', VendorID int(11) NOT NULL default '0', VendorGroupID int(11) NOT NULL default '0', VendorShopID int(11) NOT NULL default '0', DocumentTypeID int(11) default NULL, DocumentYear smallint(6) default NULL, DocumentMonth tinyint(4) default NULL, DocumentNumber int(11) default NULL, DocumentDate datetime default NULL, InputBy int(11) NOT NULL default '0', UpdateBy int(11) NOT NULL default '0', ApproveBy int(11) NOT NULL default '0', VoidBy int(11) NOT NULL default '0', ReceiveBy int(11) NOT NULL default '0', DocumentStatus tinyint(4) NOT NULL default '0', InvoiceRef varchar(50) default NULL, DocumentIDRef int(11) NOT NULL default '0', DocIDRefShopID int(11) NOT NULL default '0', ProductLevelID int(11) NOT NULL default '0', ToInvID int(11) NOT NULL default '0', FromInvID int(11) NOT NULL default '0', IsSmallUnit tinyint(1) NOT NULL default '0', Remark text, TermOfPayment tinyint(4) NOT NULL default '0', DueDate datetime default NULL, DocumentHeader int(11) NOT NULL default '0', CreditDay smallint(6) NOT NULL default '0', InsertDate datetime default NULL, UpdateDate datetime default NULL, NewSend tinyint(1) NOT NULL default '0', CurrentAccessStaff int(11) NOT NULL default '0', MovementInStock smallint NOT NULL default '0', DocumentTypeName varchar(200) NULL, PRIMARY KEY  (DocumentID,ShopID), KEY DocumentTypeIndex (DocumentTypeID,ProductLevelID), KEY DocumentRefIndex (DocumentIDRef,DocIDRefShopID) )", objCnn)
         objDB.sqlExecute("INSERT INTO " & Document1 & " (DocumentID, ShopID, VendorID, VendorGroupID, VendorShopID, DocumentTypeID, DocumentYear, DocumentMonth, DocumentNumber, DocumentDate, InputBy, UpdateBy, ApproveBy, VoidBy, ReceiveBy, DocumentStatus, InvoiceRef, DocumentIDRef, DocIDRefShopID, ProductLevelID, ToInvID, FromInvID, IsSmallUnit, Remark, TermOfPayment, DueDate, DocumentHeader, CreditDay, InsertDate, UpdateDate, NewSend, CurrentAccessStaff, MovementInStock, DocumentTypeName) select b.DocumentID, b.ShopID, VendorID, VendorGroupID, VendorShopID, b.DocumentTypeID, DocumentYear, DocumentMonth, DocumentNumber, DocumentDate, InputBy, UpdateBy, ApproveBy, VoidBy, ReceiveBy, DocumentStatus, InvoiceRef, DocumentIDRef, DocIDRefShopID, ProductLevelID, ToInvID, FromInvID, IsSmallUnit, Remark, TermOfPayment, DueDate, DocumentHeader, CreditDay, InsertDate, UpdateDate, NewSend, CurrentAccessStaff, a.MovementInStock, a.DocumentTypeName from documenttype a, document b where a.DocumentTypeID=b.DocumentTypeID AND a.ShopID=b.ShopID AND b.DocumentStatus=2 AND b.DocumentDate >= " & StartDate & " AND b.DocumentDate < " & EndDate & SQL1, objCnn)
-        objDB.sqlExecute("delete from " & Document1 & " where " & WhereStr1, objCnn)
+        If WhereStr1 <> "" Then objDB.sqlExecute("delete from " & Document1 & " where " & WhereStr1, objCnn)
 
         CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
 
@@ -90,6 +88,7 @@ Partial Public Class StReports
         objDB.sqlExecute("insert into " & TableNameString & strSQL, objCnn)
 
         CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
+        tmpTable = objDB.List("select * from " & TableNameString, objCnn)
         DocumentByGroupReport = tmpTable
     End Function
     Function PromotionDiscountReport(ByRef SummaryPromotion As DataTable, ByVal ReportType As Integer, ByRef dtTable As DataTable, ByRef PromotionData As DataTable, ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal LangID As Integer, ByVal PromotionID As Integer, ByVal objCnn As MySqlConnection) As String
@@ -151,6 +150,11 @@ Partial Public Class StReports
         objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount) select ShopID,PromotionNPriceID,ProductID,ProductCode,ProductName,Amount,TotalRetailPrice/Amount,(TotalRetailPrice-TotalPrice) from DummyPromotionDiscount where PromotionNPriceID<>0 AND OrderStatusID=5", objCnn)
 
         objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount) select ShopID,0,ProductID,ProductCode,ProductName,Amount,TotalRetailPrice/Amount,(OtherPercentDiscount+EachProductOtherDiscount) from DummyPromotionDiscount where OtherPercentDiscount<>0 OR EachProductOtherDiscount<>0", objCnn)
+        If PromotionID > 0 Then
+            Dim PromotionFilter As New MySqlCommand("delete from DummyPromotionDiscountSummary where PromotionID<>@PromotionID", objCnn)
+            PromotionFilter.Parameters.AddWithValue("@PromotionID", PromotionID)
+            PromotionFilter.ExecuteNonQuery()
+        End If
         CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
 
         If ReportType = 1 Then
@@ -198,6 +202,7 @@ Partial Public Class StReports
         objDB.sqlExecute("DROP TABLE IF EXISTS " & ReturnCostTable & "_DummyProduct", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS " & ReturnCostTable & "_Product ", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS " & ReturnCostTable & "_StdCost ", objCnn)
+        Return True
     End Function
 
 

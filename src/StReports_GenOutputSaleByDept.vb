@@ -148,7 +148,7 @@ Partial Public Class StReports
                     ' shows 25.00%.
                     outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format((GroupRetailTotal / GrandSumRetailPriceShowExcludeFree) * 100, "##,##0.00") & "%</td>"
 
-                    outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format(GroupDeptTotal, "##,##0.00") & "</td>"
+                    outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format(GroupDeptTotal + GroupProfitDeptTotal, "##,##0.00") & "</td>"
                     outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format(DeptSaleTotal, "##,##0.00") & "</td>"
 
                     outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format((DeptSaleTotal / GrandSumRetailPriceShow) * 100, "##,##0.00") & "%</td>"
@@ -334,7 +334,7 @@ Partial Public Class StReports
             outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format(GroupRetailTotal, "##,##0.00") & "</td>"
             outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format((GroupRetailTotal / GrandSumRetailPriceShowExcludeFree) * 100, "##,##0.00") & "%</td>"
 
-            outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format(GroupDeptTotal, "##,##0.00") & "</td>"
+            outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format(GroupDeptTotal + GroupProfitDeptTotal, "##,##0.00") & "</td>"
             outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format(DeptSaleTotal, "##,##0.00") & "</td>"
             outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format((DeptSaleTotal / GrandSumRetailPriceShow) * 100, "##,##0.00") & "%</td>"
 
@@ -359,7 +359,7 @@ Partial Public Class StReports
             outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format(GrandSaleTotalRetailPrice, "##,##0.00") & "</td>"
             outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format((GrandSaleTotalRetailPrice / GrandSumRetailPriceShowExcludeFree) * 100, "##,##0.00") & "%</td>"
 
-            outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format(GrandDeptRetailTotal, "##,##0.00") & "</td>"
+            outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format(GrandDeptRetailTotal + GrandGroupProfitDeptTotal, "##,##0.00") & "</td>"
             outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format(GrandSumSalePrice, "##,##0.00") & "</td>"
             outputString = outputString & "<td align=""right"" class=""" & classFont & """>" & Format((GrandSumSalePrice / GrandSumRetailPriceShow) * 100, "##,##0.00") & "%</td>"
 
