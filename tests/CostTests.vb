@@ -62,6 +62,9 @@ Public Class CostTests
             Assert.Equal({"24.00", "24.00", "26.67%", "66.00"}, RowCells(linked, "2)").Skip(11).Take(4))
             Assert.Equal({"46.50", "33.21%"}, RowCells(linked, "Grand Total").Skip(9).Take(2))
             Assert.Equal({"46.50", "33.21%"}, RowCells(SaleCost(True, "'2027-02-01'", "'2027-03-01'"), "1)").Skip(11).Take(2))
+            ' A lunch box line of no quantity has no unit cost.
+            Scalar("update DummyTran set Amount=0 where ProductSetType=6")
+            Assert.Equal("-", RowCells(SaleCost(False, "'2027-02-01'", "'2027-03-01'"), "1)")(11))
         Finally
             Scalar("update Property set CostingType=-1")
         End Try
@@ -73,5 +76,6 @@ Public Class CostTests
         Assert.Equal({"D01", "Rice", "48.57", "3.5", "53.85%", "170.00"}, RowCells(html, "1)").Skip(1).Take(6))
         Assert.Equal({"36.00", "21.18%", "134.00", "78.82%"}, RowCells(html, "1)").Skip(11).Take(4))
         Assert.Equal({"Grand Total", "6.5", "100.00%"}, RowCells(html, "Grand Total").Take(3))
+        Assert.Equal(0L, Scalar("select count(*) from information_schema.tables where table_schema=database() and table_name like 'flexible%'"))
     End Sub
 End Class

@@ -30,6 +30,11 @@ Public Class ProductSalesTests
         Assert.Equal({"Grand Total", "6.5", "100.00%", "350.00"}, RowCells(html, "Grand Total").Take(4))
         Assert.Equal(340, grandTotal)
         Assert.Equal({"Voided Bills", "1.0", "50.00"}, RowCells(html, "Voided Bills"))
+        ' Shop three adds VAT on top and closed no bill in November.
+        Reports.SaleReportByProduct(html, grandTotal, vat, True, "#eee", "#ccc", "3", 0, November, December, Table(ByProductSql.Replace("where", "where ShopID=3 AND")),
+            Payments(November, December), Table("select * from PayByCreditMoney"), "", "", Cnn)
+        Assert.DoesNotContain("NaN", html)
+        Assert.Contains(">0.00</td></tr></table>", html)
     End Sub
 
     <Fact>
@@ -45,6 +50,11 @@ Public Class ProductSalesTests
         Assert.Equal({"Food"}, Column(grouped, "ProductGroupName"))
         Reports.GenOutputSaleByDept(output, grandTotal, vat, True, "#eee", "#ccc", grouped, payments, credit, 2, November, December, Cnn)
         Assert.Equal({"1.5", "100.00%", "70.00"}, RowCells(output, "D01").Skip(2).Take(3))
+        ' A promotion price below retail (120 to 110) counts in the discount of the row, the group and the grand total.
+        Dim promoted = Table("select 'G01' AS ProductGroupCode, 'Food' AS ProductGroupName, 'D01' AS ProductDeptCode, 'Rice' AS ProductDeptName, 2.0 AS Amount, 120.0 AS TotalRetailPrice, " &
+            "110.0 AS TotalPrice, 100.0 AS SalePrice, 0 AS MemberDiscount, 0 AS StaffDiscount, 0 AS CouponDiscount, 0 AS OtherPercentDiscount, 0 AS EachProductOtherDiscount, 0 AS VoucherDiscount, 10 AS PricePromotionDiscount")
+        Reports.GenOutputSaleByDept(output, grandTotal, vat, False, "#eee", "#ccc", promoted, payments, credit, 0, November, December, Cnn)
+        Assert.Equal({"30.00", "30.00", "30.00"}, {RowCells(output, "D01")(6), RowCells(output, "Total for Food")(5), RowCells(output, "Grand Total")(5)})
     End Sub
 
     <Fact>

@@ -20,6 +20,8 @@ Public Class PromotionMemberTests
         Assert.Equal({"Shop One:P002:2.0000"}, Rows(promotions, "ShopName", "ProductCode", "Amount").Take(1))
         Reports.PromotionDiscountReport(summary, 0, lines, promotions, November, May, 0, 1, 0, Cnn)
         Assert.Equal({"G02"}, Rows(promotions, "ProductGroupCode").Distinct())
+        Reports.PromotionDiscountReport(summary, 1, lines, promotions, November, May, 0, 1, 2, Cnn)
+        Assert.Equal({Discounts(1)}, Rows(summary, "PromotionID", "PromotionName", "Discount"))
     End Sub
 
     <Fact>
@@ -72,6 +74,7 @@ Public Class PromotionMemberTests
         Finally
             Scalar("update Property set FrontSystemType=0")
         End Try
+        Assert.Equal({"1:1:149.53", "2:3:102.80"}, Rows(Reports.SaleVATReports(November, December, 1, 1, 0, Cnn), "ReceiptID", "MaxReceiptID", "TransactionVatable"))
         Assert.Equal({"FTI:7:Acme Ltd:110.0000:RC:2:S01"}, Rows(Reports.FullTaxReports(November, December, 0, 1, Cnn),
             "DocumentTypeHeader", "ReceiptID", "InvoiceName", "PaymentAmount", "RefDocumentTypeHeader", "RefReceiptID", "ProductLevelCode"))
     End Sub

@@ -87,6 +87,12 @@ Public Class SaleByGroupTests
         Assert.Contains("FTI2611/00007", html)
         Assert.Equal({"Sub Total", "1", "2", "100.00", "60.00", "160.00"}, RowCells(html, "Sub Total").Take(6))
         Assert.Contains("Bob Roy (closed by: Ann Lee) Terminal: REG-0001", html)
+        Scalar("update Staffs set StaffLastName='<i>Lee' where StaffFirstName='Ann'")
+        Try
+            Assert.Contains("(closed by: Ann &lt;i&gt;Lee)", SaleByGroup(1, 1, main, payData, ccData, voids))
+        Finally
+            Scalar("update Staffs set StaffLastName='Lee' where StaffFirstName='Ann'")
+        End Try
     End Sub
 
     <Fact>

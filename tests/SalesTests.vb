@@ -36,6 +36,32 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub SaleReportsAllKeepsTheCustomerCellsWhenNoBillHasCustomers()
+        Scalar("update DummyTran set NoCustomer=0")
+        Dim html = SalesAll(True, 0)
+        Assert.Equal({"0", "-"}, RowCells(html, "Shop One").Skip(13).Take(2))
+        Assert.Equal({"0", "-"}, RowCells(html, "Summary").Skip(13).Take(2))
+    End Sub
+
+    <Fact>
+    Public Sub SaleReportByDateInReceiptModeWithoutADepositHeaderAndTheSummaryWithCreditMoney()
+        Dim payments = Table("select PayTypeID, PayTypeName, SUM(PaidAmount) AS TotalPay, 0 AS TotalPayDiscount, SUM(PaymentVAT) AS TotalVAT, IsSale, IsVAT, IsOtherReceipt from DummyTranPayment where TransactionStatusID=2 group by PayTypeID, PayTypeName, IsSale, IsVAT, IsOtherReceipt")
+        Dim credit = Table("select 50.0 AS TotalPay, 3.27 AS TotalVAT, 1 AS PayTypeID, 'Cash' AS PayTypeName")
+        Scalar("insert into DocumentType (DocumentTypeID, ShopID, ComputerID, LangID, DocumentTypeName) values (35, 1, 0, 1, 'Deposit')")
+        Try
+            Dim html = Reports.SaleReportByDate(New DataSet, "#eee", "#ccc", 1, 0, November, December, Table("select 0 AS TotalCustomer from DummyTran where 0=1"),
+                payments, credit, Table("select * from PayType where 0=1"), payments, False, True, False, Cnn)
+            Assert.Equal({"0", "-"}, RowCells(html, "Summary").TakeLast(2))
+        Finally
+            Scalar("delete from DocumentType where DocumentTypeID=35")
+        End Try
+        ' The final sale amount carries the credit money paid in the period.
+        Dim finalSale As Double
+        Reports.SaleReportSummary(finalSale, "#eee", "#ccc", 0, 0, November, December, 0, 340, 0, payments, credit, New Double(7) {}, False, False, "", "", Cnn)
+        Assert.Equal(390, finalSale)
+    End Sub
+
+    <Fact>
     Public Sub SaleReportsAllByWeekdayAndByHour()
         Dim byDay = SalesAll(False, 1)
         Assert.Equal({"2", "230.00"}, RowCells(byDay, "Monday").Skip(1).Take(2))
