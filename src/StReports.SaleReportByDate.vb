@@ -126,14 +126,14 @@ Partial Public Class StReports
         ' default prefix and type 35 is used for DocType 35 rows.
         If DisplayReceipt = True Then
             Dim dtHeader As DataTable
-            dtHeader = GetDocType(1, 0, 8, 1, objCnn)
+            dtHeader = GetDocType(POSMySQL.GlobalsUtil.POSDocType.ReprintReceipt, POSMySQL.GlobalsUtil.POSDocumentType.AllDocOnline, 8, 1, objCnn)
             If dtHeader.Rows.Count > 0 Then
                 If Not IsDBNull(dtHeader.Rows(0)("DocumentTypeHeader")) Then
                     ReceiptHeader = CStr(dtHeader.Rows(0)("DocumentTypeHeader"))
                 End If
             End If
             Dim dtHeader35 As DataTable
-            dtHeader35 = GetDocType(1, 0, 35, 1, objCnn)
+            dtHeader35 = GetDocType(POSMySQL.GlobalsUtil.POSDocType.ReprintReceipt, POSMySQL.GlobalsUtil.POSDocumentType.AllDocOnline, 35, 1, objCnn)
             If dtHeader35.Rows.Count > 0 Then
                 If Not IsDBNull(dtHeader35.Rows(0)("DocumentTypeHeader")) Then SaveFullReceiptNumber = CStr(dtHeader35.Rows(0)("DocumentTypeHeader"))
 
@@ -286,14 +286,14 @@ Partial Public Class StReports
             ElseIf dtTable.Columns.Contains("TransactionID") Then
                 Dim RcHead1 As String
                 RcHead1 = ""
-                ' The receipt prefix comes from the row's own header for DocType 37 or when
-                ' FrontSystemType is 1. It comes from the type 35 header for DocType 35, and from
+                ' The receipt prefix comes from the row's own header for a sale invoice (DocType 37) or
+                ' in bakery mode. It comes from the type 35 header for DocType 35, and from
                 ' the type 8 header for everything else.
-                If dtTable.Rows(dtRow)("DocType") = 37 Then
+                If dtTable.Rows(dtRow)("DocType") = POSMySQL.GlobalsUtil.POSDocumentType.Sale_INV Then
                     If Not IsDBNull(dtTable.Rows(dtRow)("DocumentTypeHeader")) Then
                         RcHead1 = dtTable.Rows(dtRow)("DocumentTypeHeader")
                     End If
-                ElseIf dtPro.Rows(0)("FrontSystemType") = 1 Then
+                ElseIf dtPro.Rows(0)("FrontSystemType") = Configuration.FrontSystemType.Bakery_mode Then
                     If Not IsDBNull(dtTable.Rows(dtRow)("DocumentTypeHeader")) Then
                         RcHead1 = dtTable.Rows(dtRow)("DocumentTypeHeader")
                     End If
@@ -674,7 +674,7 @@ Partial Public Class StReports
                 TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & SubSql & "</a></td>")
             ElseIf PayTypeList.Rows(i)("PayTypeID") = 3 Then
                 TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=3&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & SubSql & "</a></td>")
-            ElseIf PayTypeList.Rows(i)("PayTypeID") = 9 Then
+            ElseIf PayTypeList.Rows(i)("PayTypeID") = POSMySQL.GlobalsUtil.PayType.Foc Then
                 TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=9&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & SubSql & "</a></td>")
             Else
                 TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(TotalPay(i), "##,##0.00") & SubSql & "</td>")
