@@ -155,7 +155,6 @@ Partial Public Class StReports
         Dim Str_SelectQuery As String
         Dim SStr_Sql As String
         Dim FixTableName As String
-        Dim return_DT As DataTable
         Dim TempTblName() As String = New String() {Now.Year.ToString, Now.Month.ToString, Now.Day.ToString, Now.Hour.ToString, Now.Minute.ToString, Now.Second.ToString, Now.Millisecond.ToString}
         FixTableName = String.Concat(TempTblName)
         Dim LimitLine, ProductName As String

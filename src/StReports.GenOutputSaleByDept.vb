@@ -11,7 +11,6 @@ Partial Public Class StReports
         ' variable starts empty.
         outputString = ""
         Dim strCondition As String
-        Dim strSaleDate As String
         Dim ProductGroupCode As String
         Dim ProductName As String
         Dim intCounter As Integer
@@ -19,60 +18,36 @@ Partial Public Class StReports
         ' This array has eight slots, 0 to 7. Slots 0 to 6 are filled here and passed to the
         ' summary.
         Dim MatrixValue(7) As Double
-        Dim ProductGroupName As String
-        Dim ProductDeptName As String
-        Dim totalProfit As Double
         Dim TotalLoss As Double
         Dim amount As Double
-        Dim sumSalePrice As Double
-        Dim sumRetailPrice As Double
         Dim GroupSaleTotal As Double
         Dim DeptSaleTotal As Double
         Dim AmountTotal As Double
         Dim TotalGrandSaleTotal As Double
-        Dim GrandSaleTotal As Double
         Dim GroupDeptTotal As Double
         Dim GroupRetailTotal As Double
         Dim GroupProfitDeptTotal As Double
-        Dim GroupLossDeptTotal As Double
-        Dim SumRetailPriceShowExcludeFree As Double
         Dim GroupSummaryTotal As Double
         Dim GroupAmount As Double
         Dim SaleByDeptTotalRetailPrice As Double
         Dim GrandSumSalePrice As Double
-        Dim GrandTotalProfit As Double
-        Dim GrandTotalLoss As Double
         Dim GrandDeptRetailTotal As Double
         Dim GrandGroupProfitDeptTotal As Double
-        Dim GrandGroupLossDeptTotal As Double
-        Dim GrandSummaryTotal As Double
         Dim GrandAmount As Double
-        Dim GrandDeptProductTotal As Double
-        Dim GrandGroupProductTotal As Double
         Dim GrandSaleTotalRetailPrice As Double
         Dim GrandTotalSumSalePrice As Double
-        Dim GroupSumSalePrice As Double
-        Dim PromotionDisc As Double
-        Dim RetailPrice As Double
         Dim SumRetailPriceShow As Double
         Dim GrandSumRetailPriceShowExcludeFree As Double
         Dim GrandSumRetailPriceShow As Double
-        Dim GrandAmount1 As Double
 
-        Dim PromotionDisc1 As Double
         Dim SalePrice1 As Double
-        Dim RetailPrice1 As Double
-        Dim SumAmount As Double
         Dim BackgroundColor As String
         Dim pref As New BackOfficeClass.Configuration.CPreferences
         Dim PropertyInfo As DataTable
-        Dim senderId, sendShopName As String
 
         Dim discAmout As Double
 
         Dim AmountHead As Double
-        Dim Budgetsale As Double
-        Dim dbBudget As Double
 
         Dim TotalRetailPrice As Double
 

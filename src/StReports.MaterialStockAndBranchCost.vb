@@ -127,10 +127,8 @@ Partial Public Class StReports
     Public Function StockCardAllReport(ByRef dtTable As DataTable, ByRef MaterialTable As DataTable, ByVal TableNameString As String, ByVal ShopData As DataTable, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal OrderParam As String, ByVal objCnn As MySqlConnection) As String
 
         Dim BCString As String = ""
-        Dim StandardProfitLoss As Integer
-        Dim ProfitLossAccountValueID As Integer
         Dim cnt As Integer
-        Dim PeriodEndDate, PeriodStartDate, StartPeriod As String
+        Dim PeriodEndDate, StartPeriod As String
         Dim EndingDate As String
         Dim SMonth, EMonth As Integer
         Dim SYear, EYear As Integer
@@ -153,7 +151,6 @@ Partial Public Class StReports
 
         EndingDate = DateTimeUtil.CurrentDateTime
 
-        Dim StartDate, EndDate, ProfitLossAccount As String
 
         ProdInfoTable = objDB.List("select * from Property", objCnn)
 
@@ -200,17 +197,13 @@ Partial Public Class StReports
 
         Dim WhereClause As String
         Dim BCString As String = ""
-        Dim StandardProfitLoss As Integer
-        Dim ProfitLossAccountValueID As Integer
         Dim cnt As Integer
-        Dim PeriodEndDate, PeriodStartDate, StartPeriod As String
+        Dim PeriodEndDate, StartPeriod As String
         Dim SMonth, EMonth, PreMonth As Integer
         Dim SYear, EYear, PreYear As Integer
         Dim ShopIDStr As String
         Dim ProdTable As DataTable
-        Dim SqlStatement, StartDateStr, EndDateStr, GenStartDateTime As String
-        Dim tmpDocGroupTableName As String
-        Dim tmpDocGroupValueTableName As String
+        Dim StartDateStr, EndDateStr, GenStartDateTime As String
 
         WhereClause = ""
         If Trim(ListType) <> 0 Then

@@ -16,7 +16,7 @@ Partial Public Class StReports
                                       ByVal LangID As Integer, _
                                       ByRef grandTotalServiceCharge As Double, _
                                       ByVal objCnn As MySqlConnection) As DataTable
-        Dim strSQL, strGroupBy, strOrderBy As String
+        Dim strSQL, strGroupBy As String
         Dim strWhere, strHaving As String
         Dim dt As DataTable
         strWhere = ""
@@ -74,7 +74,7 @@ Partial Public Class StReports
                                           ByVal MemberID As Integer, _
                                           ByVal LangID As Integer, _
                                           ByVal objCnn As MySqlConnection) As DataTable
-        Dim strSQL, strGroupBy, strOrderBy As String
+        Dim strSQL, strGroupBy As String
         Dim strWhere, strHaving As String
         Dim dt As DataTable
         strWhere = ""
@@ -175,11 +175,10 @@ Partial Public Class StReports
         Dim strNewShopID As String
         Dim DTResult As DataTable
         Dim DTPayTypeReceipt As DataTable
-        Dim strDayCloseIDList, strGroupDayCloseIDList, strSQL As String
+        Dim strGroupDayCloseIDList, strSQL As String
         Dim strPayTypeSQL, strCCTypeSQL, strVoidSQL As String
         Dim i As Integer
         Dim blnProductGroupMapping As Boolean
-        Dim DTProductGroupMapping As DataTable
         Dim ProductGroupMapping As Boolean = False
         Dim strGroup As String
         Dim ClsReportP As New BackOfficeClass.Configuration.CPreferences

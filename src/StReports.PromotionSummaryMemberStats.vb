@@ -34,11 +34,7 @@ Partial Public Class StReports
         Dim TotalAmount As Double
         Dim TotalPrice As Double
         Dim TotalDiscount As Double
-        Dim LastDate As Date
-        Dim TranTime As Date
-        Dim TotalBill As Integer
         Dim dt2 As DataTable
-        Dim FullShopID As String
         FixShop = ""
         CurrentTime = DateTimeUtil.CurrentDateTime()
 
@@ -106,9 +102,6 @@ Partial Public Class StReports
     Public Function MemberStatByMonth(ByRef MemberData As DataTable, ByRef BillData As DataTable, ByVal ShopID As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal objCnn As MySqlConnection) As String
         Dim strWh As String = ""
         Dim sSQL As String
-        Dim CurrentTime As String
-        Dim LastDate As Date
-        Dim TranTime As Date
         Dim JustTemp As String = ""
         If StartDate <> "" And EndDate <> "" Then
             strWh = strWh & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
@@ -171,9 +164,6 @@ Partial Public Class StReports
     Public Function MemberStatistics(ByRef dtTable As DataTable, ByVal ReportType As Integer, ByVal ShopID As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal objCnn As MySqlConnection) As String
         Dim strWh As String = ""
         Dim sSQL As String
-        Dim CurrentTime As String
-        Dim LastDate As Date
-        Dim TranTime As Date
         Dim JustTemp As String = ""
 
         If StartDate <> "" And EndDate <> "" Then

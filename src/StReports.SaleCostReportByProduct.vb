@@ -10,17 +10,15 @@ Imports MySql.Data.MySqlClient
 Partial Public Class StReports
 
     Public Function SaleCostReportByProduct(ByRef PayTypeList As DataTable, ByRef outputString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByRef GraphData As DataSet, ByVal ShowSummary As Boolean, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal ViewOption As Integer, ByVal ReportByBill As Boolean, ByVal ReportByProduct As Boolean, ByVal ReportByTime As Boolean, ByVal GroupByParam As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal TransactionID As Integer, ByVal ComputerID As Integer, ByVal DisplaySummary As Boolean, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As String
-        Dim SQL As String, j, i As Integer
+        Dim SQL As String, j As Integer
         Dim objRs As DataTable
         Dim SQLExtend As String = ""
         Dim DefaultDayEndTime As String
         Dim EnableNotInRevenue As Boolean
         '---- Cost Information
         Dim CostTable As String
-        Dim DocTypeTable As String
         Dim FlexibleOrderTable As String
         Dim FlexibleQuantityTable As String
-        Dim UniqueIDModifier As String
         Dim WhereExtend As String = ""
 
         DefaultDayEndTime = ""

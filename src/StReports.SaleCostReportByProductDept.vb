@@ -10,8 +10,8 @@ Partial Public Class StReports
         Dim ShopStringSQL As String
         Dim DummyTable As String
 
-        Dim RS, ShopString, PayTypeString As DataTable
-        Dim i, StartTime, Delayer As Integer
+        Dim RS As DataTable
+        Dim i As Integer
         Dim SQL As String
         Dim WhereString As String = ""
         Dim TimeFilter As String
@@ -22,8 +22,6 @@ Partial Public Class StReports
         Dim CostingType As Integer
         Dim EnableNotInRevenue As Boolean
         Dim ShopListString As String = ""
-        Dim j As Integer
-        Dim OrderString As String
         Dim RandomKey As String
         Dim tmpSQL As String
         Dim DummyGroupOrdering, DummyDeptOrdering As String

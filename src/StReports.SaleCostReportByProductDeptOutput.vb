@@ -18,28 +18,16 @@ Partial Public Class StReports
         Dim ProductGroupCode As String
         Dim groupCode As String
         Dim deptCode As String = ""
-        Dim ProductDeptTotal, ProductDeptVAT, SubVATTotal, VATCodeTotal As Double
-        Dim ProductDeptTotalIn, ProductDeptVATIn, SubVATTotalIn, VATCodeTotalIn As Double
-        Dim ProductDeptTotalEx, ProductDeptVATEx, SubVATTotalEx, VATCodeTotalEx As Double
 
-        Dim SubDeptCostTotal, SaleAmountTotal As Double
-        Dim TotalProductSalePrice, SalePriceTotal, SalePriceTotalRatio As Double
-        Dim CostTotal, CostTotalRatio, SubCostTotal As Double
-        Dim SubTotalProductSalePrice, SubTotalProductSalePriceRatio As Double
-        Dim SubSaleAmountTotal As Double
+        Dim TotalProductSalePrice As Double
+        Dim SubCostTotal As Double
         Dim GrandCostTotal, GrandSaleAmountTotal As Double
-        Dim GrandTotalProductSalePrice, GrandTotalProductSalePriceRatio As Double
+        Dim GrandTotalProductSalePrice As Double
         Dim GrandTotalProductRetailPrice As Double = 0
-        Dim GrayTotalProductSalePrice, GrayTotalProductSalePriceRatio As Double
-        Dim GrayTotalProductRetailPrice, GrayTotalProductRetailPriceRatio As Double
-        Dim GrayTotalProductCost, GrayTotalProductCostRatio, GrayTotalProductGP As Double
         Dim GrayTotalProductOtherDisc As Double
-        Dim SubTotalProductRetailPrice, SubTotalProductRetailPriceRatio As Double
-        Dim SubTotalProductCost, SubTotalProductCostRatio, SubTotalProductGP As Double
+        Dim SubTotalProductRetailPrice As Double
         Dim TotalProductRetailPrice, TotalProductCost As Double
-        Dim ProductDiscount As Double
         Dim ProductOtherDisc As Double = 0
-        Dim ProductEachCostTotal As Double
         Dim ProductGrayTotalOtherDisc As Double = 0
         Dim SaleAmount As Double = 0
         Dim TotalMemberDiscount As Double = 0
@@ -72,7 +60,6 @@ Partial Public Class StReports
         Dim GrandCostTotalInTax As Double = 0
         Dim GrayTotalGP As Double = 0
         Dim ProductEachGP As Double = 0
-        Dim GpPercent As String
         Dim VoucherDisc As Double = 0
         Dim CompositeDisc As Double = 0
         Dim rowCount As Integer = 1
@@ -97,12 +84,8 @@ Partial Public Class StReports
 
         Dim TotalSaleQty As Double = 0
         Dim TotalProductRetailPriceRatio As Double = 0
-        Dim MemberDiscount As Double
         Dim TotalSale2 As Double = 0
-        Dim itemPerDept As Integer
         Dim tmpProductGroup2Qty As Double = 0
-        Dim itemPerSubDept As Integer
-        Dim Color, ProductDeptName As String
         Dim i As Integer
         ' The first pass builds report-wide totals before any row is written, because every
         ' share column divides by them. Amount, SalePrice and TotalRetailPrice are summed

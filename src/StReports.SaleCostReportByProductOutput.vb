@@ -28,12 +28,6 @@ Partial Public Class StReports
         Dim strOutput As String
         Dim temp1 As Double = 0
         Dim temp2 As Double = 0
-        Dim temp3 As Double
-        Dim temp4 As Double
-        Dim tempDisc As Double
-        Dim tempBills As Double
-        Dim tempProfit As Double
-        Dim tempPercentProfit As Double
         Dim TempAmt As Double
         Dim SubTotalAmount As Double = 0
         Dim SubTotalWastes As Double = 0
