@@ -108,8 +108,8 @@ Partial Public Class StReports
             MM2 = SelMonth + 1
             YY2 = SelYear
         End If
-        sqlDate = DateTimeUtil.FormatDate(CStr(1), CStr(MM), CStr(YY))
-        sqlDate2 = DateTimeUtil.FormatDate(CStr(1), CStr(MM2), CStr(YY2))
+        sqlDate = DateTimeUtil.FormatDate(1, MM, YY)
+        sqlDate2 = DateTimeUtil.FormatDate(1, MM2, YY2)
 
         SQLstr0 = "(select 0 AS Ordering, 0 AS DocumentTypeGroupID,'Beginning' AS GroupHeader,ProductID As MaterialID,UnitSmallAmount As NetSmallAmount,UnitSmallAmount AS TotalAmount,ProductNetPrice, dt.CalculateStandardProfitLoss " & _
         "FROM document aa, docdetail bb, documenttype dt where aa.DocumentID=bb.DocumentID AND aa.ShopID=bb.ShopID AND aa.DocumentTypeID=10  " & _
@@ -187,7 +187,7 @@ Partial Public Class StReports
 
         strDebug = strDebug & "<br>" & DateTimeUtil.CurrentDateTime
 
-        CostInfo.MaterialStdCost("DummyMaterialStandardCost_For_Stock_" & strTime, SelMonth, SelYear, ShopID, CType(objCnn, MySqlConnection))
+        CostInfo.MaterialStdCost("DummyMaterialStandardCost_For_Stock_" & strTime, SelMonth, SelYear, ShopID, objCnn)
 
         strDebug = strDebug & "<br>" & DateTimeUtil.CurrentDateTime
 

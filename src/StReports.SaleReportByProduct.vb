@@ -390,10 +390,10 @@ Partial Public Class StReports
             strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(grandTotalTotalPrice - DeptTotalServiceDis - GrandTotalInTotalDiscount, "##,##0.00") & "</td>")
             grandSubTotalLessDiscount = grandTotalTotalPrice - DeptTotalServiceDis - GrandTotalInTotalDiscount
             If strVATType = "V" Then
-                strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(CDbl(totalService), "##,##0.00") & "</td>")
+                strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(totalService, "##,##0.00") & "</td>")
                 strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(grandSubTotalLessDiscount + totalService, "##,##0.00") & "</td>")
             Else
-                strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(CDbl(totalService) - dblVAT, "##,##0.00") & "</td>")
+                strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(totalService - dblVAT, "##,##0.00") & "</td>")
                 Dim dTableProductVAT As DataTable = objDB.List("select IFNULL(SUM(a.TransactionExcludeVAT),0) AS TotalVAT from  ordertransaction a WHERE TransactionStatusID=2 AND ReceiptID > 0 AND SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & SQl, objCnn)
                 strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(dTableProductVAT.Rows(0).Item("TotalVAT") + dblVAT, "##,##0.00") & "</td>")
                 strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & Format(grandSubTotalLessDiscount + totalService + dTableProductVAT.Rows(0).Item("TotalVAT"), "##,##0.00") & "</td>")
