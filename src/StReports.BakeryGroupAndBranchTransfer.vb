@@ -16,22 +16,8 @@ Partial Public Class StReports
 
         Dim Str_CriteriaForDetail As String = ""
         Dim Str_CriteriaForVoid As String = ""
-        Dim Str_CriteriaForSum As String = ""
-        Dim copyTableName As String
         Dim Query_String As String
         Dim return_DT As DataTable
-        Dim DummyCode As String = ""
-        Dim sPref As New BackOfficeClass.Configuration.CPreferences
-        Dim sPrefDT As DataTable = sPref.PropertyInfo(1, objCnn)
-
-        If sPrefDT.Rows(0)("ImportDataToCopyTable") = 1 Then
-            For Count As Integer = 1 To 4 - Len(ShopID.ToString)
-                DummyCode &= "0"
-            Next
-            copyTableName = DummyCode & ShopID.ToString
-        Else
-            copyTableName = ""
-        End If
 
         If TransactionID > 0 And ComputerID > 0 Then
             Str_CriteriaForDetail &= " AND ( a.TransactionID = " & TransactionID.ToString & " AND a.ComputerID = " & ComputerID.ToString & ")"
@@ -40,18 +26,15 @@ Partial Public Class StReports
         If ShopID > 0 Then
             Str_CriteriaForDetail = Str_CriteriaForDetail & " AND a.ShopID IN (" & ShopID.ToString & ")"
             Str_CriteriaForVoid = Str_CriteriaForVoid & " AND ShopID IN (" & ShopID.ToString & ")"
-            Str_CriteriaForSum = Str_CriteriaForSum & " AND a.ShopID IN (" & ShopID.ToString & ")"
         End If
 
         If StartDate <> "" And EndDate <> "" Then
             Str_CriteriaForDetail = Str_CriteriaForDetail & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
             Str_CriteriaForVoid = Str_CriteriaForVoid & " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
-            Str_CriteriaForSum = Str_CriteriaForSum & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
 
         If Trim(Str_CriteriaForVoid) = "" Then
             Str_CriteriaForVoid = " AND 0=1"
-            Str_CriteriaForSum = " AND 0=1"
         End If
 
         ' *** Main Query *** 
@@ -106,7 +89,6 @@ Partial Public Class StReports
                             ByVal EndDate As String, ByVal LangID As Integer, ByVal OrderByString As String, ByVal objCnn As MySqlConnection) As DataTable
         Dim str_Sql, str_Criteria As String
         Dim TotalStock_DT As DataTable
-        Dim SelectString As String = ""
 
         str_Criteria = ""
         If StartDate <> "" And EndDate <> "" Then
@@ -122,8 +104,6 @@ Partial Public Class StReports
             str_Criteria = str_Criteria & " AND a.MaterialDeptCode IN (" & DeptCode & ")"
         End If
 
-        Dim strTrack As String = ""
-        strTrack &= "<br>" & DateTimeUtil.CurrentDateTime
         str_Sql = " select * from (" & _
                   "select 1 As Property,a.ShopCode,a.ShopName,a.MaterialCode,a.MaterialName,pl.ProductLevelCode As ShopCode2,pl.ProductLevelName As ShopName2,a.MaterialDeptCode," & _
                   "a.UnitSmallID,a.MaterialID,a.UnitSmallName,a.Remark,SUM(UnitSmallAmount) As TotalQty from dummydocument a left outer join ProductLevel pl ON a.FromInvID=pl.ProductLevelID" & _
@@ -134,7 +114,6 @@ Partial Public Class StReports
                   " where a.DocumentStatus=2 AND a.ToInvID NOT IN (0,1) AND a.DocumentTypeID IN (3,1000) " & str_Criteria & _
                   " group by a.ShopCode,a.ShopName,a.MaterialCode,a.MaterialName,pl.ProductLevelCode,pl.ProductLevelName) aa " & If(Trim(OrderByString) <> "", OrderByString, "order by aa.ShopCode,aa.MaterialDeptCode,aa.MaterialCode,aa.Property,aa.ShopCode2 ")
         TotalStock_DT = objDB.List(str_Sql, objCnn)
-        strTrack &= "<br>" & DateTimeUtil.CurrentDateTime
 
         Return TotalStock_DT
 

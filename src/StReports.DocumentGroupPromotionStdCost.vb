@@ -14,11 +14,9 @@ Partial Public Class StReports
         Dim strSQL As String
         Dim DocDetail1 As String
         Dim Document1 As String
-        Dim CancelledStr As String
         Dim StandardTable As String
         Dim PreviousStandardTable As String
 
-        CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
         StandardTable = TableNameString & "_Std"
         PreviousStandardTable = TableNameString & "_StdPrevious"
         Document1 = TableNameString & "_Document"
@@ -39,7 +37,6 @@ Partial Public Class StReports
         End If
 
         CostInfo.MaterialStdCost(PreviousStandardTable, PreMonth, PreYear, ShopID, objCnn)
-        CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
 
         WhereStr1 = ""
         If LangID > 0 And IsNumeric(LangID) Then
@@ -72,13 +69,11 @@ Partial Public Class StReports
         objDB.sqlExecute("INSERT INTO " & Document1 & " (DocumentID, ShopID, VendorID, VendorGroupID, VendorShopID, DocumentTypeID, DocumentYear, DocumentMonth, DocumentNumber, DocumentDate, InputBy, UpdateBy, ApproveBy, VoidBy, ReceiveBy, DocumentStatus, InvoiceRef, DocumentIDRef, DocIDRefShopID, ProductLevelID, ToInvID, FromInvID, IsSmallUnit, Remark, TermOfPayment, DueDate, DocumentHeader, CreditDay, InsertDate, UpdateDate, NewSend, CurrentAccessStaff, MovementInStock, DocumentTypeName) select b.DocumentID, b.ShopID, VendorID, VendorGroupID, VendorShopID, b.DocumentTypeID, DocumentYear, DocumentMonth, DocumentNumber, DocumentDate, InputBy, UpdateBy, ApproveBy, VoidBy, ReceiveBy, DocumentStatus, InvoiceRef, DocumentIDRef, DocIDRefShopID, ProductLevelID, ToInvID, FromInvID, IsSmallUnit, Remark, TermOfPayment, DueDate, DocumentHeader, CreditDay, InsertDate, UpdateDate, NewSend, CurrentAccessStaff, a.MovementInStock, a.DocumentTypeName from documenttype a, document b where a.DocumentTypeID=b.DocumentTypeID AND a.ShopID=b.ShopID AND b.DocumentStatus=2 AND b.DocumentDate >= " & StartDate & " AND b.DocumentDate < " & EndDate & SQL1, objCnn)
         If WhereStr1 <> "" Then objDB.sqlExecute("delete from " & Document1 & " where " & WhereStr1, objCnn)
 
-        CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
 
         objDB.sqlExecute("Drop Table If Exists " & DocDetail1, objCnn)
         objDB.sqlExecute("CREATE TABLE " & DocDetail1 & " ( DocDetailID int(11) NOT NULL default '0', DocumentID int(11) NOT NULL default '0', ShopID int(11) NOT NULL default '0', VendorID int(11) NOT NULL default '0', VendorGroupID int(11) NOT NULL default '0', VendorShopID int(11) NOT NULL default '0', DocumentTypeID int(11) default NULL, DocumentYear smallint(6) default NULL, DocumentMonth tinyint(4) default NULL, DocumentNumber int(11) default NULL, DocumentDate datetime default NULL, InputBy int(11) NOT NULL default '0', UpdateBy int(11) NOT NULL default '0', ApproveBy int(11) NOT NULL default '0', VoidBy int(11) NOT NULL default '0', ReceiveBy int(11) NOT NULL default '0', DocumentStatus tinyint(4) NOT NULL default '0', InvoiceRef varchar(50) default NULL, DocumentIDRef int(11) NOT NULL default '0', DocIDRefShopID int(11) NOT NULL default '0', ProductLevelID int(11) NOT NULL default '0', ToInvID int(11) NOT NULL default '0', FromInvID int(11) NOT NULL default '0', IsSmallUnit tinyint(1) NOT NULL default '0', Remark text, TermOfPayment tinyint(4) NOT NULL default '0', DueDate datetime default NULL, DocumentHeader int(11) NOT NULL default '0', CreditDay smallint(6) NOT NULL default '0', InsertDate datetime default NULL, UpdateDate datetime default NULL, NewSend tinyint(1) NOT NULL default '0', CurrentAccessStaff int(11) NOT NULL default '0', MovementInStock smallint NOT NULL default '0', DocumentTypeName varchar(200) NULL, UnitSmallAmount decimal(18,4) NOT NULL default '0', ProductNetPrice decimal(18,4) NOT NULL default '0', ProductID int NOT NULL default '0', KEY LinkKey  (DocumentID,ShopID,ProductID), KEY DocumentTypeIndex (DocumentTypeID,ProductLevelID), KEY DocumentRefIndex (DocumentIDRef,DocIDRefShopID) )", objCnn)
         objDB.sqlExecute("INSERT INTO " & DocDetail1 & " (DocDetailID,DocumentID, ShopID, VendorID, VendorGroupID, VendorShopID, DocumentTypeID, DocumentYear, DocumentMonth, DocumentNumber, DocumentDate, InputBy, UpdateBy, ApproveBy, VoidBy, ReceiveBy, DocumentStatus, InvoiceRef, DocumentIDRef, DocIDRefShopID, ProductLevelID, ToInvID, FromInvID, IsSmallUnit, Remark, TermOfPayment, DueDate, DocumentHeader, CreditDay, InsertDate, UpdateDate, NewSend, CurrentAccessStaff,UnitSmallAmount,ProductNetPrice,ProductID,MovementInStock,DocumentTypeName) select DocDetailID,a.DocumentID, a.ShopID, a.VendorID, a.VendorGroupID, a.VendorShopID, a.DocumentTypeID, a.DocumentYear, a.DocumentMonth, a.DocumentNumber, a.DocumentDate, a.InputBy, a.UpdateBy, a.ApproveBy, a.VoidBy, a.ReceiveBy, a.DocumentStatus, a.InvoiceRef, a.DocumentIDRef, a.DocIDRefShopID, a.ProductLevelID, a.ToInvID, a.FromInvID, a.IsSmallUnit, a.Remark, a.TermOfPayment, a.DueDate, a.DocumentHeader, a.CreditDay, a.InsertDate, a.UpdateDate, a.NewSend, a.CurrentAccessStaff,UnitSmallAmount,ProductNetPrice,ProductID,a.MovementInStock,a.DocumentTypeName from " & Document1 & " a, DocDetail b where a.DocumentID=b.DocumentID AND a.ShopID=b.ShopID", objCnn)
 
-        CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
 
 
         '--- Create Report Data
@@ -87,29 +82,11 @@ Partial Public Class StReports
         objDB.sqlExecute("create table if not exists " & TableNameString & " (ApproveStaff varchar(200), InputStaff varchar(200), DocumentTypeName varchar(200), DocumentTypeID int, DocumentDate datetime, DocumentMonth smallint, DocumentYear smallint, DocumentNumber int, DocumentID int, ShopID int, Remark varchar(255), ProductLevelID int, ToInvID int, ToProductLevelName varchar(200), FromProductLevelID int, FromProductLevelName varchar(200), ProductLevelName varchar(200), ProductLevelOrder int, MaterialGroupID int, MaterialGroupName varchar(200), VendorID int, VendorGroupID int, VendorShopID int, VendorName varchar(200), TotalDocPrice decimal(18,4), TotalDocPricePrevious decimal(18,4), TotalNetPrice decimal(18,4))", objCnn)
         objDB.sqlExecute("insert into " & TableNameString & strSQL, objCnn)
 
-        CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
         tmpTable = objDB.List("select * from " & TableNameString, objCnn)
         DocumentByGroupReport = tmpTable
     End Function
     Function PromotionDiscountReport(ByRef SummaryPromotion As DataTable, ByVal ReportType As Integer, ByRef dtTable As DataTable, ByRef PromotionData As DataTable, ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal LangID As Integer, ByVal PromotionID As Integer, ByVal objCnn As MySqlConnection) As String
         Dim WhereStr As String = ""
-        Dim CancelledStr As String
-        Dim PreData As String
-        Dim SumDisc As Double
-        Dim Pref As New BackOfficeClass.Configuration.CPreferences
-        Dim PrefInfo As DataTable
-        Dim sSuffix As String
-        PrefInfo = Pref.PropertyInfo(1, objCnn)
-        If PrefInfo.Rows(0)("ImportDataToCopyTable") = 1 Then
-            Dim ShopIDStr As String
-            Dim i As Integer
-            For i = 1 To 4 - Len(ShopID.ToString())
-                ShopIDStr = ShopIDStr + "0"
-            Next
-            sSuffix = ShopIDStr + ShopID.ToString()
-        Else
-            sSuffix = ""
-        End If
 
         If ShopID > 0 Then
             WhereStr = WhereStr & " AND a.ShopID IN (" & ShopID.ToString & ")"
@@ -118,28 +95,17 @@ Partial Public Class StReports
             WhereStr = WhereStr & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
 
-        PreData = ""
-        CancelledStr = DateTimeUtil.CurrentDateTime()
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionDiscount", objCnn)
         objDB.sqlExecute("create table DummyPromotionDiscount (ShopID int,OrderStatusID int, OrderDetailID int, TransactionID int, ComputerID int, MemberDiscount decimal(18,4),StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),VoucherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4),SalePrice decimal(18,4),TotalRetailPrice decimal(18,4),TotalPrice decimal(18,4),Amount decimal(18,4), MemberPriceGroupID int,StaffPriceGroupID int,PromotionPriceID int, PromotionNPriceID int, ProductID int, ProductName varchar(255), ProductCode varchar(255) )", objCnn)
         Dim strSQL As String
         strSQL = "select a.ShopID,a.OrderStatusID,a.OrderDetailID,a.TransactionID,a.ComputerID,a.MemberDiscount,a.StaffDiscount,a.CouponDiscount,a.OtherPercentDiscount,a.EachProductOtherDiscount,a.VoucherDiscount,a.PricePromotionDiscount,a.SalePrice,a.TotalRetailPrice,a.TotalPrice,a.Amount,a.MemberPriceGroupID,a.StaffPriceGroupID,a.PromotionPriceID,a.PromotionNPriceID,IF(a.ProductID=0,0,p.ProductID) As ProductID,IF(a.ProductID=0,a.OtherFoodName,p.ProductName) As ProductName,IF(a.ProductID=0,'-',p.ProductCode) As ProductCode from DummyTran a left outer join products p on a.ProductID=p.ProductID where a.TransactionStatusID=2 AND a.ReceiptID>0  AND (a.MemberDiscount<>0 OR a.StaffDiscount<>0 OR a.CouponDiscount<>0 OR a.OtherPercentDiscount<>0 OR a.EachProductOtherDiscount<>0 OR a.VoucherDiscount<>0 OR a.PricePromotionDiscount<>0 OR (a.PromotionNpriceID>0 AND a.OrderStatusID=5) OR (a.PromotionPriceID > 0 AND (a.TotalRetailPrice-a.TotalPrice) > 0))" & WhereStr
         objDB.sqlExecute("insert into DummyPromotionDiscount " & strSQL, objCnn)
-        CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
         dtTable = objDB.List("select count(*),ShopID,OrderStatusID,OrderDetailID,TransactionID,ComputerID,MemberDiscount,StaffDiscount,CouponDiscount,OtherPercentDiscount,EachProductOtherDiscount,VoucherDiscount,PricePromotionDiscount,SalePrice,TotalRetailPrice,TotalPrice,Amount,MemberPriceGroupID,StaffPriceGroupID,PromotionPriceID,PromotionNPriceID,ProductID,ProductName,ProductCode from DummyPromotionDiscount group by ShopID,OrderDetailID,TransactionID,ComputerID", objCnn)
 
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionDiscountSummary", objCnn)
         objDB.sqlExecute("create table DummyPromotionDiscountSummary (ShopID int, PromotionID int, ProductID int, ProductCode varchar(255), ProductName varchar(255), Amount decimal(18,4), PricePerUnit decimal(18,4), Discount decimal(18,4) )", objCnn)
-        CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
 
-        Dim MemberPromotionID As String
-        MemberPromotionID = "8"
-        SumDisc = 0
-        Dim SumCount As Double
-        Dim PromotionDiscount As Double
-        SumCount = 0
-        PromotionDiscount = 0
 
         objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount) select ShopID,MemberPriceGroupID,ProductID,ProductCode,ProductName,Amount,TotalRetailPrice/Amount,MemberDiscount from DummyPromotionDiscount where MemberPriceGroupID<>0", objCnn)
         objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount) select ShopID,StaffPriceGroupID,ProductID,ProductCode,ProductName,Amount,TotalRetailPrice/Amount,StaffDiscount from DummyPromotionDiscount where StaffPriceGroupID<>0", objCnn)
@@ -155,7 +121,6 @@ Partial Public Class StReports
             PromotionFilter.Parameters.AddWithValue("@PromotionID", PromotionID)
             PromotionFilter.ExecuteNonQuery()
         End If
-        CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
 
         If ReportType = 1 Then
             strSQL = "select a.ShopID,pl.ProductLevelName AS ShopName,a.PromotionID,IF(b.PromotionPriceName is NULL,'Other Discount (Manual)',b.PromotionPriceName) AS PromotionName,a.ProductID,a.ProductCode,a.ProductName,SUM(Amount) AS Amount, SUM(Amount*PricePerUnit) AS TotalPrice, SUM(Discount) AS Discount from DummyPromotionDiscountSummary a left outer join PromotionPriceGroup b on a.PromotionID=b.PriceGroupID left outer join ProductLevel pl ON a.ShopID=pl.ProductLevelID group by a.PromotionID,a.ProductID,a.ProductCode,a.ProductName,b.PromotionPriceName,a.ShopID,pl.ProductLevelName order by a.ShopID,a.PromotionID,a.ProductName"
@@ -168,9 +133,7 @@ Partial Public Class StReports
         Else
             strSQL = "select a.PromotionID,IF(b.PromotionPriceName is NULL,'Other Discount (Manual)',b.PromotionPriceName) AS PromotionName,IF(pg.ProductGroupCode is NULL,'-',pg.ProductGroupCode) As ProductGroupCode,IF(pg.ProductGroupName is NULL,'No Group',pg.ProductGroupName) As ProductGroupName,SUM(Amount) AS Amount, SUM(Amount*PricePerUnit) AS TotalPrice, SUM(Discount) AS Discount from DummyPromotionDiscountSummary a left outer join Products p ON a.ProductID=p.ProductID left outer join  ProductDept pd ON p.ProductDeptID=pd.ProductDeptID left outer join ProductGroup pg ON pd.ProductGroupID=pg.ProductGroupID left outer join PromotionPriceGroup b on a.PromotionID=b.PriceGroupID group by a.PromotionID,pg.ProductGroupCode,pg.ProductGroupName,b.PromotionPriceName order by pg.ProductGroupCode,a.PromotionID"
         End If
-        CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
         PromotionData = objDB.List(strSQL, objCnn)
-        CancelledStr = CancelledStr & "<br>" & DateTimeUtil.CurrentDateTime()
         Return "Success"
     End Function
 

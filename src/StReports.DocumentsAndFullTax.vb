@@ -133,7 +133,6 @@ Partial Public Class StReports
     End Function
 
     Public Function GetDocTypeID(ByVal DocumentID As Integer, ByVal ShopID As Integer, ByVal objCnn As MySqlConnection) As DataTable
-        Dim strSQL As String = ""
         Dim dtbData As New DataTable
         dtbData = objDB.List("SELECT * FROM Document WHERE DocumentID=" & DocumentID.ToString & " AND ShopID=" & ShopID.ToString, objCnn)
         Return dtbData
@@ -150,9 +149,7 @@ Partial Public Class StReports
         Dim PrevYear As Integer
         Dim StdTableName As String
         Dim StdTableNamePrevMonth As String
-		Dim Timer As String
 
-		Timer = Timer & "<br>" & DateTimeUtil.CurrentDateTime
 		If ShopID > 0 Then
 			strWhere = strWhere & " AND a.ShopID = " & ShopID.ToString
 		End If
@@ -175,7 +172,6 @@ Partial Public Class StReports
             PrevMonth = DocMonth - 1
         End If
 
-		Timer = Timer & "<br>" & DateTimeUtil.CurrentDateTime
 
         Dim TempPath As String = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
         StdTableName = "StandardCost_" & TempPath
@@ -184,7 +180,6 @@ Partial Public Class StReports
         Call CostInfo.MaterialStdCost(StdTableName, DocMonth, DocYear, ShopID, objCnn)
         Call CostInfo.MaterialStdCost(StdTableNamePrevMonth, PrevMonth, PrevYear, ShopID, objCnn)
 
-		Timer = Timer & "<br>" & DateTimeUtil.CurrentDateTime
 
         strSQL = "select a.*,b.*,b.ProductID As MaterialID,m.MaterialCode,m.MaterialName," & _
                  "IF(std.TotalPrice is NULL,0,std.TotalPrice) As TotalPrice,IF(std.TotalAmount is NULL,0,std.TotalAmount) As TotalAmount," & _
@@ -197,7 +192,6 @@ Partial Public Class StReports
                 " Order By a.DocumentID,b.DocDetailID"
         dtbData = objDB.List(strSQL, objCnn)
 
-		Timer = Timer & "<br>" & DateTimeUtil.CurrentDateTime
 
         strSQL = "select a.*,v.*,CONCAT(s1.StaffFirstName, ' ', s1.StaffLastName) AS InputStaff," & _
                     "CONCAT(s2.StaffFirstName, ' ', s2.StaffLastName) AS UpdateStaff," & _
@@ -224,7 +218,6 @@ Partial Public Class StReports
                 " where 0=0 " & strWhere
         VendorData = objDB.List(strSQL, objCnn)
 
-		Timer = Timer & "<br>" & DateTimeUtil.CurrentDateTime
 
         objDB.sqlExecute("DROP TABLE IF EXISTS " & StdTableName, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS " & StdTableNamePrevMonth, objCnn)

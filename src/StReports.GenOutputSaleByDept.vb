@@ -19,17 +19,12 @@ Partial Public Class StReports
         ' summary.
         Dim MatrixValue(7) As Double
         Dim TotalLoss As Double
-        Dim amount As Double
-        Dim GroupSaleTotal As Double
         Dim DeptSaleTotal As Double
-        Dim AmountTotal As Double
         Dim TotalGrandSaleTotal As Double
         Dim GroupDeptTotal As Double
         Dim GroupRetailTotal As Double
         Dim GroupProfitDeptTotal As Double
-        Dim GroupSummaryTotal As Double
         Dim GroupAmount As Double
-        Dim SaleByDeptTotalRetailPrice As Double
         Dim GrandSumSalePrice As Double
         Dim GrandDeptRetailTotal As Double
         Dim GrandGroupProfitDeptTotal As Double
@@ -42,8 +37,6 @@ Partial Public Class StReports
 
         Dim SalePrice1 As Double
         Dim BackgroundColor As String
-        Dim pref As New BackOfficeClass.Configuration.CPreferences
-        Dim PropertyInfo As DataTable
 
         Dim discAmout As Double
 
@@ -53,7 +46,6 @@ Partial Public Class StReports
 
 
         BackgroundColor = "white"
-        PropertyInfo = pref.PropertyInfo(1, objCnn)
         Dim classFont As String = "smallText"
 
 
@@ -61,7 +53,6 @@ Partial Public Class StReports
 
         TotalGrandSaleTotal = 0
         GrandAmount = 0
-        AmountTotal = 0
 
         GrandSaleTotalRetailPrice = 0
         GrandTotalSumSalePrice = 0
@@ -142,13 +133,9 @@ Partial Public Class StReports
                     ' written, so the next group starts from zero.
                     GroupProfitDeptTotal = 0
                     GroupDeptTotal = 0
-                    GroupSaleTotal = 0
-                    GroupSummaryTotal = 0
-                    SaleByDeptTotalRetailPrice = 0
                     DeptSaleTotal = 0
                     GroupRetailTotal = 0
                     GroupAmount = 0
-                    amount = 0
                 End If
 
                 ' The header spans 10 columns. Detail and total rows have 2 label cells plus 7

@@ -36,7 +36,6 @@ Partial Public Class StReports
 
         Dim ReceiptHeader As String
 
-        Dim TotalGroup As Double
 
         Dim grandTotalBill As Integer = 0
         Dim grandTotalCustomer As Integer = 0
@@ -56,7 +55,6 @@ Partial Public Class StReports
         Dim dblTotalNoVoid As Double = 0
         Dim dblTotalVoid As Double = 0
 
-        Dim dblAllTotal As Double
 
         Dim dblTotalPay As Double = 0
         Dim dblTotalPayDisc As Double = 0
@@ -81,7 +79,6 @@ Partial Public Class StReports
         Dim bShowVoid As Boolean = False
         Dim bShowPrepaidDiscount As Boolean = False
 
-        Dim TotalPayType(7) As Double
         Dim TotalPaySale(PayTypeList.Rows.Count - 1) As Double
         Dim TotalPayCC(CCTypeList.Rows.Count - 1) As Double
         Dim TotalPrePaid(PayTypeList.Rows.Count - 1) As Double
@@ -100,11 +97,6 @@ Partial Public Class StReports
         For i = 0 To PayTypeList.Rows.Count - 1
             TotalPaySale(i) = 0
             TotalPrePaid(i) = 0
-
-            '' Check if at least one of pay type is sale or not
-            If PayTypeList.Rows(i).Item("IsSale") = 0 Then
-
-            End If
 
             If PayTypeList.Rows(i).Item("PrepaidDiscountPercent") > 0 Then
                 bShowPrepaidDiscount = True
@@ -129,7 +121,6 @@ Partial Public Class StReports
 
         ReceiptHeader = ""
 
-        Dim ConfigCategory As New BackOfficeClass.Configuration.CCategory
         Dim ConfigPref As New BackOfficeClass.Configuration.CPreferences
 
         Dim drShop As DataTable
@@ -170,7 +161,6 @@ Partial Public Class StReports
         TransactionKeyCompareField = ""
 
         dblBillAmount = 0
-        TotalGroup = 0
 
         For i = 0 To dtTable.Rows.Count - 1
             If ViewOption = 1 And ShopID > 0 Then
@@ -215,7 +205,6 @@ Partial Public Class StReports
                         TotalCC(j) = 0
                     Next
 
-                    dblAllTotal = 0
                     dblSubTotalTransactionAmount = 0
                     dblSubTotalServiceCharge = 0
                     dblSubTotalServiceChargeVAT = 0

@@ -11,7 +11,6 @@ Partial Public Class StReports
     ''' DisplayReceipt selects receipt rows over day or range rows.
     ''' </summary>
     Public Function GenSaleStockOnlyReport(ByRef GraphData As DataSet, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal ShopID As Integer, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal dtTable As DataTable, ByVal PaymentResult As DataTable, ByVal PayByCreditMoney As DataTable, ByVal PayTypeList As DataTable, ByVal PayTypeData As DataTable, ByVal displaygraph As Boolean, ByVal DisplayReceipt As Boolean, ByVal objCnn As MySqlConnection) As String
-        Dim curCat As New BackOfficeClass.Configuration.CCategory
         Dim curPref As New BackOfficeClass.Configuration.CPreferences
 
         Dim PropertyInfo As DataTable = curPref.PropertyInfo(1, objCnn)
@@ -24,28 +23,19 @@ Partial Public Class StReports
         Dim TotalVAT As Double
         Dim SaleAmount As Double
         Dim TotalSaleQty As Integer
-        Dim ReceiptCount As Integer
         Dim Total As Double
         Dim VAT As Double
         Dim DetailDiscount As Double = 0
         Dim DetailAmount As Double
         Dim totalDetailDiscount As Double
         Dim ReceiptRecord As Integer
-        Dim PromotionDiscount As Double
         Dim MemberDiscount As Double
         Dim StaffDiscount As Double
         Dim CouponDiscount As Double
-        Dim PromotionAmount As Double
         Dim VATable As Double
-        Dim GrandVAT As Double
-        Dim GrandVATable As Double
-        Dim AddStaff As Boolean
         Dim ShopType As Boolean
         Dim BGcolor As String
-        Dim AddPrepaid As Boolean
-        Dim rptDocType As String
         Dim UsedPrepaid As Boolean
-        Dim AllowVat As String
         Dim ReceiptHeader As String
         Dim SumBreakDown() As Double
         Dim ReceiptDate As String
@@ -64,16 +54,11 @@ Partial Public Class StReports
         VAT = 0
         SaleAmount = 0
         TotalSaleQty = 0
-        ReceiptCount = 0
-        PromotionAmount = 0
         MemberDiscount = 0
         StaffDiscount = 0
         CouponDiscount = 0
-        GrandVAT = 0
-        GrandVATable = 0
         VATable = 0
         UsedPrepaid = False
-        AddPrepaid = False
         ' SumBreakDown slots: 0 is the grand discount total, set after the loop; 1 is price
         ' promotion plus the retail-minus-price gap; 2 is member; 3 is staff; 4 is coupon; 5 is
         ' voucher; 6 collects the other percent, other amount and each-product discounts. Slot 7
@@ -97,9 +82,6 @@ Partial Public Class StReports
                     UsedPrepaid = True
                 End If
             End If
-            If PayTypeList.Rows(i).Item("PrepaidDiscountPercent") > 0 Then
-                AddPrepaid = True
-            End If
         Next
 
         ' Tables.Add throws if GraphData already holds a table named Data, so each call needs a
@@ -110,15 +92,9 @@ Partial Public Class StReports
 
 
         DayDetail = ""
-        rptDocType = ""
         ' Rows(0) throws if no ProductLevel row matches ShopID. ShopID is an Integer, so only
         ' digits reach the query text.
         Dim dtCheck As DataTable = objDB.List("select * from ProductLevel where ProductLevelID=" & ShopID.ToString, objCnn)
-        AllowVat = "V"
-        ' Only type 2 switches to "E". Any other value keeps "V".
-        If dtCheck.Rows(0).Item("DisplayReceiptVATableType") = 2 Then
-            AllowVat = "E"
-        End If
 
         ShopType = False
         ' ShopType 1 adds the table name column in receipt view and widens the summary label to
@@ -127,7 +103,6 @@ Partial Public Class StReports
             ShopType = True
         End If
 
-        AddStaff = False
 
 
         For ReceiptRecord = 0 To dtTable.Rows.Count - 1
@@ -431,7 +406,6 @@ Partial Public Class StReports
             SaleDetails = SaleDetails.Append("</tr>")
         Next
 
-        PromotionDiscount = 0
 
         SaleDetails = SaleDetails.Append("<tr bgColor=""#ebebeb"">")
         ' The label spans the leading text columns. Five covers date, pay type, staff, payer and

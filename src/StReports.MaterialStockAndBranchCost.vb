@@ -129,7 +129,6 @@ Partial Public Class StReports
         Dim BCString As String = ""
         Dim cnt As Integer
         Dim PeriodEndDate, StartPeriod As String
-        Dim EndingDate As String
         Dim SMonth, EMonth As Integer
         Dim SYear, EYear As Integer
         Dim StdTableName As String
@@ -149,7 +148,6 @@ Partial Public Class StReports
         StartPeriod = DateTimeUtil.FormatDate(1, SMonth, SYear)
         PeriodEndDate = DateTimeUtil.FormatDate(1, EMonth, EYear)
 
-        EndingDate = DateTimeUtil.CurrentDateTime
 
 
         ProdInfoTable = objDB.List("select * from Property", objCnn)
@@ -158,7 +156,6 @@ Partial Public Class StReports
 
         CostInfo.MaterialStdCost(StdTableName, SelMonth, SelYear, ProdInfoTable.Rows(0).Item("DefaultCalculateCostShopID"), objCnn)
 
-        EndingDate = EndingDate & "<br>" & DateTimeUtil.CurrentDateTime
 
         Dim ProfitLossTable As DataTable
         Dim HCLocationID As Integer
@@ -169,7 +166,6 @@ Partial Public Class StReports
             HCLocationID = ProfitLossTable.Rows(cnt).Item("CalculateCostType")
         Next
 
-        EndingDate = EndingDate & "<br>" & DateTimeUtil.CurrentDateTime
 
         'Table Section
         BCString = " select sum(a.MovementInStock*a.UnitSmallAmount) AS Qty, a.ProductLevelID,a.MaterialID,(std.TotalPrice/std.TotalAmount) AS PricePerUnit,a.MaterialCode,a.MaterialName,a.ShopCode,a.ShopName,a.UnitSmallName,a.UnitSmallID FROM DummyDocument a" & _
@@ -180,11 +176,9 @@ Partial Public Class StReports
             " group by a.ProductLevelID,a.MaterialID,std.TotalPrice,std.TotalAmount,a.MaterialCode,a.MaterialName,a.ShopCode,a.ShopName,a.UnitSmallName,a.UnitSmallID"
         dtTable = objDB.List(BCString, objCnn)
 
-        EndingDate = EndingDate & "<br>" & DateTimeUtil.CurrentDateTime
 
         MaterialTable = objDB.List("select count(*),a.MaterialID,a.MaterialCode,a.MaterialName,a.UnitSmallID,a.UnitSmallName FROM DummyDocument a where a.DocumentDate >= " & StartPeriod & " AND a.DocumentDate < " & PeriodEndDate & " group by a.MaterialID,a.MaterialCode,a.MaterialName,a.UnitSmallID,a.UnitSmallName order by " & OrderParam, objCnn)
 
-        EndingDate = EndingDate & "<br>" & DateTimeUtil.CurrentDateTime
 
         objDB.sqlExecute("DROP TABLE IF EXISTS " & StdTableName, objCnn)
 

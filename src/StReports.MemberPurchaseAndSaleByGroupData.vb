@@ -16,11 +16,10 @@ Partial Public Class StReports
                                       ByVal LangID As Integer, _
                                       ByRef grandTotalServiceCharge As Double, _
                                       ByVal objCnn As MySqlConnection) As DataTable
-        Dim strSQL, strGroupBy As String
-        Dim strWhere, strHaving As String
+        Dim strSQL As String
+        Dim strWhere As String
         Dim dt As DataTable
         strWhere = ""
-        strHaving = ""
         If ShopList <> "" Then
             strWhere &= " AND a.ShopID IN (" & ShopList & ")"
         End If
@@ -30,7 +29,6 @@ Partial Public Class StReports
         If MemberID > 0 Then
             strWhere &= " AND a.MemberDiscountID IN (" & MemberID.ToString & ")"
         End If
-        strGroupBy = " a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
         If ViewOption = 0 Then 'by product
             strSQL = "SELECT a.TransactionStatusID,b.ProductID,b.OtherFoodName,b.OrderStatusID,b.ProductSetType,b.VATType, " + _
                     "p.ProductCode,p.ProductName, p.ProductDeptID,pd.ProductGroupID, pd.ProductDeptName,pg.ProductGroupName," + _
@@ -74,11 +72,10 @@ Partial Public Class StReports
                                           ByVal MemberID As Integer, _
                                           ByVal LangID As Integer, _
                                           ByVal objCnn As MySqlConnection) As DataTable
-        Dim strSQL, strGroupBy As String
-        Dim strWhere, strHaving As String
+        Dim strSQL As String
+        Dim strWhere As String
         Dim dt As DataTable
         strWhere = ""
-        strHaving = ""
         If ShopList <> "" Then
             strWhere &= " AND a.ShopID IN (" & ShopList & ")"
         End If
@@ -88,7 +85,6 @@ Partial Public Class StReports
         If MemberID > 0 Then
             strWhere &= " AND a.MemberDiscountID IN (" & MemberID.ToString & ")"
         End If
-        strGroupBy = " a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
         strSQL = "select m.MemberID,TRIM(CONCAT(m.MemberFirstName,' ',m.MemberLastName)) AS MemberFullName,m.MemberCode,m.MemberBirthDay,SUM(b.Amount) As TotalPaid " + _
                 "from ordertransaction a, paydetail b, members m " + _
                 "where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND a.MemberDiscountID=m.MemberID AND a.TransactionStatusID=2 AND a.ReceiptID>0 AND m.MemberBirthDay is NULL " + strWhere + " " + _
@@ -169,7 +165,6 @@ Partial Public Class StReports
 
 
     Public Function SaleReportByGroupMySQL5(ByRef ColumnData As DataTable, ByRef PayTypeList As DataTable, ByRef PayTypeData As DataTable, ByRef CCTypeList As DataTable, ByRef CCTypeData As DataTable, ByRef VoidData As DataTable, ByVal ViewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal TransactionID As Integer, ByVal ComputerID As Integer, ByVal LangID As Integer, ByVal objCnn As MySqlConnection) As DataTable
-        Dim strDate As String = ""
         Dim strTransactionID As String = ""
         Dim strNewShopCode As String
         Dim strNewShopID As String
@@ -178,9 +173,7 @@ Partial Public Class StReports
         Dim strGroupDayCloseIDList, strSQL As String
         Dim strPayTypeSQL, strCCTypeSQL, strVoidSQL As String
         Dim i As Integer
-        Dim blnProductGroupMapping As Boolean
         Dim ProductGroupMapping As Boolean = False
-        Dim strGroup As String
         Dim ClsReportP As New BackOfficeClass.Configuration.CPreferences
         Dim DTPreferences As DataTable = ClsReportP.PropertyInfo(1, objCnn)
         If DTPreferences.Rows(0).Item("ImportDataToCopyTable") = 1 Then
@@ -200,10 +193,6 @@ Partial Public Class StReports
         If StartDate <> "" And EndDate <> "" Then
             strTransactionID &= " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
-        strGroup = " a.SaleDate,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID"
-        If ViewOption = 2 Then
-            strGroup = " s.StaffID,a.SaleDate,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID"
-        End If
         PayTypeList = GetSalePayType(ShopID.ToString, StartDate, EndDate, objCnn)
         CCTypeList = GetSaleCCType(ShopID.ToString, StartDate, EndDate, objCnn)
         Dim DTRestaurant, DTTaxShopCode, DTProductGroupMapping1 As DataTable
@@ -221,10 +210,8 @@ Partial Public Class StReports
         End If
 
         DTPayTypeReceipt = objDB.List("show tables like 'ProductGroupMapping'", objCnn)
-        blnProductGroupMapping = False
         ProductGroupMapping = False
         If DTPayTypeReceipt.Rows.Count > 0 Then
-            blnProductGroupMapping = True
             DTProductGroupMapping1 = objDB.List("select * from ProductGroupMapping", objCnn)
             If DTProductGroupMapping1.Rows.Count > 0 Then
                 ProductGroupMapping = True

@@ -7,20 +7,6 @@ Partial Public Class StReports
 
     Public Function PromotionDiscountSummaryReport(ByRef GroupData As DataTable, ByRef SummaryPromotion As DataTable, ByVal ReportType As Integer, ByRef BillData As DataTable, ByRef PromotionData As DataTable, ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal LangID As Integer, ByVal PromotionID As Integer, ByVal objCnn As MySqlConnection) As String
         Dim strWh As String = ""
-        Dim i As Integer
-        Dim FixShop As String
-        Dim strShopWh As String
-        Dim objConfig As New BackOfficeClass.Configuration.CPreferences
-        Dim dt As DataTable = objConfig.PropertyInfo(1, objCnn)
-        Dim AddZero As String
-        If dt.Rows(0).Item("ImportDataToCopyTable") = 1 Then
-            For i = 1 To (4 - Len(ShopID.ToString))
-                AddZero = AddZero & "0"
-            Next
-            strShopWh = AddZero & ShopID.ToString
-        Else
-            strShopWh = ""
-        End If
         If ShopID > 0 Then
             strWh = strWh & " AND a.ShopID IN (" & ShopID.ToString & ")"
         End If
@@ -29,14 +15,9 @@ Partial Public Class StReports
             strWh = strWh & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
         Dim sSQL As String
-        Dim CurrentTime As String
         Dim ProductCode As String
-        Dim TotalAmount As Double
         Dim TotalPrice As Double
-        Dim TotalDiscount As Double
         Dim dt2 As DataTable
-        FixShop = ""
-        CurrentTime = DateTimeUtil.CurrentDateTime()
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionDiscount", objCnn)
         objDB.sqlExecute("create table DummyPromotionDiscount (ShopID int,OrderStatusID int, OrderDetailID int, TransactionID int, ComputerID int, MemberDiscount decimal(18,4),StaffDiscount decimal(18,4),CouponDiscount decimal(18,4),OtherPercentDiscount decimal(18,4),EachProductOtherDiscount decimal(18,4),VoucherDiscount decimal(18,4),PricePromotionDiscount decimal(18,4),SalePrice decimal(18,4),TotalRetailPrice decimal(18,4),TotalPrice decimal(18,4),Amount decimal(18,4), MemberPriceGroupID int,StaffPriceGroupID int,PromotionPriceID int, PromotionNPriceID int, ProductID int, ProductName varchar(255), ProductCode varchar(255) )", objCnn)
@@ -47,19 +28,15 @@ Partial Public Class StReports
         objDB.sqlExecute("insert into DummyPromotionDiscount " & sSQL, objCnn)
 
 
-        CurrentTime = CurrentTime & "<br>" & DateTimeUtil.CurrentDateTime()
         dt2 = objDB.List("select count(*),ShopID,OrderStatusID,OrderDetailID,TransactionID,ComputerID,MemberDiscount,StaffDiscount,CouponDiscount,OtherPercentDiscount,EachProductOtherDiscount,VoucherDiscount,PricePromotionDiscount,SalePrice,TotalRetailPrice,TotalPrice,Amount,MemberPriceGroupID,StaffPriceGroupID,PromotionPriceID,PromotionNPriceID,ProductID,ProductName,ProductCode from DummyPromotionDiscount group by ShopID,OrderDetailID,TransactionID,ComputerID", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionDiscountSummary", objCnn)
         objDB.sqlExecute("create table DummyPromotionDiscountSummary (ShopID int, PromotionID int, ProductID int, ProductCode varchar(255), ProductName varchar(255), Amount decimal(18,4), PricePerUnit decimal(18,4), Discount decimal(18,4) )", objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPromotionDiscountBill", objCnn)
         objDB.sqlExecute("create table DummyPromotionDiscountBill (ShopID int, PromotionID int, TotalBill int )", objCnn)
-        CurrentTime = CurrentTime & "<br>" & DateTimeUtil.CurrentDateTime()
 
         ProductCode = "8"
-        TotalDiscount = 0
         TotalPrice = 0
-        TotalAmount = 0
         objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount) select ShopID,MemberPriceGroupID,ProductID,ProductCode,ProductName,Amount,TotalRetailPrice/Amount,MemberDiscount from DummyPromotionDiscount where MemberPriceGroupID<>0", objCnn)
         objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount) select ShopID,StaffPriceGroupID,ProductID,ProductCode,ProductName,Amount,TotalRetailPrice/Amount,StaffDiscount from DummyPromotionDiscount where StaffPriceGroupID<>0", objCnn)
         objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount) select ShopID,PriceGroupID,ProductID,ProductCode,ProductName,Amount,TotalRetailPrice/Amount,CouponDiscount from DummyPromotionDiscount a, DummyPromotionPayByVoucher b where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TypeID=4 AND CouponDiscount<>0", objCnn)
@@ -68,7 +45,6 @@ Partial Public Class StReports
         objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount) select ShopID,PromotionPriceID,ProductID,ProductCode,ProductName,Amount,TotalRetailPrice/Amount,(TotalRetailPrice-TotalPrice) from DummyPromotionDiscount where PromotionPriceID<>0", objCnn)
         objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount) select ShopID,PromotionNPriceID,ProductID,ProductCode,ProductName,Amount,TotalRetailPrice/Amount,(TotalRetailPrice-TotalPrice) from DummyPromotionDiscount where PromotionNPriceID<>0 AND OrderStatusID=5", objCnn)
         objDB.sqlExecute("insert into DummyPromotionDiscountSummary (ShopID,PromotionID,ProductID,ProductCode,ProductName,Amount,PricePerUnit,Discount) select ShopID,0,ProductID,ProductCode,ProductName,Amount,TotalRetailPrice/Amount,(OtherPercentDiscount+EachProductOtherDiscount) from DummyPromotionDiscount where OtherPercentDiscount<>0 OR EachProductOtherDiscount<>0", objCnn)
-        CurrentTime = CurrentTime & "<br>" & DateTimeUtil.CurrentDateTime()
         objDB.sqlExecute("insert into DummyPromotionDiscountBill (ShopID,PromotionID,TotalBill) select ShopID,MemberPriceGroupID,count(distinct TransactionID,ComputerID ) from DummyPromotionDiscount where MemberPriceGroupID<>0 group by ShopID,MemberPriceGroupID", objCnn)
         objDB.sqlExecute("insert into DummyPromotionDiscountBill (ShopID,PromotionID,TotalBill) select ShopID,StaffPriceGroupID,count(distinct TransactionID,ComputerID ) from DummyPromotionDiscount where StaffPriceGroupID<>0 group by ShopID,StaffPriceGroupID", objCnn)
         objDB.sqlExecute("insert into DummyPromotionDiscountBill (ShopID,PromotionID,TotalBill) select ShopID,PriceGroupID,count(distinct a.TransactionID,a.ComputerID) from DummyPromotionDiscount a, DummyPromotionPayByVoucher b where a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TypeID=4 AND CouponDiscount<>0 group by ShopID,PriceGroupID", objCnn)
@@ -102,7 +78,6 @@ Partial Public Class StReports
     Public Function MemberStatByMonth(ByRef MemberData As DataTable, ByRef BillData As DataTable, ByVal ShopID As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal objCnn As MySqlConnection) As String
         Dim strWh As String = ""
         Dim sSQL As String
-        Dim JustTemp As String = ""
         If StartDate <> "" And EndDate <> "" Then
             strWh = strWh & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
@@ -123,7 +98,6 @@ Partial Public Class StReports
         Dim sSQL As String
         Dim i As Integer
         Dim strMemberID As String
-        Dim LogTime As String = ""
         Dim NumTemp As String
         If StartDate <> "" And EndDate <> "" Then
             strWh = strWh & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
@@ -164,7 +138,6 @@ Partial Public Class StReports
     Public Function MemberStatistics(ByRef dtTable As DataTable, ByVal ReportType As Integer, ByVal ShopID As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal objCnn As MySqlConnection) As String
         Dim strWh As String = ""
         Dim sSQL As String
-        Dim JustTemp As String = ""
 
         If StartDate <> "" And EndDate <> "" Then
             strWh = strWh & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"

@@ -13,30 +13,16 @@ Partial Public Class StReports
         Dim SQL As String, j As Integer
         Dim objRs As DataTable
         Dim SQLExtend As String = ""
-        Dim DefaultDayEndTime As String
         Dim EnableNotInRevenue As Boolean
         '---- Cost Information
         Dim CostTable As String
-        Dim FlexibleOrderTable As String
         Dim FlexibleQuantityTable As String
         Dim WhereExtend As String = ""
 
-        DefaultDayEndTime = ""
 
         Dim PrefObj As New BackOfficeClass.Configuration.CPreferences
         Dim PrefTable As DataTable
         PrefTable = PrefObj.PropertyInfo(1, objCnn)
-
-        Dim tShopID As String
-        If PrefTable.Rows(0).Item("ImportDataToCopyTable") = 1 Then
-            Dim SShopID As String = ""
-            For j = 1 To 4 - Len(ShopID.ToString)
-                SShopID = SShopID & "0"
-            Next
-            tShopID = SShopID & ShopID.ToString
-        Else
-            tShopID = ""
-        End If
         EnableNotInRevenue = False
         Try
             EnableNotInRevenue = CBool(PrefTable.Rows(0).Item("EnableNotInRevenue"))
@@ -80,7 +66,6 @@ Partial Public Class StReports
             SQLExtend = " AND 0=1"
         End If
         FlexibleQuantityTable = ""
-        FlexibleOrderTable = ""
         Dim SQLQuery As String
 
         Dim CurrDate As String

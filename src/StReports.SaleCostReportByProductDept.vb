@@ -6,7 +6,6 @@ Imports CostingClassMySQL5.pRoMiSeCosting
 Partial Public Class StReports
 
     Public Function SaleCostReportByProductDept(ByRef PayTypeList As DataTable, ByRef outputString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByRef GraphData As DataSet, ByVal ShowSummary As Boolean, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal ViewOption As Integer, ByVal ReportByBill As Boolean, ByVal ReportByProduct As Boolean, ByVal ReportByTime As Boolean, ByVal GroupByParam As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal TransactionID As Integer, ByVal ComputerID As Integer, ByVal DisplaySummary As Boolean, ByVal SelMonth As Integer, ByVal SelYear As Integer, ByVal objCnn As MySqlConnection) As String
-        Dim ShopStringSQLTran As String
         Dim ShopStringSQL As String
         Dim DummyTable As String
 
@@ -14,17 +13,12 @@ Partial Public Class StReports
         Dim i As Integer
         Dim SQL As String
         Dim WhereString As String = ""
-        Dim TimeFilter As String
-        Dim LinkFilter As String = ""
-        Dim CopyShopDB As String
         Dim ConfigurationObj As New CPreferences
         Dim PrefDT As DataTable
         Dim CostingType As Integer
         Dim EnableNotInRevenue As Boolean
         Dim ShopListString As String = ""
         Dim RandomKey As String
-        Dim tmpSQL As String
-        Dim DummyGroupOrdering, DummyDeptOrdering As String
         Dim DummyFlexTable As String
         Dim DummyFlexQtyTable As String
 
@@ -32,15 +26,6 @@ Partial Public Class StReports
         Dim LatestProductLevelDT As DataTable
 
         PrefDT = ConfigurationObj.PropertyInfo(1, objCnn)
-
-        If PrefDT.Rows(0)("ImportDataToCopyTable") = 1 Then
-            For i = 1 To 4 - Len(ShopID.ToString)
-                CopyShopDB = CopyShopDB & "0"
-            Next
-            CopyShopDB = CopyShopDB & ShopID.ToString
-        Else
-            CopyShopDB = ""
-        End If
 
         CostingType = CostInfo.ChkCostingType(objCnn)
 
@@ -73,23 +58,17 @@ Partial Public Class StReports
             WhereString = WhereString & " AND a.ShopID IN (" & ShopListString & ")"
 
             ShopStringSQL = ShopStringSQL & " AND ShopID IN (" & ShopListString & ")"
-            ShopStringSQLTran = ShopStringSQLTran & " AND a.ShopID IN (" & ShopListString & ")"
         End If
 
         If Not StartDate = "" And Not EndDate = "" Then
             WhereString = WhereString & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
             ShopStringSQL = ShopStringSQL & " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
-            ShopStringSQLTran = ShopStringSQLTran & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
 
         If Trim(ShopStringSQL) = "" Then
             ShopStringSQL = " AND 0=1"
-            ShopStringSQLTran = " AND 0=1"
         End If
 
-        tmpSQL = " a.DocType,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
-        DummyGroupOrdering = ""
-        DummyDeptOrdering = ""
 
         RandomKey = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
 
@@ -194,7 +173,6 @@ Partial Public Class StReports
 
         RS = objDB.List(SQL, objCnn)
 
-        TimeFilter = TimeFilter & "<br>" & DateTimeUtil.CurrentDateTime
 
         outputString = ""
         grandTotal = 0

@@ -13,77 +13,29 @@ Partial Public Class StReports
         ' Any text the caller already held in outputString is discarded. The report rows are
         ' built into it from scratch.
         outputString = ""
-        Dim grandQty As Double = 0
         Dim ProductDeptCode As String
         Dim ProductGroupCode As String
         Dim groupCode As String
-        Dim deptCode As String = ""
 
         Dim TotalProductSalePrice As Double
         Dim SubCostTotal As Double
-        Dim GrandCostTotal, GrandSaleAmountTotal As Double
+        Dim GrandCostTotal As Double
         Dim GrandTotalProductSalePrice As Double
-        Dim GrandTotalProductRetailPrice As Double = 0
         Dim GrayTotalProductOtherDisc As Double
         Dim SubTotalProductRetailPrice As Double
         Dim TotalProductRetailPrice, TotalProductCost As Double
-        Dim ProductOtherDisc As Double = 0
-        Dim ProductGrayTotalOtherDisc As Double = 0
-        Dim SaleAmount As Double = 0
-        Dim TotalMemberDiscount As Double = 0
-        Dim TotalStaffDiscount As Double = 0
-        Dim TotalCouponDiscount As Double = 0
         Dim TotalOtherDiscount As Double = 0
-        Dim TotalNoDiscount As Double = 0
-        Dim TotalSaleAmount As Double = 0
-        Dim TotalSale As Double = 0
-        Dim PriceLessDisc As Double = 0
-        Dim SubSaleAmount As Double = 0
-        Dim ProductSalePrice As Double = 0
-        Dim SubTotalSalePrice As Double = 0
-        Dim ProductCostTotal As Double = 0
-        Dim SubTotalSaleAmount As Double = 0
         Dim TotalSaleAmount2 As Double = 0
-        Dim TotalProductSalePriceNoTax As Double = 0
-        Dim GrandTotalProductSalePriceNoTax As Double = 0
-        Dim GrayTotalProductSalePriceNoTax As Double = 0
         Dim SubTotalProductSalePriceNoTax As Double = 0
-        Dim CostTotalNoTax As Double = 0
-        Dim GrandCostTotalNoTax As Double = 0
-        Dim GrayTotalProductCostNoTax As Double = 0
-        Dim SubCostTotalNoTax As Double = 0
-        Dim ProductEachCostTotalNoTax As Double = 0
-        Dim ProductEachCostTotalInTax As Double = 0
-        Dim CostTotalInTax As Double = 0
-        Dim GrayTotalProductCostInTax As Double = 0
-        Dim SubCostTotalInTax As Double = 0
-        Dim GrandCostTotalInTax As Double = 0
-        Dim GrayTotalGP As Double = 0
-        Dim ProductEachGP As Double = 0
-        Dim VoucherDisc As Double = 0
-        Dim CompositeDisc As Double = 0
         Dim rowCount As Integer = 1
         Dim ProductGroup2 As String
-        Dim TotalQty As Double = 0
-        Dim TotalPricelessDisc As Double = 0
         Dim TotalRetailPrice As Double = 0
-        Dim TotalOtherPercentDiscount As Double = 0
-        Dim TotalVoucherDiscount As Double = 0
-        Dim TotalCouponDisc As Double = 0
-        Dim TotalMemberDisc As Double = 0
-        Dim TotalStaffDisc As Double = 0
-        Dim TotalPromotionDisc As Double = 0
         Dim PercentDiscount(7) As Double
-        Dim DiscountPercentage As Double = 0
         Dim lineColor As String = "white"
-        Dim objPref As New CPreferences
         Dim GrandCost As Double = 0
-        Dim GrandGP As Double = 0
-        Dim dtVatRates As DataTable = objPref.PropertyInfo(1, objCnn)
         Dim ColorStyle As String = "smallText"
 
         Dim TotalSaleQty As Double = 0
-        Dim TotalProductRetailPriceRatio As Double = 0
         Dim TotalSale2 As Double = 0
         Dim tmpProductGroup2Qty As Double = 0
         Dim i As Integer
@@ -137,10 +89,6 @@ Partial Public Class StReports
                     ' The four-column label, eleven figures and this empty cell add up to the
                     ' 16 columns of a department line.
                     outputString = outputString & "<td></td></tr>"
-                    ProductGrayTotalOtherDisc = ProductGrayTotalOtherDisc + TotalOtherDiscount
-                    GrandSaleAmountTotal = GrandSaleAmountTotal + TotalSaleQty
-                    GrandTotalProductSalePriceNoTax = GrandTotalProductSalePriceNoTax + SubTotalProductSalePriceNoTax
-                    GrandTotalProductRetailPrice = GrandTotalProductRetailPrice + TotalProductRetailPrice
 
                 End If
                 outputString = outputString & "<tr><td colspan=""16"" class=""tdHeader"" bgColor=""" & AdminBGColor & """>" & dtTable.Rows(i).Item("ProductGroupName") & "</td></tr>"

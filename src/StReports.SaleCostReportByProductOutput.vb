@@ -30,16 +30,12 @@ Partial Public Class StReports
         Dim temp2 As Double = 0
         Dim TempAmt As Double
         Dim SubTotalAmount As Double = 0
-        Dim SubTotalWastes As Double = 0
         Dim SubTotalRetailPrice As Double = 0
         Dim SubTotalDiscount As Double = 0
         Dim SubTotalSalePrice As Double = 0
         Dim SubTotalProductCost As Double = 0
         Dim TotalProductCost As Double = 0
         Dim SubTotalNetSales As Double = 0
-        Dim SubTotalProductCostPercent As Double = 0
-        Dim SubTotalNetSalesPercent As Double = 0
-        Dim SubTotalProductInStore As Double = 0
         Dim TotalNetSales As Double = 0
         Dim GrandTotalAmount As Double = 0
         Dim GrandTotalRetailPrice As Double = 0
@@ -47,23 +43,16 @@ Partial Public Class StReports
         Dim GrandTotalDiscount As Double = 0
         Dim GrandTotalSalePrice As Double = 0
         Dim GrandTotalProductCost As Double = 0
-        Dim GrandTotalNetSales As Double = 0
         Dim GrandTotalProductCostPercent As Double = 0
         Dim GrandTotalNetSalesPercent As Double = 0
         Dim Flag As String = "white"
         Dim DiscountTotal(7) As Double
-        Dim VoidDiscount As Double = 0
         Dim cPreference As CPreferences
-        Dim GrandTotalProductCostPercent2 As Double = 0
-        Dim SubTotalProductCost2 As Double = 0
-        Dim MaxSubTotalProductInStore As Double = 0
 
 
         cPreference = New CPreferences()
-        Dim dtView2 As DataTable
         Dim costingType As Integer
 
-        dtView2 = cPreference.PropertyInfo(1, objCnn)
         costingType = CostInfo.ChkCostingType(objCnn)
         Dim SmallFont As String = "smallText"
 

@@ -31,17 +31,12 @@ Partial Public Class StReports
     Public Function SaleVATReports(ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal LangID As Integer, ByVal ViewOption As Integer, ByVal objCnn As MySqlConnection) As DataTable
         Dim SQLstr As String = ""
         Dim dt As DataTable
-        Dim objPref As New Configuration.CPreferences
         Dim OrderlySQl As String
-        Dim dtPropInfo As DataTable
-        Dim strField As String = ""
-        dtPropInfo = objPref.PropertyInfo(1, objCnn)
         If ShopID > 0 Then SQLstr = SQLstr & " AND a.ShopID IN (" & ShopID.ToString & ")"
         If StartDate <> "" And EndDate <> "" Then
             SQLstr = SQLstr & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
         SQLstr = SQLstr & " AND a.DocType=8"
-        strField = " a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMinMaxTran", objCnn)
         If ShopID = 0 Then
             objDB.sqlExecute("create table DummyMinMaxTran (ShopID int,ComputerID int, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
@@ -84,7 +79,6 @@ Partial Public Class StReports
         Dim sqlDate, sqlDate2 As String
         Dim tableidx As Integer
         Dim strTime As String
-        Dim strDebug As String
         Dim MM, YY, MM2, YY2 As Integer
 
         SQLstr = ""
@@ -178,18 +172,15 @@ Partial Public Class StReports
         "  AND d.DocumentTypeGroupID=2 AND a.FromInvID<>1 group by d.DocumentTypeGroupID, ProductID " & _
         " )"
 
-        strDebug = strDebug & "<br>" & DateTimeUtil.CurrentDateTime
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyStockCard_" & strTime, objCnn)
         objDB.sqlExecute("create table DummyStockCard_" & strTime & " (Ordering int, DocumentTypeGroupID int, GroupHeader varchar(50), MaterialID int, NetSmallAmount decimal(18,4),TotalAmount decimal(18,4), ProductNetPrice decimal(18,4), CalculateStandardProfitLoss int)", objCnn)
         objDB.sqlExecute("insert into DummyStockCard_" & strTime & " " & SQLstr0, objCnn)
         objDB.sqlExecute("ALTER TABLE dummystockcard_" & strTime & " ADD INDEX OrderingIndex (Ordering,MaterialID);", objCnn)
         objDB.sqlExecute("ALTER TABLE dummystockcard_" & strTime & " ADD INDEX GroupMaterialIndex (DocumentTypeGroupID,MaterialID);", objCnn)
 
-        strDebug = strDebug & "<br>" & DateTimeUtil.CurrentDateTime
 
         CostInfo.MaterialStdCost("DummyMaterialStandardCost_For_Stock_" & strTime, SelMonth, SelYear, ShopID, objCnn)
 
-        strDebug = strDebug & "<br>" & DateTimeUtil.CurrentDateTime
 
         groupData = objDB.List("select DocumentTypeGroupID,GroupHeader,GroupName,Ordering from DocumentTypeGroup where Ordering > 0 UNION (Select 9999,'รับโอนจากสาขา','รับโอนจากสาขา',35 ) order by Ordering", objCnn)
 
@@ -215,7 +206,6 @@ Partial Public Class StReports
 
         SQLstr0 = "select " & sqlstrGetfield & " from Materials a left outer join MaterialDept md ON a.MaterialDeptID=md.MaterialDeptID left outer join MaterialGroup mg ON md.MaterialGroupID=mg.MaterialGroupID " & sqlstrJoin1 & " where a.deleted=0 " & SQLstr & " order by " & OrderParam
         GetData = objDB.List(SQLstr0, objCnn)
-        strDebug = strDebug & "<br>" & DateTimeUtil.CurrentDateTime
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyStockCard_" & strTime, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMaterialStandardCost_For_Stock_" & strTime, objCnn)

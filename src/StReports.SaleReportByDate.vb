@@ -21,7 +21,6 @@ Partial Public Class StReports
                    ByVal ShopID As Integer, ByVal ViewOption As Integer, _
                     ByVal StartDate As String, ByVal EndDate As String, ByVal dtTable As DataTable, ByVal PaymentResult As DataTable, ByVal PayByCreditMoney As DataTable, _
                     ByVal PayTypeList As DataTable, ByVal PayTypeData As DataTable, ByVal displaygraph As Boolean, ByVal DisplayReceipt As Boolean, ByVal DisplaySummary As Boolean, ByVal objCnn As MySqlConnection) As String
-        Dim CCategory As New BackOfficeClass.Configuration.CCategory
         Dim CPre As New BackOfficeClass.Configuration.CPreferences
         Dim dtPro As DataTable = CPre.PropertyInfo(1, objCnn)
 
@@ -169,7 +168,6 @@ Partial Public Class StReports
         SumUsedPackage = 0
         SvYear = ""
         Temp = False
-        Dim SummaryPrepaidType As Boolean = False
         For dtRow = 0 To dtTable.Rows.Count - 1
             ' TotalSoldPrice is reused for two things. Here it starts as this row's discount sum,
             ' which is written to the discount column. Further down it is overwritten with the

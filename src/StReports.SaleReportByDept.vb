@@ -12,12 +12,9 @@ Partial Public Class StReports
         Dim dtPref As DataTable = objBOPref.PropertyInfo(1, objCnn)
         Dim iCopyCr As Integer
         Dim strSelectCreditMoney As String = ""
-        Dim strPayAdd As String
         Dim strFilterAdd As String
-        Dim strAddGroupOrder As String
         Dim strSQL_Cr As String
 
-        Dim strResult As String = ""
         If dtPref.Rows(0)("ImportDataToCopyTable") = 1 Then
             For iCopyCr = 1 To 4 - Len(ShopID.ToString)
                 strSelectCreditMoney += "0"
@@ -33,24 +30,19 @@ Partial Public Class StReports
         End If
 
         strFilterAdd = ""
-        strPayAdd = ""
         If ShopID > 0 Then
             strSQL = strSQL & " AND a.ShopID IN (" & ShopID.ToString & ")"
             strFilterAdd = strFilterAdd & " AND ShopID IN (" & ShopID.ToString & ")"
-            strPayAdd = strPayAdd & " AND a.ShopID IN (" & ShopID.ToString & ")"
         End If
 
         If StartDate <> "" And EndDate <> "" Then
             strSQL = strSQL & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
             strFilterAdd = strFilterAdd & " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
-            strPayAdd = strPayAdd & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
         If Trim(strFilterAdd) = "" Then
             strFilterAdd = " AND 0=1"
-            strPayAdd = " AND 0=1"
         End If
 
-        strAddGroupOrder = " a.DocType,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
 
         strSQL_Cr = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & CopyCRXmlTable & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & strFilterAdd & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
         PayByCreditMoney = objDB.List(strSQL_Cr, objCnn)

@@ -7,7 +7,7 @@ Partial Public Class StReports
   ByVal ShopID As Integer, ByVal TransactionID As Integer, ByVal ComputerID As Integer, ByVal objCnn As MySqlConnection) As DataTable
 
         Dim TypeCondition As String = ""
-        Dim DBName, SQL, SQLPayment, GroupBy, MainDate As String
+        Dim DBName, SQL, SQLPayment As String
         Dim objDT As DataTable
         Dim objPref As New BackOfficeClass.Configuration.CPreferences
         Dim objDTP As DataTable
@@ -30,21 +30,17 @@ Partial Public Class StReports
         If ShopID > 0 Then
             TypeCondition &= " AND a.ShopID IN (" & ShopID.ToString & ")"
             LookInCopy &= " AND ShopID IN (" & ShopID.ToString & ")"
-            MainDate &= " AND a.ShopID IN (" & ShopID.ToString & ")"
         End If
 
         If StartDate <> "" And EndDate <> "" Then
             TypeCondition &= " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
             LookInCopy &= " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
-            MainDate &= " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
 
         If Trim(LookInCopy) = "" Then
             LookInCopy = " AND 0=1"
-            MainDate = " AND 0=1"
         End If
 
-        GroupBy = " a.DocType,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
 
         SQL = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & DBName & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & LookInCopy & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
 
@@ -69,7 +65,7 @@ Partial Public Class StReports
   ByVal ShopID As Integer, ByVal TransactionID As Integer, ByVal ComputerID As Integer, ByVal objCnn As MySqlConnection) As DataTable
 
         Dim TypeCondition As String = ""
-        Dim DBName, SQL, SQLPayment, GroupBy, MainDate As String
+        Dim DBName, SQL, SQLPayment As String
         Dim objDT As DataTable
         Dim objPref As New BackOfficeClass.Configuration.CPreferences
         Dim objDTP As DataTable
@@ -92,21 +88,17 @@ Partial Public Class StReports
         If ShopID > 0 Then
             TypeCondition &= " AND a.ShopID IN (" & ShopID.ToString & ")"
             LookInCopy &= " AND ShopID IN (" & ShopID.ToString & ")"
-            MainDate &= " AND a.ShopID IN (" & ShopID.ToString & ")"
         End If
 
         If StartDate <> "" And EndDate <> "" Then
             TypeCondition &= " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
             LookInCopy &= " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
-            MainDate &= " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
         End If
 
         If Trim(LookInCopy) = "" Then
             LookInCopy = " AND 0=1"
-            MainDate = " AND 0=1"
         End If
 
-        GroupBy = " a.DocType,a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
 
         SQL = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & DBName & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & LookInCopy & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
 

@@ -11,41 +11,26 @@ Partial Public Class StReports
 
         Dim strHTML As New System.Text.StringBuilder
         Dim i, seq As Integer
-        Dim rsProductGroup As String
         Dim DeptCode, GroupCode As String
-        Dim totalAmount As Double
         Dim discountArray(7) As Double
         Dim discountTotal As Double
         Dim SFont As String
-        Dim cPref As New BackOfficeClass.Configuration.CPreferences
-        Dim NONFBInfo As DataTable
         Dim strProductSettype As String
 
-        totalAmount = 0
         discountTotal = 0
-        rsProductGroup = ""
 
-        Dim grandTotalLineAmount As Double = 0
         Dim grandSubTotalLessDiscount As Double = 0
         Dim grandTotalQuantity As Double = 0
         Dim grandTotalSales As Double = 0
         Dim grandTotalTotalDis As Double = 0
-        Dim grandTotalService As Double = 0
         Dim grandTotalNet As Double = 0
-        Dim grandTotalPercentage As Double = 0
-        Dim grandTotalQuantityPercentage As Double = 0
         Dim grandTotalTotalPrice As Double = 0
 
-        Dim DeptTotalLineAmount As Double = 0
-        Dim DeptSubTotalLessDiscount As Double = 0
         Dim DeptTotalQuantity As Double = 0
         Dim DeptTotalSales As Double = 0
         Dim DeptTotalDis As Double = 0
-        Dim DeptService As Double = 0
         Dim DeptTotalNet As Double = 0
-        Dim DeptTotalTotalPrice As Double = 0
         Dim GrandTotalInTotalDiscount As Double = 0
-        Dim grandTotalInServiceChargeVAT As Double = 0
         Dim DeptTotalServiceDis As Double = 0
         Dim GrandTotalQty As Double = 0
         Dim totalService As Double = 0
@@ -57,7 +42,6 @@ Partial Public Class StReports
 
         StrBGColor = "white"
 
-        NONFBInfo = cPref.PropertyInfo(1, objCnn)
 
         SFont = "smallText"
         seq = 1
@@ -197,8 +181,6 @@ Partial Public Class StReports
                 strHTML = strHTML.Append("<td align=""right"" class=""" & SFont & """>" & "0.00" & "%</td>")
             End If
             Dim g_dblTotalDis As Double
-            If (Not IsDBNull(dtTable.Rows(i).Item("TotalRetailPrice")) And Not IsDBNull(dtTable.Rows(i).Item("TotalPrice"))) And (dtTable.Rows(i).Item("ProductSetType") >= 0) Then
-            End If
             g_dblTotalDis = 0
             If Not IsDBNull(dtTable.Rows(i).Item("MemberDiscount")) Then
                 g_dblTotalDis += dtTable.Rows(i).Item("MemberDiscount")

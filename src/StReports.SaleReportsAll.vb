@@ -33,7 +33,7 @@ Partial Public Class StReports
      ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal TransactionID As Integer, ByVal ComputerID As Integer, ByVal DisplaySummary As Boolean, ByVal ExpandReceipt As Boolean, ByVal DisplayGraph As Boolean, ByVal objCnn As MySqlConnection) As String
         Dim condition As String = ""
         Dim DBDate, DBDateOri As String
-        Dim condition2, condition3, OpenReportDateTime As String
+        Dim condition2 As String
         Dim objPreferences As New BackOfficeClass.Configuration.CPreferences
 
         Dim dsData, dsData2, PropertyInfo, dsData3 As DataTable
@@ -41,32 +41,27 @@ Partial Public Class StReports
         PropertyInfo = objPreferences.PropertyInfo(1, objCnn)
         DBDate = ""
         Dim j, i As Integer
-        Dim ComputerIDArr(), groupbydate As String
+        Dim ComputerIDArr() As String
         Dim TempTableName As String
         If TransactionID > 0 And ComputerID > 0 Then
             condition = condition & " AND ( TransactionID = " & TransactionID.ToString & " AND ComputerID = " & ComputerID.ToString & ")"
         End If
         condition2 = ""
-        condition3 = ""
         If ShopID > 0 Then
             condition = condition & " AND ShopID IN (" & ShopID.ToString & ")"
             condition2 = condition2 & " AND ShopID IN (" & ShopID.ToString & ")"
-            condition3 = condition3 & " AND ShopID IN (" & ShopID.ToString & ")"
         End If
 
         If StartDate <> "" And EndDate <> "" Then
             condition = condition & " AND (SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & ")"
             condition2 = condition2 & " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
-            condition3 = condition3 & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
             DBDate = " AND (SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & ")"
         End If
         If Trim(condition2) = "" Then
             condition2 = " AND 0=1"
-            condition3 = " AND 0=1"
         End If
 
         condition = condition & " AND DocType=8"
-        groupbydate = " a.ReceiptYear,a.ReceiptMonth,a.ReceiptID,b.OrderDetailID,d.PayTypeID"
 
         Dim sql, sql2, sql21, sql3, sql4 As String
 
@@ -84,7 +79,6 @@ Partial Public Class StReports
             condition = condition & " AND ShopID IN (" & ComputerIDArr(j).ToString & ")"
             condition2 = condition2 & " AND ShopID IN (" & ComputerIDArr(j).ToString & ")"
         End If
-        OpenReportDateTime = DateTimeUtil.CurrentDateTime
         sql2 = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & DBDateOri & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & condition2 & " group by a.PayTypeID,b.PayType,ShopID order by a.PayTypeID,b.PayType,ShopID"
         dsData2 = objDB.List(sql2, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPayType_" & TempTableName, objCnn)
@@ -94,7 +88,6 @@ Partial Public Class StReports
 
         PayTypeList = objDB.List("select count(*),PayTypeID,c.PayType As PayTypeName,c.PrepaidDiscountPercent,c.IsVAT,c.IsSale,c.IsOtherReceipt from DummyPayType_" & TempTableName & " a, PayType c where a.PayTypeID=c.TypeID group by PayTypeID,c.PayType,c.IsVAT,c.IsSale,c.IsOtherReceipt order by PayTypeID", objCnn)
 
-        OpenReportDateTime = OpenReportDateTime & "<br>" & DateTimeUtil.CurrentDateTime
         If ReportByBill = True Then
             sql = "select p.ProductLevelName As SaleDate,aa.ShopID,p.ProductLevelName As ShopName,p.ProductLevelCode As ShopCode,aa.TransactionVATable,aa.TotalBill,aa.TotalCustomer,aa.OtherAmountDiscount,aa.TransactionVAT,aa.TransactionExcludeVAT,aa.ServiceCharge,aa.ServiceChargeVAT,bb.Amount,bb.Price,bb.RetailPrice,bb.SalePrice,bb.MemberDiscount,bb.StaffDiscount,bb.CouponDiscount,bb.VoucherDiscount,bb.OtherPercentDiscount,bb.EachProductOtherDiscount,bb.PricePromotionDiscount" &
             " from (select a.ShopID,SUM(a.TransactionVATable) AS TransactionVATable,count(distinct a.TransactionID,a.ComputerID) AS TotalBill,SUM(a.NoCustomer) As TotalCustomer,SUM(a.OtherAmountDiscount) AS OtherAmountDiscount,SUM(a.TransactionVAT) AS TransactionVAT,SUM(a.TransactionExcludeVAT) AS TransactionExcludeVAT,SUM(a.ServiceCharge) AS ServiceCharge,SUM(a.ServiceChargeVAT) AS ServiceChargeVAT from ( select count(*),NoCustomer,ShopID,TransactionID,ComputerID,TransactionVatable,TransactionVAT,TransactionExcludeVAT,ServiceCharge,ServiceChargeVAT,OtherAmountDiscount from DummyTran where TransactionStatusID=2 AND ReceiptID > 0 AND ProductSetType NOT IN (-1,-3) " & condition & " group by ShopID,TransactionID,ComputerID,TransactionVatable,TransactionVAT) a group by a.ShopID ) aa, " &
@@ -116,13 +109,10 @@ Partial Public Class StReports
         sql4 = "select * from DummyPayType_" & TempTableName & " order by PayTypeID,PayTypeName,IsSale DESC"
 
         dsData = objDB.List(sql, objCnn)
-        OpenReportDateTime = OpenReportDateTime + "<br>" & DateTimeUtil.CurrentDateTime
         dsData3 = objDB.List(sql3, objCnn)
-        OpenReportDateTime = OpenReportDateTime + "<br>" & DateTimeUtil.CurrentDateTime
         SaleTableHTML = SaleReportByDate(GraphData, GrayBGColor, AdminBGColor, ShopID, ViewOption, StartDate, EndDate, dsData, objDB.List(sql4, objCnn), dsData2, PayTypeList, dsData3, DisplayGraph, False, DisplaySummary, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPayType_" & TempTableName, objCnn)
-        OpenReportDateTime = OpenReportDateTime & "<br>" & DateTimeUtil.CurrentDateTime & "<p>" & sql4 & "<p>"
 
         Return SaleTableHTML
     End Function

@@ -11,9 +11,7 @@ Partial Public Class StReports
 
         Dim returnStr As String, SQL As String
         Dim tmpStr As String = ""
-        Dim str_DisplayResultField As String = ""
         Dim subTotal As Double
-        Dim myResult As String = ""
 
         Dim str_Where As String = ""
 
@@ -102,7 +100,7 @@ Partial Public Class StReports
     Public Function DailySaleByShopReport(ByRef dtTable As DataTable, ByVal ReportType As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal OrderBy As String, ByVal objCnn As MySqlConnection) As String
         Dim str_Where As String = ""
         Dim result As String
-        Dim OrderByString As String = "", SQL As String
+        Dim SQL As String
 
         'Prepare Condition
         If StartDate <> "" And EndDate <> "" Then
@@ -129,7 +127,6 @@ Partial Public Class StReports
         Dim str_Where As String = ""
         Dim str_Having As String
 
-        Dim str_DisplayResultField As String = ""
 
         Dim str_ProductGroup_Where As String = ""
 

@@ -19,7 +19,6 @@ Partial Public Class StReports
         Dim DeleteQuery As String
         Dim CopyQuery As String
         Dim dt As DataTable
-        Dim FixCondition As String
 
 
         '----------- for Sale Books ---------------
@@ -56,10 +55,6 @@ Partial Public Class StReports
         dimProductName = ProductNameForReport(objCnn)
 
         If ReportType = 1 Then
-            FixCondition = ""
-            If ShopID > 0 Then
-                FixCondition = " AND ProductLevelID=" & ShopID.ToString
-            End If
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering_" & tempCode, objCnn)
             objDB.sqlExecute("create table DummyGroupOrdering_" & tempCode & " (GroupOrdering int NOT NULL AUTO_INCREMENT PRIMARY KEY, NumCount int, ProductGroupCode varchar(100), ProductGroupName varchar(200))", objCnn)
             CopyQuery = "insert into DummyGroupOrdering_" & tempCode & " (NumCount,ProductGroupCode,ProductGroupName) " & _
@@ -144,13 +139,11 @@ Partial Public Class StReports
         Dim StringProductCondition As String = ""
         Dim dbCon As DataTable
         Dim RegionName As String
-        Dim PreferencesObj As New BackOfficeClass.Configuration.CPreferences
 
         Dim SelectQuery As String
         Dim GroupByQuery As String
         Dim OrderByQuery As String
         Dim dimProductName As String
-        Dim WhereQuery As String = ""
 
         '******************************
         'For Group Condition
@@ -235,17 +228,13 @@ Partial Public Class StReports
         Dim StringProductCondition As String = ""
         Dim dbCon As DataTable
         Dim RegionName As String
-        Dim PreferencesObj As New BackOfficeClass.Configuration.CPreferences
 
         Dim OrderByStr As String
         Dim SelectQuery As String
         Dim GroupByQuery As String
-        Dim WhereQuery As String = ""
         Dim OrderingLevel As Integer
 
 
-        Dim dtTax As DataTable
-        dtTax = PreferencesObj.PropertyInfo(1, objCnn)
 
 
         '******************************
@@ -353,24 +342,11 @@ Partial Public Class StReports
         Dim Query As String
         Dim ShopConstr As String = ""
         Dim VoucherNumberArr() As String, AddStr As String
-        Dim i, k As Integer
-        Dim PreferencesObj As New BackOfficeClass.Configuration.CPreferences
-        Dim dtTax As DataTable
-        Dim myZero As String
-        Dim IntShopCode As String
+        Dim i As Integer
 
         Dim OrderByStr As String
 
 
-        dtTax = PreferencesObj.PropertyInfo(1, objCnn)
-        If dtTax.Rows(0)("ImportDataToCopyTable") = 1 Then
-            For k = 1 To 4 - Len(ShopID.ToString)
-                myZero = myZero & "0"
-            Next k
-            IntShopCode = myZero & ShopID.ToString
-        Else
-            IntShopCode = ""
-        End If
 
         If ShopID > 0 Then
             ShopConstr = ShopConstr & " AND a.ShopID IN (" & ShopID.ToString & ")"
