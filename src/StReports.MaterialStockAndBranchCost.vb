@@ -197,7 +197,7 @@ Partial Public Class StReports
         Dim SYear, EYear, PreYear As Integer
         Dim ShopIDStr As String
         Dim ProdTable As DataTable
-        Dim StartDateStr, EndDateStr, GenStartDateTime As String
+        Dim StartDateStr, GenStartDateTime As String
 
         WhereClause = ""
         If Trim(ListType) <> 0 Then
@@ -230,7 +230,6 @@ Partial Public Class StReports
         StartPeriod = DateTimeUtil.FormatDate(1, SMonth, SYear)
         PeriodEndDate = DateTimeUtil.FormatDate(1, EMonth, EYear)
 
-        EndDateStr = EndDateStr & "<br>" & DateTimeUtil.CurrentDateTime
 
         StartDateStr = DateTimeUtil.CurrentDateTime
 
@@ -251,7 +250,6 @@ Partial Public Class StReports
         objDB.sqlExecute("insert into DocTypeGroupValue_" & SelMonth.ToString & "_" & SelYear.ToString & " (DocumentTypeGroupID,DocumentTypeID) " & _
                 " select 8888,DocumentTypeID from DocumentTypeGroupValue where DocumentTypeGroupID=2", objCnn)
 
-        EndDateStr = EndDateStr & "<br>" & DateTimeUtil.CurrentDateTime
         'Previous Month
         PreYear = SelYear
         If SelMonth = 1 Then
@@ -266,7 +264,6 @@ Partial Public Class StReports
         'SelMonth
         CostInfo.MaterialStdCost("DummyMaterialStandardCost", SelMonth, SelYear, ShopID, objCnn)
 
-        EndDateStr = EndDateStr & "<br>" & DateTimeUtil.CurrentDateTime
 
         BCString = " (select a.ProductLevelID,pl.ProductLevelName, c.DocumentTypeGroupID, c.GroupName, c.GroupProperty, gp.GroupingID, gp.SubGroupingID, gp.GroupingName , sum(IF(c.DocumentTypeGroupID = 9999,IF(e2.TotalPrice<>0 AND e2.TotalAmount <> 0, (e2.TotalPrice*b.UnitSmallAmount*dt.MovementInStock)/e2.TotalAmount,0),IF(e.TotalPrice<>0 AND e.TotalAmount <> 0, (e.TotalPrice*b.UnitSmallAmount*dt.MovementInStock)/e.TotalAmount,0) )) AS TotalPrice  " & _
                     " from document a, docdetail b, DocTypeGroup_" & SelMonth.ToString & "_" & SelYear.ToString & " c, doctypegroupvalue_" & SelMonth.ToString & "_" & SelYear.ToString & " d, DummyMaterialStandardCost e, ProductLevel pl, Materials m, MaterialDept md, Report_Material_Grouping gp, DocumentType dt, DummyMaterialStandardCostPreviousMonth e2 " & _
@@ -310,7 +307,6 @@ Partial Public Class StReports
         objDB.sqlExecute("alter table ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " add index `Index2` (`ShopID`, `DocumentTypeGroupID`, `GroupProperty`, `SubGroupingID`);", objCnn)
         objDB.sqlExecute("insert into ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " " & BCString, objCnn)
 
-        EndDateStr = EndDateStr & "<br>" & DateTimeUtil.CurrentDateTime
 
         GenStartDateTime = DateTimeUtil.CurrentDateTime
         objDB.sqlExecute("insert into HistoryGenData (GenDataID,GenDataName,GenMonth,GenYear,GenDateTime,StartGenDateTime) values (1,'BranchCostData'," & SelMonth.ToString & "," & SelYear.ToString & "," & GenStartDateTime & "," & StartDateStr & ")", objCnn)

@@ -170,7 +170,7 @@ Partial Public Class StReports
         Dim strNewShopID As String
         Dim DTResult As DataTable
         Dim DTPayTypeReceipt As DataTable
-        Dim strGroupDayCloseIDList, strSQL As String
+        Dim strSQL As String
         Dim strPayTypeSQL, strCCTypeSQL, strVoidSQL As String
         Dim i As Integer
         Dim ProductGroupMapping As Boolean = False
@@ -195,19 +195,7 @@ Partial Public Class StReports
         End If
         PayTypeList = GetSalePayType(ShopID.ToString, StartDate, EndDate, objCnn)
         CCTypeList = GetSaleCCType(ShopID.ToString, StartDate, EndDate, objCnn)
-        Dim DTRestaurant, DTTaxShopCode, DTProductGroupMapping1 As DataTable
-        DTRestaurant = objDB.List("select * from ProductLevel where ProductLevelID=" & ShopID.ToString, objCnn)
-        strGroupDayCloseIDList = "V"
-        If ShopID = 0 Then
-            DTTaxShopCode = objDB.List("select count(*) As TotalRecord from ProductLevel where DisplayReceiptVATableType=2 AND Deleted=0", objCnn)
-            If DTTaxShopCode.Rows(0).Item("TotalRecord") > 0 Then
-                strGroupDayCloseIDList = "E"
-            End If
-        Else
-            If DTRestaurant.Rows(0).Item("DisplayReceiptVATableType") = 2 Then
-                strGroupDayCloseIDList = "E"
-            End If
-        End If
+        Dim DTProductGroupMapping1 As DataTable
 
         DTPayTypeReceipt = objDB.List("show tables like 'ProductGroupMapping'", objCnn)
         ProductGroupMapping = False

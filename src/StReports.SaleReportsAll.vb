@@ -32,14 +32,13 @@ Partial Public Class StReports
      ByVal ViewOption As Integer, ByVal ReportByBill As Boolean, ByVal ReportByProduct As Boolean, ByVal ReportByTime As Boolean, ByVal GroupByParam As Integer, _
      ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal TransactionID As Integer, ByVal ComputerID As Integer, ByVal DisplaySummary As Boolean, ByVal ExpandReceipt As Boolean, ByVal DisplayGraph As Boolean, ByVal objCnn As MySqlConnection) As String
         Dim condition As String = ""
-        Dim DBDate, DBDateOri As String
+        Dim DBDateOri As String
         Dim condition2 As String
         Dim objPreferences As New BackOfficeClass.Configuration.CPreferences
 
         Dim dsData, dsData2, PropertyInfo, dsData3 As DataTable
         Dim SaleTableHTML As String = ""
         PropertyInfo = objPreferences.PropertyInfo(1, objCnn)
-        DBDate = ""
         Dim j, i As Integer
         Dim ComputerIDArr() As String
         Dim TempTableName As String
@@ -55,7 +54,6 @@ Partial Public Class StReports
         If StartDate <> "" And EndDate <> "" Then
             condition = condition & " AND (SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & ")"
             condition2 = condition2 & " AND (PayDate >= " & StartDate & " AND PayDate < " & EndDate & ")"
-            DBDate = " AND (SaleDate >= " & StartDate & " AND SaleDate < " & EndDate & ")"
         End If
         If Trim(condition2) = "" Then
             condition2 = " AND 0=1"
