@@ -130,7 +130,7 @@ Partial Public Class StReports
                                         ByVal ReportLevel As Integer, ByVal objCnn As MySqlConnection) As DataTable
         'ReportType: 1-cumulate
         '            other-detail
-        Dim Query_Reader As DataTable
+        Dim Query_Result As DataTable
         Dim Str_SelectQuery As String
         Dim SStr_Sql As String
         Dim FixTableName As String
@@ -148,21 +148,21 @@ Partial Public Class StReports
                               "TransactionStatusID=2 AND OrderStatusID NOT IN (3,4) AND " & _
                               "ReceiptID > 0 AND ProductSetType NOT IN (-1,-3) " & AdditionalQuery & ExtraQuery
 
-        Query_Reader = objDB.List(Str_SelectQuery, objCnn)
+        Query_Result = objDB.List(Str_SelectQuery, objCnn)
         grandTotalQty = 0
         grandTotalPrice = 0
 
         grandTotalSalePrice = 0
 
-        If Query_Reader.Rows.Count > 0 Then
-            If Not IsDBNull(Query_Reader.Rows(0)("TotalQty")) Then
-                grandTotalQty = CDbl(Query_Reader.Rows(0)("TotalQty"))
+        If Query_Result.Rows.Count > 0 Then
+            If Not IsDBNull(Query_Result.Rows(0)("TotalQty")) Then
+                grandTotalQty = CDbl(Query_Result.Rows(0)("TotalQty"))
             End If
-            If Not IsDBNull(Query_Reader.Rows(0)("TotalPrice")) Then
-                grandTotalPrice = CDec(Query_Reader.Rows(0)("TotalPrice"))
+            If Not IsDBNull(Query_Result.Rows(0)("TotalPrice")) Then
+                grandTotalPrice = CDec(Query_Result.Rows(0)("TotalPrice"))
             End If
-            If Not IsDBNull(Query_Reader.Rows(0)("TotalSalePrice")) Then
-                grandTotalSalePrice = CDbl(Query_Reader.Rows(0)("TotalSalePrice"))
+            If Not IsDBNull(Query_Result.Rows(0)("TotalSalePrice")) Then
+                grandTotalSalePrice = CDbl(Query_Result.Rows(0)("TotalSalePrice"))
             End If
         End If
 
@@ -238,7 +238,7 @@ Partial Public Class StReports
         SStr_Sql = "Insert INTO ErrorLog(ErrorMessage, ErrorTime) " & _
                                    "VALUES('" & Strings.Replace(SStr_Sql, "'", "''") & "', " & "{ts '" & Now.Year & Format(Now, "-MM-dd HH:mm:ss") & "'" & "})"
 
-        Query_Reader = objDB.List(Str_SelectQuery, objCnn)
+        Query_Result = objDB.List(Str_SelectQuery, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering_" & FixTableName, objCnn)
 
@@ -246,7 +246,7 @@ Partial Public Class StReports
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyProductOrdering_" & FixTableName, objCnn)
 
-        Return Query_Reader
+        Return Query_Result
 
     End Function
 

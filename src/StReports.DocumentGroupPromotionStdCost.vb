@@ -48,13 +48,13 @@ Partial Public Class StReports
         If DocumentTypeGroupID > 0 Then
             Dim tmpdt As DataTable
             tmpdt = objDB.List("select DocumentTypeID from DocumentTypeGroupValue where DocumentTypeGroupID=" & DocumentTypeGroupID.ToString, objCnn)
-            Dim scanstr As String
+            Dim DocumentTypeIDList As String
             Dim i As Integer
-            scanstr = ""
+            DocumentTypeIDList = ""
             For i = 0 To tmpdt.Rows.Count - 1
-                scanstr = scanstr + "," & tmpdt.Rows(i)("DocumentTypeID").ToString
+                DocumentTypeIDList = DocumentTypeIDList + "," & tmpdt.Rows(i)("DocumentTypeID").ToString
             Next
-            WhereStr1 = WhereStr1 + " DocumentTypeID NOT IN (-999" & scanstr & ")"
+            WhereStr1 = WhereStr1 + " DocumentTypeID NOT IN (-999" & DocumentTypeIDList & ")"
         ElseIf DocumentTypeGroupID = 0 Then
             WhereStr1 = WhereStr1 + " DocumentTypeID NOT IN (10)"
         ElseIf DocumentTypeGroupID = -99 Then

@@ -133,9 +133,7 @@ Partial Public Class StReports
     End Function
 
     Public Function GetDocTypeID(ByVal DocumentID As Integer, ByVal ShopID As Integer, ByVal objCnn As MySqlConnection) As DataTable
-        Dim dtbData As New DataTable
-        dtbData = objDB.List("SELECT * FROM Document WHERE DocumentID=" & DocumentID.ToString & " AND ShopID=" & ShopID.ToString, objCnn)
-        Return dtbData
+        Return objDB.List("SELECT * FROM Document WHERE DocumentID=" & DocumentID.ToString & " AND ShopID=" & ShopID.ToString, objCnn)
     End Function
 
     Function DocumentData(ByRef VendorData As DataTable, ByVal MaterialID As Integer, ByVal DocumentID As Integer, ByVal ShopID As Integer, ByVal LangID As Integer, ByVal objCnn As MySqlConnection) As DataTable

@@ -169,7 +169,7 @@ Partial Public Class StReports
         Dim strNewShopCode As String
         Dim strNewShopID As String
         Dim DTResult As DataTable
-        Dim DTPayTypeReceipt As DataTable
+        Dim DTMappingTable As DataTable
         Dim strSQL As String
         Dim strPayTypeSQL, strCCTypeSQL, strVoidSQL As String
         Dim i As Integer
@@ -197,9 +197,9 @@ Partial Public Class StReports
         CCTypeList = GetSaleCCType(ShopID.ToString, StartDate, EndDate, objCnn)
         Dim DTProductGroupMapping1 As DataTable
 
-        DTPayTypeReceipt = objDB.List("show tables like 'ProductGroupMapping'", objCnn)
+        DTMappingTable = objDB.List("show tables like 'ProductGroupMapping'", objCnn)
         ProductGroupMapping = False
-        If DTPayTypeReceipt.Rows.Count > 0 Then
+        If DTMappingTable.Rows.Count > 0 Then
             DTProductGroupMapping1 = objDB.List("select * from ProductGroupMapping", objCnn)
             If DTProductGroupMapping1.Rows.Count > 0 Then
                 ProductGroupMapping = True

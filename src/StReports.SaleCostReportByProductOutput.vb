@@ -45,7 +45,7 @@ Partial Public Class StReports
         Dim GrandTotalProductCost As Double = 0
         Dim GrandTotalProductCostPercent As Double = 0
         Dim GrandTotalNetSalesPercent As Double = 0
-        Dim Flag As String = "white"
+        Dim RowBGColor As String = "white"
         Dim DiscountTotal(7) As Double
         Dim cPreference As CPreferences
 
@@ -106,7 +106,7 @@ Partial Public Class StReports
                     ' On a break, the department summary for the previous rows is written first,
                     ' taking its name from the row before loop1. Its totals are then folded into
                     ' the group accumulators before the subtotals are reset.
-                    strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<tr bgColor=""" & Flag & """>")
+                    strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<tr bgColor=""" & RowBGColor & """>")
                     strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td colspan=""4"" align=""right"" class=""" & SmallFont & """>" & "Summary for " & WebUtility.HtmlEncode(dtTable.Rows(loop1 - 1).Item("ProductDeptName").ToString()) & "</td>")
                     strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td align=""right"" class=""" & SmallFont & """>" & Format(SubTotalAmount, "##,##0.0") & "</td>")
                     strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td align=""right"" class=""" & SmallFont & """>" & Format((SubTotalAmount / SumTotalAmount * 100), "##,##0.00") & "%" & "</td>")
@@ -183,7 +183,7 @@ Partial Public Class StReports
             ' previous row's value.
             temp1 = 0
             temp2 = 0
-            strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<tr bgColor=""" & Flag & """>")
+            strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<tr bgColor=""" & RowBGColor & """>")
             strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td align=""right"" class=""" & SmallFont & """>" & Counter.ToString & ")</td>")
 
             If Not IsDBNull(dtTable.Rows(loop1).Item("ProductCode")) Then
@@ -192,13 +192,13 @@ Partial Public Class StReports
                 strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td align=""left"" class=""" & SmallFont & """>" & "-" & "</td>")
             End If
 
-            Dim Termo As String
+            Dim SetMarker As String
             ' Rows with a negative ProductSettype get "**" after the product name. It is appended
             ' before HtmlEncode, and it is not added when OtherFoodName is shown instead.
-            If dtTable.Rows(loop1).Item("ProductSettype") < 0 Then Termo = "**" Else Termo = ""
+            If dtTable.Rows(loop1).Item("ProductSettype") < 0 Then SetMarker = "**" Else SetMarker = ""
 
             If Not IsDBNull(dtTable.Rows(loop1).Item("ProductName")) Then
-                strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td align=""left"" class=""" & SmallFont & """>" & WebUtility.HtmlEncode(dtTable.Rows(loop1).Item("ProductName").ToString() & Termo) & "</td>")
+                strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td align=""left"" class=""" & SmallFont & """>" & WebUtility.HtmlEncode(dtTable.Rows(loop1).Item("ProductName").ToString() & SetMarker) & "</td>")
             Else
                 If Not IsDBNull(dtTable.Rows(loop1).Item("OtherFoodName")) Then
                     strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td align=""left"" class=""" & SmallFont & """>" & WebUtility.HtmlEncode(dtTable.Rows(loop1).Item("OtherFoodName").ToString()) & "</td>")
@@ -426,7 +426,7 @@ Partial Public Class StReports
 
         If dtTable.Rows.Count > 0 Then
 
-            strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<tr bgColor=""" & Flag & """>")
+            strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<tr bgColor=""" & RowBGColor & """>")
             ' After the loop, loop1 equals Rows.Count, so loop1 - 1 names the last row. The last
             ' department was never folded into the group accumulators, so this row uses the
             ' department subtotals directly.
@@ -468,7 +468,7 @@ Partial Public Class StReports
 
 
             ''For Grand Total
-            strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<tr bgColor=""" & Flag & """>")
+            strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<tr bgColor=""" & RowBGColor & """>")
             strBuilder_ForEachRowHTML = strBuilder_ForEachRowHTML.Append("<td colspan=""4"" align=""right"" class=""" & SmallFont & """>" & "Grand Total" & "</td>")
             ' Grand totals are summed row by row in the second pass, while the percentage
             ' denominators come from the first pass. The two agree only while both add the same

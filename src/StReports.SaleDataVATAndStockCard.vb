@@ -31,7 +31,7 @@ Partial Public Class StReports
     Public Function SaleVATReports(ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal LangID As Integer, ByVal ViewOption As Integer, ByVal objCnn As MySqlConnection) As DataTable
         Dim SQLstr As String = ""
         Dim dt As DataTable
-        Dim OrderlySQl As String
+        Dim VATQuery As String
         If ShopID > 0 Then SQLstr = SQLstr & " AND a.ShopID IN (" & ShopID.ToString & ")"
         If StartDate <> "" And EndDate <> "" Then
             SQLstr = SQLstr & " AND (a.SaleDate >= " & StartDate & " AND a.SaleDate < " & EndDate & ")"
@@ -40,20 +40,20 @@ Partial Public Class StReports
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMinMaxTran", objCnn)
         If ShopID = 0 Then
             objDB.sqlExecute("create table DummyMinMaxTran (ShopID int,ComputerID int, MinID int, MinMonth int, MinYear int, MaxID int, MaxMonth int, MaxYear int)", objCnn)
-            OrderlySQl = "select a.ShopID,a.CloseComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear,MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction a WHERE a.ReceiptID > 0 " & SQLstr & " group by a.ShopID,a.CloseComputerID"
-            objDB.sqlExecute("insert into DummyMinMaxTran " & OrderlySQl, objCnn)
-            OrderlySQl = "select a.ShopID,pl.ProductLevelName AS ShopName,a.CloseComputerID AS ComputerID,t.RegistrationNumber,e.ReceiptID,e.ReceiptMonth,e.ReceiptYear,e.MaxReceiptID,e.MaxReceiptMonth,e.MaxReceiptYear,DocumentTypeHeader,SUM(Round(a.TransactionVatable,2)) AS TransactionVatable,SUM(Round(a.TransactionVAT,2)) AS TransactionVAT" & _
+            VATQuery = "select a.ShopID,a.CloseComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear,MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction a WHERE a.ReceiptID > 0 " & SQLstr & " group by a.ShopID,a.CloseComputerID"
+            objDB.sqlExecute("insert into DummyMinMaxTran " & VATQuery, objCnn)
+            VATQuery = "select a.ShopID,pl.ProductLevelName AS ShopName,a.CloseComputerID AS ComputerID,t.RegistrationNumber,e.ReceiptID,e.ReceiptMonth,e.ReceiptYear,e.MaxReceiptID,e.MaxReceiptMonth,e.MaxReceiptYear,DocumentTypeHeader,SUM(Round(a.TransactionVatable,2)) AS TransactionVatable,SUM(Round(a.TransactionVAT,2)) AS TransactionVAT" & _
             " from ordertransaction a inner join (select a.ShopID,a.CloseComputerID As ComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear,MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction a WHERE a.ReceiptID > 0 " & SQLstr & " group by a.ShopID,a.CloseComputerID) e ON a.ShopID=e.ShopID AND a.CloseComputerID=e.ComputerID" & _
             " inner join ComputerName t ON a.CloseComputerID=t.ComputerID inner join ProductLevel pl ON a.ShopID=pl.ProductLevelID left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND a.CloseComputerID=dt.ComputerID " & _
             " where a.TransactionStatusID=2 AND a.ReceiptID > 0 AND dt.LangID=" & LangID.ToString & SQLstr & " group by a.ShopID,pl.ProductLevelName,a.CloseComputerID,t.RegistrationNumber Order By a.ShopID,a.CloseComputerID"
         Else
-            OrderlySQl = "select a.SaleDate,a.CloseComputerID AS ComputerID,t.RegistrationNumber,e.ReceiptID,e.ReceiptMonth,e.ReceiptYear,e.MaxReceiptID,e.MaxReceiptMonth,e.MaxReceiptYear,DocumentTypeHeader,SUM(Round(a.TransactionVatable,2)) AS TransactionVatable,SUM(Round(a.TransactionVAT,2)) AS TransactionVAT" & _
+            VATQuery = "select a.SaleDate,a.CloseComputerID AS ComputerID,t.RegistrationNumber,e.ReceiptID,e.ReceiptMonth,e.ReceiptYear,e.MaxReceiptID,e.MaxReceiptMonth,e.MaxReceiptYear,DocumentTypeHeader,SUM(Round(a.TransactionVatable,2)) AS TransactionVatable,SUM(Round(a.TransactionVAT,2)) AS TransactionVAT" & _
             " from ordertransaction a inner join (select a.SaleDate,a.CloseComputerID AS ComputerID,MIN(a.ReceiptID) AS ReceiptID,MIN(a.ReceiptMonth) AS ReceiptMonth,MIN(a.ReceiptYear) AS ReceiptYear,MAX(a.ReceiptID) AS MaxReceiptID,MAX(a.ReceiptMonth) AS MaxReceiptMonth,MAX(a.ReceiptYear) AS MaxReceiptYear From OrderTransaction a WHERE a.ReceiptID > 0 " & SQLstr & " group by a.SaleDate,a.CloseComputerID) e ON a.SaleDate=e.SaleDate AND a.CloseComputerID=e.ComputerID" & _
             " inner join ComputerName t ON a.CloseComputerID=t.ComputerID left outer join DocumentType dt ON a.DocType=dt.DocumentTypeID AND a.CloseComputerID=dt.ComputerID " & _
             " where a.TransactionStatusID=2 AND a.ReceiptID > 0 AND dt.LangID=" & LangID.ToString & SQLstr & " group by a.SaleDate,a.CloseComputerID,t.RegistrationNumber Order By a.SaleDate,a.CloseComputerID"
         End If
 
-        dt = objDB.List(OrderlySQl, objCnn)
+        dt = objDB.List(VATQuery, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyDocType", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyMinMaxTran", objCnn)
         Return dt

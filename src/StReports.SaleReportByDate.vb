@@ -26,8 +26,8 @@ Partial Public Class StReports
 
         Dim TextBuilder As New StringBuilder
 
-        Dim SubSql As String
-        Dim Temp As Boolean
+        Dim PayDiscountText As String
+        Dim RowKeyMatches As Boolean
 
         Dim TotalRetailPrice As Double = 0
         Dim TotalSalePrice_Wage As Double = 0
@@ -94,12 +94,11 @@ Partial Public Class StReports
 
 
         Dim ReceiptHeader As String
-        Dim ReceiptHeader7 As String
         Dim SaveFullReceiptNumber As String
 
         Dim Svdate, FullReceiptNumber As String
         Dim strColor As String
-        Dim Flag As Boolean
+        Dim PayTypeCellWritten As Boolean
         Dim SvYear As String
         FullReceiptNumber = ""
         SaveFullReceiptNumber = ""
@@ -167,7 +166,7 @@ Partial Public Class StReports
         TotalUsedPackage = 0
         SumUsedPackage = 0
         SvYear = ""
-        Temp = False
+        RowKeyMatches = False
         For dtRow = 0 To dtTable.Rows.Count - 1
             ' TotalSoldPrice is reused for two things. Here it starts as this row's discount sum,
             ' which is written to the discount column. Further down it is overwritten with the
@@ -265,7 +264,7 @@ Partial Public Class StReports
 
             'end sum total discount
 
-            Dim HourLabel As Double = CDbl(dtTable.Rows(dtRow)("SalePrice"))
+            Dim RowSalePrice As Double = CDbl(dtTable.Rows(dtRow)("SalePrice"))
             SvYear = dtTable.Rows(dtRow)("SaleDate").ToString
             'Add Datarow to be Graph data
             Dim DRTemp As DataRow
@@ -320,9 +319,9 @@ Partial Public Class StReports
                 End If
 
                 If SvYear <> "-" Then
-                    Svdate = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'BillDetails.aspx?ComputerID=" & dtTable.Rows(dtRow)("ComputerID").ToString & "&ShopID=" & ShopID.ToString & "&TransactionID=" & dtTable.Rows(dtRow)("TransactionID").ToString() & "', '', 'width=750,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & SvYear & "</a>" & ReceiptHeader7 & FullReceiptNumber
+                    Svdate = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'BillDetails.aspx?ComputerID=" & dtTable.Rows(dtRow)("ComputerID").ToString & "&ShopID=" & ShopID.ToString & "&TransactionID=" & dtTable.Rows(dtRow)("TransactionID").ToString() & "', '', 'width=750,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & SvYear & "</a>" & FullReceiptNumber
                 Else
-                    Svdate = SvYear & ReceiptHeader7
+                    Svdate = SvYear
                 End If
                 DRTemp("Description") = Svdate
             Else
@@ -331,7 +330,7 @@ Partial Public Class StReports
             End If
 
 
-            DRTemp("Value1") = HourLabel
+            DRTemp("Value1") = RowSalePrice
             DTTemp.Rows.Add(DRTemp)
             If DisplayReceipt = True Then
                 If dtTable.Rows(dtRow)("TransactionStatusID") = 2 Then
@@ -346,9 +345,9 @@ Partial Public Class StReports
                     TotalSaleUnVatable += dtTable.Rows(dtRow)("TransactionExcludeVAT")
                     ' This is sale minus VAT. For example, 107 with VAT 7 adds 100.
                     ' TotalPrivilegeDiscountVatable, below, sums the VAT itself.
-                    TotalSaleVatPrice += HourLabel - dtTable.Rows(dtRow)("TransactionVAT")
+                    TotalSaleVatPrice += RowSalePrice - dtTable.Rows(dtRow)("TransactionVAT")
                     TotalPrivilegeDiscountVatable += dtTable.Rows(dtRow)("TransactionVAT")
-                    TotalSaleRetailPrice += HourLabel
+                    TotalSaleRetailPrice += RowSalePrice
                     TotalSalePrice += dtTable.Rows(dtRow)("TransactionVATable")
                     If dtTable.Columns.Contains("TotalCustomer") Then TotalCustomer += dtTable.Rows(dtRow)("TotalCustomer")
                 Else
@@ -362,9 +361,9 @@ Partial Public Class StReports
                 TotalSaleServiceCharge += dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT")
                 TotalServiceCharge += dtTable.Rows(dtRow)("ServiceChargeVAT")
                 TotalSaleUnVatable += dtTable.Rows(dtRow)("TransactionExcludeVAT")
-                TotalSaleVatPrice += HourLabel - dtTable.Rows(dtRow)("TransactionVAT")
+                TotalSaleVatPrice += RowSalePrice - dtTable.Rows(dtRow)("TransactionVAT")
                 TotalPrivilegeDiscountVatable += dtTable.Rows(dtRow)("TransactionVAT")
-                TotalSaleRetailPrice += HourLabel
+                TotalSaleRetailPrice += RowSalePrice
                 TotalSalePrice += dtTable.Rows(dtRow)("TransactionVATable")
 
                 ' The customer count is summed wherever the column is present (in receipt mode for
@@ -390,43 +389,43 @@ Partial Public Class StReports
 
             TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(dtTable.Rows(dtRow)("RetailPrice"), "##,##0.00") & "</td>")
             TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(TotalSoldPrice, "##,##0.00") & "</td>")
-            TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(HourLabel, "##,##0.00") & "</td>")
+            TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(RowSalePrice, "##,##0.00") & "</td>")
             If VTableType = "V" Then
                 TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT"), "##,##0.00") & "</td>")
-                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(HourLabel + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT"), "##,##0.00") & "</td>")
+                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(RowSalePrice + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT"), "##,##0.00") & "</td>")
                 If DisplayReceipt = True Then
                     If dtTable.Rows(dtRow)("TransactionStatusID") = 2 Then
                         ' Only completed receipts add to the due total used in the totals
                         ' difference cell.
-                        TotalSalePrice_ServiceCharge += HourLabel + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT") 'plus service charge
+                        TotalSalePrice_ServiceCharge += RowSalePrice + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT") 'plus service charge
                     End If
                 Else
-                    TotalSalePrice_ServiceCharge += HourLabel + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT") 'plus service charge
+                    TotalSalePrice_ServiceCharge += RowSalePrice + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT") 'plus service charge
 
                 End If
 
                 ' In the "V" layout the amount due is sale plus service charge plus service charge
                 ' VAT. For example, 100 + 10 + 0.7 = 110.70.
-                TotalSoldPrice = HourLabel + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT")
+                TotalSoldPrice = RowSalePrice + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT")
 
                 TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(dtTable.Rows(dtRow)("TransactionVATable"), "##,##0.00") & "</td>")
                 TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(dtTable.Rows(dtRow)("TransactionVAT"), "##,##0.00") & "</td>")
             Else
                 TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(dtTable.Rows(dtRow)("ServiceCharge"), "##,##0.00") & "</td>")
-                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(HourLabel + dtTable.Rows(dtRow)("ServiceCharge"), "##,##0.00") & "</td>")
+                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(RowSalePrice + dtTable.Rows(dtRow)("ServiceCharge"), "##,##0.00") & "</td>")
                 ' In the "E" layout the amount due starts as sale plus service charge. Service
                 ' charge VAT and VAT-excluded amounts are added below before the last column is
                 ' written.
-                TotalSoldPrice = HourLabel + dtTable.Rows(dtRow)("ServiceCharge")
+                TotalSoldPrice = RowSalePrice + dtTable.Rows(dtRow)("ServiceCharge")
                 If DisplayReceipt = True Then
                     If dtTable.Rows(dtRow)("TransactionStatusID") = 2 Then
                         ' In the "E" layout the due total also includes service charge VAT and
                         ' VAT-excluded amounts, matching the last row column.
-                        TotalSalePrice_ServiceCharge += HourLabel + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT") + dtTable.Rows(dtRow)("TransactionExcludeVAT") 'service charge + exclude VAT
+                        TotalSalePrice_ServiceCharge += RowSalePrice + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT") + dtTable.Rows(dtRow)("TransactionExcludeVAT") 'service charge + exclude VAT
 
                     End If
                 Else
-                    TotalSalePrice_ServiceCharge += HourLabel + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT") + dtTable.Rows(dtRow)("TransactionExcludeVAT") 'service charge + exclude VAT
+                    TotalSalePrice_ServiceCharge += RowSalePrice + dtTable.Rows(dtRow)("ServiceCharge") + dtTable.Rows(dtRow)("ServiceChargeVAT") + dtTable.Rows(dtRow)("TransactionExcludeVAT") 'service charge + exclude VAT
                 End If
                 TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(dtTable.Rows(dtRow)("TransactionVAT"), "##,##0.00") & "</td>")
                 ' For example, 100 + 10 + 0.7 + 5 = 115.70 is shown in the last column and used
@@ -446,32 +445,32 @@ Partial Public Class StReports
             ' should have at most one PayTypeData row per pay type. A pay type with no match gets
             ' "-".
             For i = 0 To PayTypeList.Rows.Count - 1
-                Flag = False
+                PayTypeCellWritten = False
                 For j = 0 To PayTypeData.Rows.Count - 1
-                    Temp = False
+                    RowKeyMatches = False
                     ' The match key follows how dtTable is grouped. Receipt rows match on
                     ' TransactionID plus ComputerID, shop rows match on ShopID, and any other
                     ' grouping matches on the SaleDate text.
                     If dtTable.Columns.Contains("TransactionID") Then
                         If dtTable.Rows(dtRow)("TransactionID") = PayTypeData.Rows(j)("TransactionID") And dtTable.Rows(dtRow)("ComputerID") = PayTypeData.Rows(j)("ComputerID") Then
-                            Temp = True
+                            RowKeyMatches = True
                         End If
 
                     ElseIf dtTable.Columns.Contains("ShopID") Then
                         If dtTable.Rows(dtRow)("ShopID") = PayTypeData.Rows(j)("ShopID") Then
-                            Temp = True
+                            RowKeyMatches = True
                         End If
                     Else
                         ' SaleDate is compared as text, so both tables must format the value the
                         ' same way for a match to happen.
                         If dtTable.Rows(dtRow)("SaleDate").ToString = PayTypeData.Rows(j)("SaleDate").ToString Then
-                            Temp = True
+                            RowKeyMatches = True
                         End If
 
                     End If
 
 
-                    If PayTypeData.Rows(j)("PayTypeID") = PayTypeList.Rows(i)("PayTypeID") And Temp = True Then
+                    If PayTypeData.Rows(j)("PayTypeID") = PayTypeList.Rows(i)("PayTypeID") And RowKeyMatches = True Then
 
 
                         ' Payments on non-completed receipts are shown in red but never added to
@@ -516,11 +515,11 @@ Partial Public Class StReports
                         ' the amount subtracted in the net column.
                         SumPayServiceCharge += PayTypeData.Rows(j)("TotalPayDiscount")
                         SumPayPrice += PayTypeData.Rows(j)("TotalPay")
-                        Flag = True
+                        PayTypeCellWritten = True
                     End If
 
                 Next
-                If Flag = False Then
+                If PayTypeCellWritten = False Then
                     TextBuilder = TextBuilder.Append("<td bgColor=""#ccffff"" align=""right"" class=""smallText"">-</td>")
                 End If
             Next
@@ -651,31 +650,31 @@ Partial Public Class StReports
             TotalSaleDiscount += TotalPayDiscount(i)
 
             If TotalPayDiscount(i) > 0 Then
-                SubSql = "/" & Format(TotalPayDiscount(i), "##,##0.00")
+                PayDiscountText = "/" & Format(TotalPayDiscount(i), "##,##0.00")
             Else
-                SubSql = ""
+                PayDiscountText = ""
             End If
 
             ' For all shops the totals are plain numbers. For one shop, some pay type IDs link to
             ' a drill-down report: 7 and sale types from 10 up that are not other receipts, 2, 5,
             ' 3 and 9.
             If ShopID = 0 Then
-                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(TotalPay(i), "##,##0.00") & SubSql & "</td>")
+                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(TotalPay(i), "##,##0.00") & PayDiscountText & "</td>")
 
             ElseIf PayTypeList.Rows(i)("PayTypeID") = 7 Or (PayTypeList.Rows(i)("PayTypeID") >= 10 And PayTypeList.Rows(i)("IsSale") = 1 And PayTypeList.Rows(i)("IsOtherReceipt") = 0) Then
                 ' Dates are percent-encoded so spaces or "&" cannot split the query string of the
                 ' popup URL.
-                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'coupon_voucher.aspx?ViewOption=0&PayTypeID=" & PayTypeList.Rows(i)("PayTypeID").ToString & "&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=600,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & SubSql & "</a></td>")
+                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'coupon_voucher.aspx?ViewOption=0&PayTypeID=" & PayTypeList.Rows(i)("PayTypeID").ToString & "&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=600,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & PayDiscountText & "</a></td>")
             ElseIf PayTypeList.Rows(i)("PayTypeID") = 2 Then 'credit card
-                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'CreditCard/CreditCard_SaleReport.aspx?ViewOption=0&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & SubSql & "</a></td>")
+                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'CreditCard/CreditCard_SaleReport.aspx?ViewOption=0&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & PayDiscountText & "</a></td>")
             ElseIf PayTypeList.Rows(i)("PayTypeID") = 5 Then
-                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & SubSql & "</a></td>")
+                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=5&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & PayDiscountText & "</a></td>")
             ElseIf PayTypeList.Rows(i)("PayTypeID") = 3 Then
-                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=3&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & SubSql & "</a></td>")
+                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=3&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & PayDiscountText & "</a></td>")
             ElseIf PayTypeList.Rows(i)("PayTypeID") = POSMySQL.GlobalsUtil.PayType.Foc Then
-                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=9&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & SubSql & "</a></td>")
+                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """><a class=""" & strColor & """ href=""JavaScript: newWindow = window.open( 'report_creditmoney.aspx?ViewOption=1&PayTypeID=9&ShopID=" & ShopID.ToString & "&StartDate=" & EscapeReportDateParam(StartDate) & "&EndDate=" & EscapeReportDateParam(EndDate) & "', '', 'width=700,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & Format(TotalPay(i), "##,##0.00") & PayDiscountText & "</a></td>")
             Else
-                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(TotalPay(i), "##,##0.00") & SubSql & "</td>")
+                TextBuilder = TextBuilder.Append("<td align=""right"" class=""" & strColor & """>" & Format(TotalPay(i), "##,##0.00") & PayDiscountText & "</td>")
 
             End If
 

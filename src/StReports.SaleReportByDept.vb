@@ -7,21 +7,21 @@ Partial Public Class StReports
 
     Public Function SaleReportByDept(ByVal ShowGroup As Boolean, ByRef outputString As String, ByRef grandTotal As Double, ByRef VATTotal As Double, ByRef GraphData As DataSet, ByRef PaymentResult As DataTable, ByRef PayByCreditMoney As DataTable, ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal TransactionID As Integer, ByVal ComputerID As Integer, ByVal ReportType As Integer, ByVal objCnn As MySqlConnection) As DataTable
         Dim strSQL As String = ""
-        Dim CopyCRXmlTable, rndKey As String
+        Dim CopyTableSuffix, rndKey As String
         Dim objBOPref As BackOfficeClass.Configuration.CPreferences = New BackOfficeClass.Configuration.CPreferences()
         Dim dtPref As DataTable = objBOPref.PropertyInfo(1, objCnn)
         Dim iCopyCr As Integer
-        Dim strSelectCreditMoney As String = ""
+        Dim ZeroPadding As String = ""
         Dim strFilterAdd As String
         Dim strSQL_Cr As String
 
         If dtPref.Rows(0)("ImportDataToCopyTable") = 1 Then
             For iCopyCr = 1 To 4 - Len(ShopID.ToString)
-                strSelectCreditMoney += "0"
+                ZeroPadding += "0"
             Next
-            CopyCRXmlTable = strSelectCreditMoney + ShopID.ToString
+            CopyTableSuffix = ZeroPadding + ShopID.ToString
         Else
-            CopyCRXmlTable = ""
+            CopyTableSuffix = ""
         End If
         If TransactionID > 0 And ComputerID > 0 Then
             strSQL = strSQL & " AND ( a.TransactionID = " & TransactionID.ToString & " AND a.ComputerID = " & ComputerID.ToString & ")"
@@ -44,7 +44,7 @@ Partial Public Class StReports
         End If
 
 
-        strSQL_Cr = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & CopyCRXmlTable & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & strFilterAdd & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
+        strSQL_Cr = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & CopyTableSuffix & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & strFilterAdd & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
         PayByCreditMoney = objDB.List(strSQL_Cr, objCnn)
 
         rndKey = Now.Year.ToString & Now.Month.ToString & Now.Day.ToString & Now.Hour.ToString & Now.Minute.ToString & Now.Second.ToString & Now.Millisecond.ToString

@@ -34,7 +34,7 @@ Partial Public Class StReports
         Dim SQL As String
         Dim VATFilterResult As DataTable
         Dim CompanyVAT As Double = 0
-        Dim TotalCreditMonetAmount As Double
+        Dim TotalCreditMoneyAmount As Double
 
         VATFilterResult = objDB.List("SELECT CompanyVAT FROM CompanyProfile WHERE CompanyID=" & ShopID.ToString, objCnn)
         If VATFilterResult.Rows.Count > 0 Then
@@ -46,10 +46,10 @@ Partial Public Class StReports
         End If
 
         blnHaveDiscount = False
-        TotalCreditMonetAmount = 0
+        TotalCreditMoneyAmount = 0
         For i = 0 To PaymentResult.Rows.Count - 1
             GrandTotalPay = GrandTotalPay + PaymentResult.Rows(i).Item("TotalPay")
-            TotalCreditMonetAmount = TotalCreditMonetAmount + (PaymentResult.Rows(i).Item("TotalPay") - PaymentResult.Rows(i).Item("TotalPayDiscount"))
+            TotalCreditMoneyAmount = TotalCreditMoneyAmount + (PaymentResult.Rows(i).Item("TotalPay") - PaymentResult.Rows(i).Item("TotalPayDiscount"))
             If PaymentResult.Rows(i).Item("TotalPayDiscount") > 0 Then blnHaveDiscount = True
         Next
         If Not VATDisplay Then
@@ -154,7 +154,7 @@ Partial Public Class StReports
                     SummaryOutput = SummaryOutput & "<td align=""right"" class=""" & PayTypeStatus & """>-</td>"
                 End If
                 SummaryOutput = SummaryOutput & "<td class=""" & PayTypeStatus & """ align=""right"">" & Format(PaymentResult.Rows(i).Item("TotalPay") - PaymentResult.Rows(i).Item("TotalPayDiscount"), "##,##0.00") & "</td>"
-                SummaryOutput = SummaryOutput & "<td class=""" & PayTypeStatus & """ align=""right"">" & Format((((PaymentResult.Rows(i).Item("TotalPay") - PaymentResult.Rows(i).Item("TotalPayDiscount")) * 100) / TotalCreditMonetAmount), "##,##0.00") & "%</td>"
+                SummaryOutput = SummaryOutput & "<td class=""" & PayTypeStatus & """ align=""right"">" & Format((((PaymentResult.Rows(i).Item("TotalPay") - PaymentResult.Rows(i).Item("TotalPayDiscount")) * 100) / TotalCreditMoneyAmount), "##,##0.00") & "%</td>"
             End If
             SummaryOutput = SummaryOutput & "</tr>"
         Next

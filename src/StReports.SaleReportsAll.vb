@@ -32,7 +32,7 @@ Partial Public Class StReports
      ByVal ViewOption As Integer, ByVal ReportByBill As Boolean, ByVal ReportByProduct As Boolean, ByVal ReportByTime As Boolean, ByVal GroupByParam As Integer, _
      ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As Integer, ByVal TransactionID As Integer, ByVal ComputerID As Integer, ByVal DisplaySummary As Boolean, ByVal ExpandReceipt As Boolean, ByVal DisplayGraph As Boolean, ByVal objCnn As MySqlConnection) As String
         Dim condition As String = ""
-        Dim DBDateOri As String
+        Dim CopyTableSuffix As String
         Dim condition2 As String
         Dim objPreferences As New BackOfficeClass.Configuration.CPreferences
 
@@ -40,7 +40,7 @@ Partial Public Class StReports
         Dim SaleTableHTML As String = ""
         PropertyInfo = objPreferences.PropertyInfo(1, objCnn)
         Dim j, i As Integer
-        Dim ComputerIDArr() As String
+        Dim ShopIDArr() As String
         Dim TempTableName As String
         If TransactionID > 0 And ComputerID > 0 Then
             condition = condition & " AND ( TransactionID = " & TransactionID.ToString & " AND ComputerID = " & ComputerID.ToString & ")"
@@ -66,18 +66,18 @@ Partial Public Class StReports
         TempTableName = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
         j = 0
         If PropertyInfo.Rows(0).Item("ImportDataToCopyTable") = 0 Then
-            DBDateOri = ""
+            CopyTableSuffix = ""
         Else
-            DBDateOri = ""
-            ComputerIDArr = ShopID.ToString.Split(",")
-            For i = 1 To 4 - Len(ComputerIDArr(j).ToString)
-                DBDateOri = DBDateOri + "0"
+            CopyTableSuffix = ""
+            ShopIDArr = ShopID.ToString.Split(",")
+            For i = 1 To 4 - Len(ShopIDArr(j).ToString)
+                CopyTableSuffix = CopyTableSuffix + "0"
             Next
-            DBDateOri = DBDateOri + ComputerIDArr(j).ToString
-            condition = condition & " AND ShopID IN (" & ComputerIDArr(j).ToString & ")"
-            condition2 = condition2 & " AND ShopID IN (" & ComputerIDArr(j).ToString & ")"
+            CopyTableSuffix = CopyTableSuffix + ShopIDArr(j).ToString
+            condition = condition & " AND ShopID IN (" & ShopIDArr(j).ToString & ")"
+            condition2 = condition2 & " AND ShopID IN (" & ShopIDArr(j).ToString & ")"
         End If
-        sql2 = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & DBDateOri & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & condition2 & " group by a.PayTypeID,b.PayType,ShopID order by a.PayTypeID,b.PayType,ShopID"
+        sql2 = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & CopyTableSuffix & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & condition2 & " group by a.PayTypeID,b.PayType,ShopID order by a.PayTypeID,b.PayType,ShopID"
         dsData2 = objDB.List(sql2, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyPayType_" & TempTableName, objCnn)
         objDB.sqlExecute("create table DummyPayType_" & TempTableName & " (PayTypeID int NOT NULL , PayTypeName varchar(100), TotalPay decimal(18,4), TotalPayDiscount decimal(18,4), TotalVAT decimal(18,4), IsSale tinyint, IsVAT tinyint, IsOtherReceipt tinyint)", objCnn)

@@ -14,7 +14,7 @@ Partial Public Class StReports
                                          ByVal ReportType As Integer, _
                                          ByVal ReportLevel As Integer, _
                                          ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As DataTable
-        Dim Str, extraStr, dimProductName As String
+        Dim ReportQuery, extraStr, dimProductName As String
         Dim objView As DataTable
         Dim DeleteQuery As String
         Dim CopyQuery As String
@@ -74,7 +74,7 @@ Partial Public Class StReports
             objDB.sqlExecute(CopyQuery, objCnn)
 
             If ReportLevel = 1 Then
-                Str = "select " & SelectString & ",aa.TotalQty,aa.TotalRetailPrice,aa.TotalSale From " & _
+                ReportQuery = "select " & SelectString & ",aa.TotalQty,aa.TotalRetailPrice,aa.TotalSale From " & _
                     "(SELECT OtherFoodName, ProductCode As ProductCode,SUM(Amount) AS TotalQty, " & _
                     " SUM(IF(ProductSetType>=0,TotalRetailPrice,IF(ProductSetType=-4,SalePrice,0))) AS TotalRetailPrice,SUM(SalePrice) As TotalSale " & _
                     " FROM DummyTran a " & _
@@ -82,7 +82,7 @@ Partial Public Class StReports
                     AdditionalQuery & ExtraQuery & " GROUP BY OtherFoodName, ProductCode) aa Left outer join DummyProductOrdering_" & tempCode & " p ON aa.ProductCode=p.ProductCode " & _
                     " GROUP BY " & GroupByString & OrderByString & DeleteQuery
             ElseIf ReportLevel = 2 Then
-                Str = "select " & SelectString & ",aa.TotalQty,aa.TotalRetailPrice,aa.TotalSale From " & _
+                ReportQuery = "select " & SelectString & ",aa.TotalQty,aa.TotalRetailPrice,aa.TotalSale From " & _
                     "(SELECT ProductDeptCode As ProductDeptCode,SUM(Amount) AS TotalQty, " & _
                     " SUM(IF(ProductSetType>=0,TotalRetailPrice,IF(ProductSetType=-4,SalePrice,0))) AS TotalRetailPrice, SUM(SalePrice) As TotalSale  " & _
                     " FROM DummyTran a " & _
@@ -90,7 +90,7 @@ Partial Public Class StReports
                     AdditionalQuery & ExtraQuery & " GROUP BY ProductDeptCode) aa Left outer join DummyDeptOrdering_" & tempCode & " pd ON aa.ProductDeptCode=pd.ProductDeptCode" & _
                     " GROUP BY " & GroupByString & OrderByString & DeleteQuery
             ElseIf ReportLevel = 3 Then
-                Str = "Select " & SelectString & ",aa.TotalQty,aa.TotalRetailPrice,aa.TotalSale From " & _
+                ReportQuery = "Select " & SelectString & ",aa.TotalQty,aa.TotalRetailPrice,aa.TotalSale From " & _
                     "(SELECT ProductGroupCode As ProductGroupCode,SUM(Amount) AS TotalQty, " & _
                     " SUM(IF(ProductSetType>=0,TotalRetailPrice,IF(ProductSetType=-4,SalePrice,0))) AS TotalRetailPrice,SUM(SalePrice) As TotalSale " & _
                     " FROM DummyTran a " & _
@@ -100,7 +100,7 @@ Partial Public Class StReports
                     " GROUP BY " & GroupByString & OrderByString & DeleteQuery
             End If
         Else
-            Str = "SELECT " & SelectString & ",SUM(Amount) AS TotalQty,SUM(IF(ProductSetType>=0,TotalRetailPrice, " & _
+            ReportQuery = "SELECT " & SelectString & ",SUM(Amount) AS TotalQty,SUM(IF(ProductSetType>=0,TotalRetailPrice, " & _
                 " IF(ProductSetType=-4,SalePrice,0))) AS TotalRetailPrice, SUM(SalePrice) As TotalSale " & _
                 "FROM DummyTran a left outer join Products p ON a.ProductID=p.ProductID " & _
                 "WHERE TransactionStatusID=2 AND OrderStatusID NOT IN (3,4) AND ReceiptID > 0 AND ProductSetType NOT IN (-1,-3) " & _
@@ -108,7 +108,7 @@ Partial Public Class StReports
                 " GROUP BY " & GroupByString & OrderByString & DeleteQuery
         End If
 
-        objView = objDB.List(Str, objCnn)
+        objView = objDB.List(ReportQuery, objCnn)
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyGroupOrdering_" & tempCode, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyDeptOrdering_" & tempCode, objCnn)
@@ -420,10 +420,8 @@ Partial Public Class StReports
                 " left outer join VoucherDetail i ON h.VoucherTypeID=i.VoucherTypeID " & _
                 " where a.TransactionStatusID=2 AND a.PayTypeID=7 AND g.VoucherID IS NULL " & ShopConstr & OrderByStr
 
-        Dim zDt As DataTable
-        zDt = objDB.List(Query, objCnn)
 
-        Return zDt
+        Return objDB.List(Query, objCnn)
 
 
     End Function
