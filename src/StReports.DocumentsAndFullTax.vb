@@ -170,14 +170,12 @@ Partial Public Class StReports
             PrevMonth = DocMonth - 1
         End If
 
-
         Dim TempPath As String = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
         StdTableName = "StandardCost_" & TempPath
         StdTableNamePrevMonth = "StandardCostPrevious_" & TempPath
 
         Call CostInfo.MaterialStdCost(StdTableName, DocMonth, DocYear, ShopID, objCnn)
         Call CostInfo.MaterialStdCost(StdTableNamePrevMonth, PrevMonth, PrevYear, ShopID, objCnn)
-
 
         strSQL = "select a.*,b.*,b.ProductID As MaterialID,m.MaterialCode,m.MaterialName," & _
                  "IF(std.TotalPrice is NULL,0,std.TotalPrice) As TotalPrice,IF(std.TotalAmount is NULL,0,std.TotalAmount) As TotalAmount," & _
@@ -189,7 +187,6 @@ Partial Public Class StReports
                 " where 0=0 " & strWhere & _
                 " Order By a.DocumentID,b.DocDetailID"
         dtbData = objDB.List(strSQL, objCnn)
-
 
         strSQL = "select a.*,v.*,CONCAT(s1.StaffFirstName, ' ', s1.StaffLastName) AS InputStaff," & _
                     "CONCAT(s2.StaffFirstName, ' ', s2.StaffLastName) AS UpdateStaff," & _
@@ -215,7 +212,6 @@ Partial Public Class StReports
                 " left outer join document dc ON a.DocumentIDRef=dc.DocumentID AND a.DocIDRefShopID=dc.ShopID" & _
                 " where 0=0 " & strWhere
         VendorData = objDB.List(strSQL, objCnn)
-
 
         objDB.sqlExecute("DROP TABLE IF EXISTS " & StdTableName, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS " & StdTableNamePrevMonth, objCnn)

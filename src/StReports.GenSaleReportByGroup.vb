@@ -36,7 +36,6 @@ Partial Public Class StReports
 
         Dim ReceiptHeader As String
 
-
         Dim grandTotalBill As Integer = 0
         Dim grandTotalCustomer As Integer = 0
         Dim dblGrandTotalVAT As Double = 0
@@ -54,7 +53,6 @@ Partial Public Class StReports
         Dim dblTotalPrePaidDisc As Double = 0
         Dim dblTotalNoVoid As Double = 0
         Dim dblTotalVoid As Double = 0
-
 
         Dim dblTotalPay As Double = 0
         Dim dblTotalPayDisc As Double = 0

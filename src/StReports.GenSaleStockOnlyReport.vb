@@ -103,8 +103,6 @@ Partial Public Class StReports
             ShopType = True
         End If
 
-
-
         For ReceiptRecord = 0 To dtTable.Rows.Count - 1
             ' DetailDiscount is reset for each row. It sums every discount column for that row
             ' only and feeds both the row cell and the grand total.
@@ -405,7 +403,6 @@ Partial Public Class StReports
 
             SaleDetails = SaleDetails.Append("</tr>")
         Next
-
 
         SaleDetails = SaleDetails.Append("<tr bgColor=""#ebebeb"">")
         ' The label spans the leading text columns. Five covers date, pay type, staff, payer and

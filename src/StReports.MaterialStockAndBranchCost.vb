@@ -148,14 +148,11 @@ Partial Public Class StReports
         StartPeriod = DateTimeUtil.FormatDate(1, SMonth, SYear)
         PeriodEndDate = DateTimeUtil.FormatDate(1, EMonth, EYear)
 
-
-
         ProdInfoTable = objDB.List("select * from Property", objCnn)
 
         StdTableName = TableNameString & "_Std"
 
         CostInfo.MaterialStdCost(StdTableName, SelMonth, SelYear, ProdInfoTable.Rows(0).Item("DefaultCalculateCostShopID"), objCnn)
-
 
         Dim ProfitLossTable As DataTable
         Dim HCLocationID As Integer
@@ -166,7 +163,6 @@ Partial Public Class StReports
             HCLocationID = ProfitLossTable.Rows(cnt).Item("CalculateCostType")
         Next
 
-
         'Table Section
         BCString = " select sum(a.MovementInStock*a.UnitSmallAmount) AS Qty, a.ProductLevelID,a.MaterialID,(std.TotalPrice/std.TotalAmount) AS PricePerUnit,a.MaterialCode,a.MaterialName,a.ShopCode,a.ShopName,a.UnitSmallName,a.UnitSmallID FROM DummyDocument a" & _
             " left outer join " & StdTableName & " std ON a.MaterialID=std.MaterialID" & _
@@ -176,9 +172,7 @@ Partial Public Class StReports
             " group by a.ProductLevelID,a.MaterialID,std.TotalPrice,std.TotalAmount,a.MaterialCode,a.MaterialName,a.ShopCode,a.ShopName,a.UnitSmallName,a.UnitSmallID"
         dtTable = objDB.List(BCString, objCnn)
 
-
         MaterialTable = objDB.List("select count(*),a.MaterialID,a.MaterialCode,a.MaterialName,a.UnitSmallID,a.UnitSmallName FROM DummyDocument a where a.DocumentDate >= " & StartPeriod & " AND a.DocumentDate < " & PeriodEndDate & " group by a.MaterialID,a.MaterialCode,a.MaterialName,a.UnitSmallID,a.UnitSmallName order by " & OrderParam, objCnn)
-
 
         objDB.sqlExecute("DROP TABLE IF EXISTS " & StdTableName, objCnn)
 
@@ -230,7 +224,6 @@ Partial Public Class StReports
         StartPeriod = DateTimeUtil.FormatDate(1, SMonth, SYear)
         PeriodEndDate = DateTimeUtil.FormatDate(1, EMonth, EYear)
 
-
         StartDateStr = DateTimeUtil.CurrentDateTime
 
         objDB.sqlExecute("DROP TABLE IF EXISTS DocTypeGroup_" & SelMonth.ToString & "_" & SelYear.ToString, objCnn)
@@ -263,7 +256,6 @@ Partial Public Class StReports
 
         'SelMonth
         CostInfo.MaterialStdCost("DummyMaterialStandardCost", SelMonth, SelYear, ShopID, objCnn)
-
 
         BCString = " (select a.ProductLevelID,pl.ProductLevelName, c.DocumentTypeGroupID, c.GroupName, c.GroupProperty, gp.GroupingID, gp.SubGroupingID, gp.GroupingName , sum(IF(c.DocumentTypeGroupID = 9999,IF(e2.TotalPrice<>0 AND e2.TotalAmount <> 0, (e2.TotalPrice*b.UnitSmallAmount*dt.MovementInStock)/e2.TotalAmount,0),IF(e.TotalPrice<>0 AND e.TotalAmount <> 0, (e.TotalPrice*b.UnitSmallAmount*dt.MovementInStock)/e.TotalAmount,0) )) AS TotalPrice  " & _
                     " from document a, docdetail b, DocTypeGroup_" & SelMonth.ToString & "_" & SelYear.ToString & " c, doctypegroupvalue_" & SelMonth.ToString & "_" & SelYear.ToString & " d, DummyMaterialStandardCost e, ProductLevel pl, Materials m, MaterialDept md, Report_Material_Grouping gp, DocumentType dt, DummyMaterialStandardCostPreviousMonth e2 " & _
@@ -306,7 +298,6 @@ Partial Public Class StReports
         objDB.sqlExecute("alter table ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " add index `Index1` (`ShopID`, `GroupProperty`, `SubGroupingID`);", objCnn)
         objDB.sqlExecute("alter table ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " add index `Index2` (`ShopID`, `DocumentTypeGroupID`, `GroupProperty`, `SubGroupingID`);", objCnn)
         objDB.sqlExecute("insert into ReportBranchCostTable_" & SelMonth.ToString & "_" & SelYear.ToString & " " & BCString, objCnn)
-
 
         GenStartDateTime = DateTimeUtil.CurrentDateTime
         objDB.sqlExecute("insert into HistoryGenData (GenDataID,GenDataName,GenMonth,GenYear,GenDateTime,StartGenDateTime) values (1,'BranchCostData'," & SelMonth.ToString & "," & SelYear.ToString & "," & GenStartDateTime & "," & StartDateStr & ")", objCnn)

@@ -19,7 +19,6 @@ Partial Public Class StReports
         Dim FlexibleQuantityTable As String
         Dim WhereExtend As String = ""
 
-
         Dim PrefObj As New BackOfficeClass.Configuration.CPreferences
         Dim PrefTable As DataTable
         PrefTable = PrefObj.PropertyInfo(1, objCnn)

@@ -69,7 +69,6 @@ Partial Public Class StReports
             ShopStringSQL = " AND 0=1"
         End If
 
-
         RandomKey = Now.ToString("yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture)
 
         DummyTable = "DummyCostTable_" & RandomKey
@@ -172,7 +171,6 @@ Partial Public Class StReports
         End If
 
         RS = objDB.List(SQL, objCnn)
-
 
         outputString = ""
         grandTotal = 0

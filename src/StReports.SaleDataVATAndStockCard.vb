@@ -178,9 +178,7 @@ Partial Public Class StReports
         objDB.sqlExecute("ALTER TABLE dummystockcard_" & strTime & " ADD INDEX OrderingIndex (Ordering,MaterialID);", objCnn)
         objDB.sqlExecute("ALTER TABLE dummystockcard_" & strTime & " ADD INDEX GroupMaterialIndex (DocumentTypeGroupID,MaterialID);", objCnn)
 
-
         CostInfo.MaterialStdCost("DummyMaterialStandardCost_For_Stock_" & strTime, SelMonth, SelYear, ShopID, objCnn)
-
 
         groupData = objDB.List("select DocumentTypeGroupID,GroupHeader,GroupName,Ordering from DocumentTypeGroup where Ordering > 0 UNION (Select 9999,'รับโอนจากสาขา','รับโอนจากสาขา',35 ) order by Ordering", objCnn)
 

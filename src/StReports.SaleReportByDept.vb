@@ -43,7 +43,6 @@ Partial Public Class StReports
             strFilterAdd = " AND 0=1"
         End If
 
-
         strSQL_Cr = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & CopyTableSuffix & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & strFilterAdd & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
         PayByCreditMoney = objDB.List(strSQL_Cr, objCnn)
 

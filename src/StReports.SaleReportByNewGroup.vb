@@ -41,7 +41,6 @@ Partial Public Class StReports
             LookInCopy = " AND 0=1"
         End If
 
-
         SQL = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & DBName & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & LookInCopy & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
 
         PayByCreditMoney = objDB.List(SQL, objCnn)
@@ -98,7 +97,6 @@ Partial Public Class StReports
         If Trim(LookInCopy) = "" Then
             LookInCopy = " AND 0=1"
         End If
-
 
         SQL = "select sum(payamount) AS TotalPay, sum(PaymentVAT) AS TotalVAT, a.PayTypeID,b.PayType AS PayTypeName from paybycreditmoney" & DBName & " a left outer join paytype b ON a.PayTypeID=b.TypeID where a.CreditMoneyStatusID=2 " & LookInCopy & " group by a.PayTypeID,b.PayType order by a.PayTypeID,b.PayType"
 

@@ -42,7 +42,6 @@ Partial Public Class StReports
 
         StrBGColor = "white"
 
-
         SFont = "smallText"
         seq = 1
 

@@ -127,7 +127,6 @@ Partial Public Class StReports
         Dim str_Where As String = ""
         Dim str_Having As String
 
-
         Dim str_ProductGroup_Where As String = ""
 
         Dim sqlSearchOption As String = ProductNameForReport(objCnn)

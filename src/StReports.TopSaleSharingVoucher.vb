@@ -235,8 +235,6 @@ Partial Public Class StReports
         Dim OrderingLevel As Integer
 
 
-
-
         '******************************
         'For Group Condition
         If groupOfShopID <> "" Then
@@ -347,7 +345,6 @@ Partial Public Class StReports
         Dim OrderByStr As String
 
 
-
         If ShopID > 0 Then
             ShopConstr = ShopConstr & " AND a.ShopID IN (" & ShopID.ToString & ")"
         End If
@@ -419,7 +416,6 @@ Partial Public Class StReports
                 " h.ComputerID=g.VoucherComputerID " & _
                 " left outer join VoucherDetail i ON h.VoucherTypeID=i.VoucherTypeID " & _
                 " where a.TransactionStatusID=2 AND a.PayTypeID=7 AND g.VoucherID IS NULL " & ShopConstr & OrderByStr
-
 
         Return objDB.List(Query, objCnn)
 
